@@ -1,0 +1,9 @@
+namespace Mitavan.Lib
+{
+    /// <summary>
+    /// Has no members.
+    /// </summary>
+    internal class SQLite
+    {
+    }
+}
