@@ -1267,7 +1267,7 @@ namespace LanleVel.Specification
             {
                 // The tag added here is what callers see to identify the failing step. Data.Add
                 // throws if the same key is already present on the exception.
-                e.Data.Add("UpdatePartDetails", "UpdatePartDetails.");
+                e.Data.Add("UpdateColumnViewData", "UpdateColumnViewData");
                 throw e;
             }
         }

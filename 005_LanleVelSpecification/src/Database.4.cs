@@ -209,7 +209,7 @@ namespace LanleVel.Specification
             catch (SystemException ex)
             {
 
-                ex.Data.Add("CreateSwatchTable", "CreateSwatchTable");
+                ex.Data.Add("CreateSwatchTable_ORIGINAL", "CreateSwatchTable_ORIGINAL");
                 throw ex;
             }
         }
@@ -696,8 +696,7 @@ namespace LanleVel.Specification
             /// Only the first row of the table is read. When the table is empty the passed object
             /// is left exactly as it was. Text columns are cast straight to string, so a NULL in
             /// GROUP_BY, NAME, DESCRIPTION, MFG_IN_GROUP or OPTIONS_IN_GROUP throws
-            /// InvalidCastException here. PROJECT_ID and TOTAL_MARGIN are not copied into the
-            /// object.
+            /// InvalidCastException here. PROJECT_ID is not copied into the object.
             /// </summary>
             private static void FillGroupingInfo(ref DataDefinitions.GroupInformation groupingInfo, DataTable dt)
         {
@@ -718,6 +717,7 @@ namespace LanleVel.Specification
                     groupingInfo.TotalList = (Double)dt.Rows[0]["TOTAL_LIST"];
                     groupingInfo.TotalDealer = (Double)dt.Rows[0]["TOTAL_DEALER"];
                     groupingInfo.TotalCustomer = (Double)dt.Rows[0]["TOTAL_CUSTOMER"];
+                    groupingInfo.TotalMargin = (Double)dt.Rows[0]["TOTAL_MARGIN"];
                     groupingInfo.TotalRecords = Convert.ToInt32((Int64)dt.Rows[0]["TOTAL_RECORDS"]);
                     groupingInfo.AverageCustomerPercent = (Double)dt.Rows[0]["AVG_CUSTOMER_PERCENT"];
                     groupingInfo.AverageDealerPercent = (Double)dt.Rows[0]["AVG_DEALER_PERCENT"];

@@ -1016,7 +1016,6 @@ namespace LanleVel.Specification {
                     }
                     catch (Exception ex) {
                         t.Rollback();
-                        ex.Data.Add("PerformCommand", "PerformCommand");
                         throw ex;
                     }
                     finally {
@@ -1261,10 +1260,8 @@ namespace LanleVel.Specification {
                             // example, "Email=a=b" gives the key "Email" and the value "a=b".
                             int p = line.IndexOf("=");
                             lhs = line.Substring(0, p);
-                            // Each single quote in the value is doubled, so "it's" is stored as
-                            // "it''s". The insert uses parameters, so the doubled form is what
-                            // ends up in the table.
-                            rhs = ReplaceSingleQuotes(line.Substring(p + 1));
+                            // The insert uses parameters, so the value is stored as written.
+                            rhs = line.Substring(p + 1);
                             switch (lhs) {
                                 case "Company":
                                     CompanyInformation compInfo = new CompanyInformation();
@@ -1682,7 +1679,7 @@ namespace LanleVel.Specification {
             try {
                 using (SQLiteConnection conn = new SQLiteConnection(ConnectionString, true)) {
                     conn.Open();
-                    using (SQLiteCommand cmd = new SQLiteCommand("UPDATE COMPANY SET TYPE =@type, CODE=@code,  COMPANY=@Company, ADDRESS1=@Address1,ADDRESS2=@address2,ADDRESS3=@address3, CITY=@city, STATE=@state, COUNTRY=@country, POSTALCODE=@zip, CONTACTNAME=@name, PHONE=@phone, EMAIL=@email, CUSTOM=@custom WHERE ID=@Id", conn)) {
+                    using (SQLiteCommand cmd = new SQLiteCommand("UPDATE COMPANY SET TYPE =@type, CODE=@code,  COMPANY=@Company, ADDRESS1=@Address1,ADDRESS2=@Address2,ADDRESS3=@Address3, CITY=@city, STATE=@state, COUNTRY=@country, POSTALCODE=@zip, CONTACTNAME=@name, PHONE=@phone, EMAIL=@email, CUSTOM=@custom WHERE ID=@Id", conn)) {
                         cmd.Parameters.AddWithValue("@Id", id);
                         cmd.Parameters.AddWithValue("@type", in_company.Type);
                         cmd.Parameters.AddWithValue("@code", in_company.Code);
@@ -1716,7 +1713,7 @@ namespace LanleVel.Specification {
             try {
                 using (SQLiteConnection conn = new SQLiteConnection(ConnectionString, true)) {
                     conn.Open();
-                    using (SQLiteCommand cmd = new SQLiteCommand("UPDATE COMPANY SET TYPE =@type, CODE=@code,  COMPANY=@Company, ADDRESS1=@Address1,ADDRESS2=@address2,ADDRESS3=@address3, CITY=@city, STATE=@state, COUNTRY=@country, POSTALCODE=@zip, CONTACTNAME=@name, PHONE=@phone, EMAIL=@email, CUSTOM=@custom WHERE COMPANY=@Company and ID=" + in_company.ID.ToString(), conn)) {
+                    using (SQLiteCommand cmd = new SQLiteCommand("UPDATE COMPANY SET TYPE =@type, CODE=@code,  COMPANY=@Company, ADDRESS1=@Address1,ADDRESS2=@Address2,ADDRESS3=@Address3, CITY=@city, STATE=@state, COUNTRY=@country, POSTALCODE=@zip, CONTACTNAME=@name, PHONE=@phone, EMAIL=@email, CUSTOM=@custom WHERE COMPANY=@Company and ID=" + in_company.ID.ToString(), conn)) {
                         cmd.Parameters.AddWithValue("@type", in_company.Type);
                         cmd.Parameters.AddWithValue("@code", in_company.Code);
                         cmd.Parameters.AddWithValue("@Company", in_company.Company);
@@ -1931,11 +1928,11 @@ namespace LanleVel.Specification {
         }
 
         /// <summary>
-        /// Clears companyTypeList, not orderTypeList. The order types are returned as a new list.
+        /// Clears orderTypeList. The order types are returned as a new list.
         /// </summary>
         public List<orderType> ReadOrderTYPE() {
             List<orderType> companyType = new List<orderType>();
-            companyTypeList.Clear();
+            orderTypeList.Clear();
             try {
                 using (SQLiteConnection con = new SQLiteConnection(ConnectionString, true)) {
                     con.Open();
