@@ -237,7 +237,7 @@ namespace Mitavan.Lib
                     {
                         // Feedback is tied to the event id just captured, so it must come after
                         // SubmitErrorToSentry.
-                        SentrySdk.CaptureUserFeedback(eventId, _user.Email, form.txtComment.Text, _user.Id);
+                        SentrySdk.CaptureFeedback(form.txtComment.Text, _user.Email, _user.Id, null, null, eventId);
                         return;
                     }
                     MessageBox.Show("Cannot submit user feedback. User information is missing.", "Error", MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
@@ -282,7 +282,7 @@ namespace Mitavan.Lib
                     {
                         // The selected issue text and the comment are joined with a blank line
                         // between them.
-                        SentrySdk.CaptureUserFeedback(eventId, _user.Email, form.cboIssue.SelectedText + Environment.NewLine + Environment.NewLine + form.txtComments.Text, _user.Id);
+                        SentrySdk.CaptureFeedback(form.cboIssue.SelectedText + Environment.NewLine + Environment.NewLine + form.txtComments.Text, _user.Email, _user.Id, null, null, eventId);
                         return;
                     }
                     MessageBox.Show("Cannot submit user feedback. User information is missing.", "Error", MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
@@ -387,7 +387,7 @@ namespace Mitavan.Lib
                         {
                             if (_user != null)
                             {
-                                SentrySdk.CaptureUserFeedback(eventId, _user.Email, form.txtComment.Text, _user.Id);
+                                SentrySdk.CaptureFeedback(form.txtComment.Text, _user.Email, _user.Id, null, null, eventId);
                             }
                             else
                             {

@@ -16,9 +16,10 @@ namespace Mitavan.Lib
         public const string GetPMServerPort = "53697";
 
         /// <summary>
-        /// The parent of the common Documents folder.
+        /// The parent of the common Documents folder. Where there is none (Linux), the folder the
+        /// PUBLIC environment variable names, which is the same folder on Windows.
         /// </summary>
-        public static string GetPublicFolder = Path.GetDirectoryName(Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments));
+        public static string GetPublicFolder = Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments) == "" ? Environment.GetEnvironmentVariable("PUBLIC") : Path.GetDirectoryName(Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments));
         public static string GetPMFolder = string.Format("{0}\\LanleVel", GetPublicFolder);
         public static string GetDefaultDataPath = string.Format("{0}\\Data", GetPMFolder);
         public static string GetDefaultCatalogDataPath = string.Format("{0}\\MySQL\\MySQL Server 5.6\\Data", Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData));
@@ -48,7 +49,8 @@ namespace Mitavan.Lib
 
         public static string GetMasterDBPath()
         {
-            return string.Format("{0}\\master.db", GetDataPath());
+            // The path goes to native SQLite in a Data Source, where only the platform separator works.
+            return string.Format("{0}\\master.db", GetDataPath()).Replace('\\', Path.DirectorySeparatorChar);
         }
 
         public static int GetMultiUser()
@@ -219,6 +221,7 @@ namespace Mitavan.Lib
         {
             if (!File.Exists(GetDebugFilePath()))
             {
+                Directory.CreateDirectory(Path.GetDirectoryName(GetDebugFilePath()));
                 File.WriteAllText(GetDebugFilePath(), "");
             }
         }

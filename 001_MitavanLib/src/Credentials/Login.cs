@@ -149,7 +149,7 @@ namespace Mitavan.Lib.Credentials
         {
             get
             {
-                var path = mylogin.profileInfo().userImagePath.LocalPath;
+                var path = mylogin.profileInfo().userImagePath?.LocalPath;
                 if (File.Exists(path))
                     return Image.FromStream(new MemoryStream(File.ReadAllBytes(path)));
                 else

@@ -16,9 +16,9 @@ namespace Mitavan.Lib.Credentials
     public static class MCSettings
     {
         private static string appdata = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData);
-        private static string xmlfolder = appdata + "\\Mitavan Library Platform";
-        private static string xmlpath = xmlfolder + "\\License";
-        private static string legacyLicense = appdata + "\\LanleVel\\License";
+        private static string xmlfolder = Path.Combine(appdata, "Mitavan Library Platform");
+        private static string xmlpath = Path.Combine(xmlfolder, "License");
+        private static string legacyLicense = Path.Combine(appdata, "LanleVel", "License");
         private static XmlDocument doc { get; set; }
         public static bool isDebug { get; set; }
         public static bool isServer { get; set; }
@@ -45,9 +45,9 @@ namespace Mitavan.Lib.Credentials
             if (isServer || isSetup)
             {
                 appdata = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData);
-                xmlfolder = appdata + "\\Mitavan Library Platform";
-                xmlpath = xmlfolder + "\\ServerLicense";
-                legacyLicense = appdata + "\\LanleVel" + "\\ServerLicense";
+                xmlfolder = Path.Combine(appdata, "Mitavan Library Platform");
+                xmlpath = Path.Combine(xmlfolder, "ServerLicense");
+                legacyLicense = Path.Combine(appdata, "LanleVel", "ServerLicense");
             }
 
             if (!Directory.Exists(xmlfolder))
@@ -520,12 +520,12 @@ namespace Mitavan.Lib.Credentials
 
         public static void Message(string mymessage, bool ShowMessage = false)
         {
-            string appdata = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) + "\\Mitavan Library Platform";
+            string appdata = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "Mitavan Library Platform");
             if (isServer || isSetup)
-                appdata = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) + "\\Mitavan Library Platform";
+                appdata = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "Mitavan Library Platform");
             try
             {
-                using (StreamWriter sw = File.AppendText(appdata + "\\MyMitavan.log"))
+                using (StreamWriter sw = File.AppendText(Path.Combine(appdata, "MyMitavan.log")))
                 {
                     sw.WriteLine("{0} ---- {1}", DateTime.UtcNow.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture), mymessage);
                 }

@@ -15,9 +15,9 @@ namespace Mitavan.Lib.Credentials
         static readonly int SHARING_VIOLATION_HRESULT = unchecked((int)0x80070020);
 
         private static string appdata = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData);
-        private static string xmlfolder = appdata + "\\" + "Mitavan Library Platform";
+        private static string xmlfolder = Path.Combine(appdata, "Mitavan Library Platform");
 
-        internal string xmlpath = xmlfolder + "\\" + "License";
+        internal string xmlpath = Path.Combine(xmlfolder, "License");
         private XmlDocument doc = new XmlDocument();
 
         private static byte[] entropy = System.Text.Encoding.Unicode.GetBytes("ENTROPY_PLACEHOLDER");

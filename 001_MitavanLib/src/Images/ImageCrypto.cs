@@ -115,7 +115,8 @@ namespace Mitavan.Lib.Images
             foreach (var file in files)
             {
                 string fileName = Path.GetFileNameWithoutExtension(file);
-                string destination_filepath = destination_path + @"\" + fileName + ".png";
+                // Saved by native GDI+, which knows only the platform separator.
+                string destination_filepath = Path.Combine(destination_path, fileName + ".png");
                 try
                 {
                     if (File.Exists(destination_filepath) == false)
@@ -150,7 +151,8 @@ namespace Mitavan.Lib.Images
             foreach (var file in files)
             {
                 string fileName = Path.GetFileNameWithoutExtension(file);
-                string destination_filepath = destination_path + @"\" + fileName + ".png";
+                // Saved by native GDI+, which knows only the platform separator.
+                string destination_filepath = Path.Combine(destination_path, fileName + ".png");
                 try
                 {
                     Image img = Image.FromFile(file);

@@ -7,9 +7,7 @@ using System.Text;
 using Mitavan.Lib.Credentials.UI;
 using Mitavan.Lib.Extensions;
 using Mitavan.Lib.Images;
-using Mitavan.Lib.Networking;
 using Mitavan.Lib.UI;
-using Mitavan.Lib.Utilities;
 using SpecificationDatabase;
 using System.Linq;
 using Mitavan.Lib.Properties;
@@ -749,7 +747,7 @@ namespace Mitavan.Lib.Credentials.Legacy
             dt.Columns.Add("App");
             // A single placeholder card replaces server notifications while offline.
             dt.Rows.Add(1, "Offline Mode", "You are in offline mode.",
-                "Mitavan", "Mitavan", null, DateTime.UtcNow.ToString("MM/dd/yyyy"), "support@portal.example", "Offline Users");
+                "Mitavan", "Mitavan", null, DateTime.UtcNow.Date, "support@portal.example", "Offline Users");
             // NotificationsURL points at the written page, and its text is returned as
             // Notifications.
             NotificationsURL = WriteHTML(dt);
@@ -781,14 +779,14 @@ namespace Mitavan.Lib.Credentials.Legacy
             // comparison.
             var snow = db.Database.SqlQuery<DateTime>("SELECT getdate();").AsEnumerable().First();
             // Expiry is taken from the first row matching SoftwareId.
-            DateTime today_date = DateTime.Parse(r[0]["Expiration"].ToString(), CultureInfo.InvariantCulture);
+            DateTime today_date = DateTime.Parse(r[0]["Expiration"].ToString());
             foreach (DataRow dr in dtUserSoftware.Rows)
             {
                 PMApp a = new PMApp()
                 {
                     Id = Convert.ToInt32(dr["SoftwareId"].ToString()),
                     Name = dr["Name"].ToString(),
-                    ExpireDate = DateTime.Parse(dr["Expiration"].ToString(), CultureInfo.InvariantCulture)
+                    ExpireDate = DateTime.Parse(dr["Expiration"].ToString())
                 };
                 // Each licensed app is cached in settings so OfflineCheck finds _app on a later
                 // start without network.
@@ -996,7 +994,7 @@ namespace Mitavan.Lib.Credentials.Legacy
                                     string b = Convert.ToBase64String((byte[])dr["UserPhoto"]);
                                     base64ProfilePic = string.Format("data:image/jpg;base64,{0}", b);
                                 }
-                                file.WriteLine("<div class='card'><div class='card-header'><img src='" + base64ProfilePic + "' class='profilepic2' /><div class='user-name'>" + dr["Title"]?.ToString() + "</div><div class='user-companyname'>" + DateTime.Parse(dr["Date"].ToString(), CultureInfo.InvariantCulture).ToString("D", CultureInfo.InvariantCulture) + "</div></div><hr noshade style='margin: 5px 0px 0px 0px; height: 2px; border: none; color: #f0f0f0; background-color: #f0f0f0;'><div class='card-content'><div class='card-content-inner'>" + dr["Message"].ToString() + "</div></div><hr noshade style='margin: 5px 0px 0px 0px; height: 2px; border: none; color: #f0f0f0; background-color: #f0f0f0;'><div class='card-footer'><div></div></div>\t</div>");
+                                file.WriteLine("<div class='card'><div class='card-header'><img src='" + base64ProfilePic + "' class='profilepic2' /><div class='user-name'>" + dr["Title"]?.ToString() + "</div><div class='user-companyname'>" + DateTime.Parse(dr["Date"].ToString()).ToString("D", CultureInfo.InvariantCulture) + "</div></div><hr noshade style='margin: 5px 0px 0px 0px; height: 2px; border: none; color: #f0f0f0; background-color: #f0f0f0;'><div class='card-content'><div class='card-content-inner'>" + dr["Message"].ToString() + "</div></div><hr noshade style='margin: 5px 0px 0px 0px; height: 2px; border: none; color: #f0f0f0; background-color: #f0f0f0;'><div class='card-footer'><div></div></div>\t</div>");
                             }
                             file.WriteLine("</body></html>");
                         }
@@ -1045,7 +1043,7 @@ namespace Mitavan.Lib.Credentials.Legacy
                     return false;
                 }
                 string lic = settings.GetLastCheck();
-                DateTime last_connectToServer = DateTime.Parse(lic, CultureInfo.InvariantCulture);
+                DateTime last_connectToServer = DateTime.Parse(lic);
                 if (!isOfflineLicense)
                 {
                     if (lic == DateTime.MinValue.ToString())
@@ -1088,8 +1086,8 @@ namespace Mitavan.Lib.Credentials.Legacy
             // here.
             if (NetworkInterface.GetIsNetworkAvailable())
             {
-                // Written in the same invariant format that OfflineCheck parses back with
-                // DateTime.Parse.
+                // Written in an invariant format that OfflineCheck's DateTime.Parse reads in any
+                // culture.
                 settings.SetLastCheck(DateTime.UtcNow.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture));
                 isOffline = false;
                 return true;
@@ -1116,7 +1114,7 @@ namespace Mitavan.Lib.Credentials.Legacy
             string registryKey = @"SOFTWARE\Wow6432Node\Microsoft\Windows NT\CurrentVersion";
             RegistryKey key = Registry.LocalMachine.OpenSubKey(registryKey);
             string osname = "Unknown Operating System";
-            if (key.GetValue("ProductName") != null)
+            if (key?.GetValue("ProductName") != null)
             {
                 osname = key.GetValue("ProductName").ToString();
                 // Build numbers from 22000 up are reported as Windows 11 by rewriting the "Windows
