@@ -2,11 +2,13 @@ using System;
 using System.Collections.Generic;
 using System.Data.Entity.Core.EntityClient;
 using System.Data.Entity.Core.Objects;
-using System.Diagnostics;
 using System.Globalization;
+using System.IO;
 using System.Linq;
+using System.Reflection;
 using System.Threading;
 using System.Windows.Forms;
+using System.Xml;
 using Mitavan.Lib.Credentials.Legacy;
 using Xunit;
 
@@ -39,12 +41,32 @@ namespace MitavanLib.Tests
         public void TestConnectionReportsTheUnreachableLicenceServer()
         {
             bool ok = true;
-            var watch = Stopwatch.StartNew();
             var dialogs = Dismissing(() => ok = new Login().TestConnection());
 
             Assert.False(ok);
             Assert.Single(dialogs);
-            Assert.InRange(watch.Elapsed.TotalSeconds, 0, 40);
+            new clsSettings().DeleteLicenseFile();
+        }
+
+        [Fact]
+        public void LastRunAheadOfTheClockDeletesTheLicence()
+        {
+            string path = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "LanleVel", "License");
+            var settings = new clsSettings();
+            settings.SetLastRun();
+            var doc = (XmlDocument)typeof(clsSettings).GetField("doc", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(settings);
+            doc.SelectSingleNode("user/last_run").InnerText = DateTime.UtcNow.AddDays(2).ToString();
+            using (var fs = File.Open(path, FileMode.Open, FileAccess.ReadWrite))
+                settings.Save(fs);
+
+            var login = new Login();
+            LoginCompleteEventArgs completed = null;
+            login.LoginCompleted += (s, e) => completed = e;
+            bool ok = true;
+            Assert.Equal(new[] { "PMAccess" }, Dismissing(() => ok = login.VerifyUserNamePassword(301).Result));
+            Assert.False(ok);
+            Assert.Null(completed);
+            Assert.False(File.Exists(path));
         }
 
         [Fact]

@@ -139,7 +139,7 @@ namespace Mitavan.Lib.Credentials.Legacy
                     Globals.isSetup = false;
                 }
                 settings = new clsSettings(false);
-                DateTime lastRun = DateTime.Parse(settings.GetLastRun(), CultureInfo.InvariantCulture);
+                DateTime lastRun = DateTime.Parse(settings.GetLastRun());
                 // Days truncates toward zero, so this trips only when the stored last run is a
                 // full day or more ahead of the current UTC time. In that case the licence file is
                 // deleted.
