@@ -84,11 +84,11 @@ Public Class Form1
                 ent_version = GetVersionFromXML(di.FullName)
                 Dim cat_path As String = di.FullName & "\Catalogs"
                 Dim lst_catalog_files As New List(Of String)
-                Dim catalog_directory As New IO.DirectoryInfo(cat_path)
+                Dim catalog_directory As New DirectoryInfo(cat_path)
                 Dim insert_statement As String = ""
                 For Each fi In catalog_directory.GetFiles("*.db")
                     Dim catid = Path.GetFileNameWithoutExtension(fi.Name)
-                    insert_statement += String.Format("ATTACH '{1}\{0}.db' as CAT{0} KEY 'CATALOG_KEY_PLACEHOLDER';", catid, cat_path.Replace("'", "''"))
+                    insert_statement += String.Format("ATTACH '{1}\{0}.db' as CAT{0} KEY 'CATALOG_KEY_PLACEHOLDER';", catid, cat_path.Replace("'", "''")).Replace("\"c, Path.DirectorySeparatorChar)
                     insert_statement += String.Format("INSERT OR IGNORE INTO ENT_INFO SELECT * FROM CAT{0}.ENT_INFO;", catid)
                     insert_statement += String.Format("INSERT OR IGNORE INTO ENT_DATA (ENT_ID,VERSION) VALUES ({0},@version);", entid)
                     insert_statement += String.Format("INSERT OR IGNORE INTO CAT_INFO SELECT * FROM CAT{0}.CAT_INFO;", catid)
@@ -119,7 +119,7 @@ Public Class Form1
     End Sub
 
     Private Sub Button2_Click(sender As Object, e As EventArgs) Handles Button2.Click
-        Dim fileReader As String = System.Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Configura Library Platform"
+        Dim fileReader As String = If(System.Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) = "", Environment.GetEnvironmentVariable("ProgramFiles"), System.Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles)) & "\Configura Library Platform"
         Dim frmSave As New SaveFileDialog
         frmSave.InitialDirectory = fileReader
         frmSave.FileName = "Enterprises.txt"
@@ -132,7 +132,7 @@ Public Class Form1
 
     Private Sub Button3_Click(sender As Object, e As EventArgs) Handles Button3.Click
         Dim base As String = ""
-        base += System.Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles)
+        base += If(System.Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) = "", Environment.GetEnvironmentVariable("ProgramFiles"), System.Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles))
         base += "\Configura Library Platform\Enterprises.txt"
         Dim fileReader As New OpenFileDialog
         fileReader.Filter = "Text File (*.txt)|*.txt"
@@ -248,7 +248,7 @@ Public Class Form1
 
         Try
             WriteOutput("Pinging Server")
-            Dim postApiUrl As String = "https://api.warehouse.example/datawarehouse/pingDatabase.php?key=" & api_key
+            Dim postApiUrl As String = My.Settings.ApiServer & "/datawarehouse/pingDatabase.php?key=" & api_key
             Dim api_obj As Json.Linq.JObject = Json.Linq.JObject.Parse(New WebClient().DownloadString(postApiUrl))
             Return api_obj("ping_successful").ToObject(Of Boolean)
         Catch ex As Exception

@@ -525,7 +525,7 @@ Namespace DataSyncService
             SetCatalogsStatus(catalog_ids, 4) 'delete
         End Sub
 
-        Public Function GetSettings() As Generic.Dictionary(Of String, String) Implements IDataSync.GetSettings
+        Public Function GetSettings() As Dictionary(Of String, String) Implements IDataSync.GetSettings
             WriteToEventLog($"Getting Settings{vbCrLf}{vbCrLf}" &
                      $"EnableSpeedLimit: {My.Settings.EnableSpeedLimit}{vbCrLf}" &
                      $"SpeedLimit: {My.Settings.SpeedLimit}{vbCrLf}" &
@@ -548,6 +548,8 @@ Namespace DataSyncService
             Try
                 local_setting.Add("EnableSpeedLimit", My.Settings.EnableSpeedLimit.ToString)
                 local_setting.Add("SpeedLimit", My.Settings.SpeedLimit.ToString)
+                local_setting.Add("MemoryCacheSize", My.Settings.MemoryCacheSize.ToString)
+                local_setting.Add("MaxDownloads", My.Settings.MaxDownloads.ToString)
                 local_setting.Add("ManualProxyConfig", My.Settings.ManualProxyConfig.ToString)
                 local_setting.Add("HttpProxy", My.Settings.HttpProxy)
                 local_setting.Add("ProxyPort", My.Settings.ProxyPort.ToString)
@@ -572,7 +574,7 @@ Namespace DataSyncService
 
         End Function
 
-        Public Sub SaveSettings(mysettings As Generic.Dictionary(Of String, String)) Implements IDataSync.SaveSettings
+        Public Sub SaveSettings(mysettings As Dictionary(Of String, String)) Implements IDataSync.SaveSettings
             Try
                 WriteToEventLog($"Saving Settings{vbCrLf}{vbCrLf}" &
                      $"EnableSpeedLimit: {mysettings("EnableSpeedLimit")}{vbCrLf}" &
@@ -877,6 +879,14 @@ Namespace DataSyncService
             End Try
 
             Return modVars.isAllowed
+        End Function
+
+        ''' <summary>
+        ''' The sign-in of the contract ("username|password", or "" for the stored credentials). It waits
+        ''' for LoginAsync, as Mono's WCF answers no operation that returns a Task.
+        ''' </summary>
+        Function SignIn(ByVal data As String) As Boolean Implements IDataSync.SignIn
+            Return LoginAsync(data).Result
         End Function
 
         '#End Region

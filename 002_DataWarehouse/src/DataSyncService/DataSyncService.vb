@@ -38,8 +38,8 @@ Public Class clsFiles
     Public Shared Sub CreateDataFolder()
         Try
             ' GetDirectoryName gives the parent of the shared Documents folder, so LanleVel sits
-            ' beside that folder, not inside it.
-            Dim _rootpath As String = Path.GetDirectoryName(Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments)) & "\LanleVel"
+            ' beside that folder, not inside it. Where there is none (Linux), the PUBLIC folder.
+            Dim _rootpath As String = If(Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments) = "", Environment.GetEnvironmentVariable("PUBLIC"), Path.GetDirectoryName(Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments))) & "\LanleVel"
             Dim _data_path As String = _rootpath & "\Data"
             If Not Directory.Exists(_rootpath) Then Directory.CreateDirectory(_rootpath)
             If Not Directory.Exists(_data_path) Then Directory.CreateDirectory(_data_path)
@@ -134,7 +134,7 @@ Public Class clsImport
                 ' The catalog file is attached to the master connection under the alias CAT plus
                 ' the catalog ID. The statements that follow copy its rows into the master tables.
                 ' They run as one batch, without a transaction, after the ent_info upsert.
-                _attach_cat &= String.Format("ATTACH '{0}' AS CAT{1} KEY 'YOUR_CATALOG_DB_KEY';", db_file, catid)
+                _attach_cat &= String.Format("ATTACH '{0}' AS CAT{1} KEY 'YOUR_CATALOG_DB_KEY';", db_file.Replace("\"c, Path.DirectorySeparatorChar), catid)
                 _attach_cat &= String.Format("INSERT OR IGNORE INTO CAT_INFO SELECT * FROM CAT{0}.CAT_INFO;", catid)
 
                 ' Unlike the INSERT OR IGNORE statements around it, this is a plain INSERT. A

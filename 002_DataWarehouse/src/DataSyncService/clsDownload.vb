@@ -132,7 +132,7 @@ Public Class clsDownload
                         End If
                         clsFiles.DeleteFile(mylocalfile & ".err")
                         Dim mychecksum = d("checksum")
-                        If GetMD5(mylocalfile) IsNot mychecksum Then
+                        If Not String.Equals(GetMD5(mylocalfile), mychecksum.ToString, StringComparison.OrdinalIgnoreCase) Then
                             FileNo += 1
                             Dim mydl As New DownloadFileInfo With {
                                 .URL = myremoteurl,
@@ -143,7 +143,7 @@ Public Class clsDownload
                                 .CompletedOn = Nothing,
                                 .FileNumber = FileNo,
                                 .TotalFiles = filedatatable.Rows.Count,
-                                .FileSize = Convert.ToInt64(filedatatable.Rows(FileNo - 1)("filesize"))
+                                .FileSize = Convert.ToInt64(d("filesize"))
                             }
                             DataFileSize += mydl.FileSize
                             DownloadSize += mydl.FileSize

@@ -54,7 +54,7 @@ Namespace DataSyncService
 				Using ping = New Net.NetworkInformation.Ping()
 					' If the ping throws or gets no reply, the result is False. A host that blocks
 					' ping also reads as offline.
-					Dim result = ping.Send("8.8.8.8", 3000) ' Google DNS with 3 second timeout
+					Dim result = ping.Send(clsConfigurationHelper.GetString("PingServer", "8.8.8.8"), 3000) ' the PingServer setting (default Google DNS) with 3 second timeout
 					Return (result.Status = Net.NetworkInformation.IPStatus.Success)
 				End Using
 			Catch

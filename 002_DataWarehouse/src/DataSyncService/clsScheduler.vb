@@ -12,6 +12,10 @@ Public Class clsScheduler
     Implements IDisposable
 
     Private disposedValue As Boolean
+    Private Const _sEventLogName As String = "CI Library Warehouse"
+    Private Const _sSource As String = "LanleVel Service"
+    Public Shared schedFact As ISchedulerFactory
+    Public Shared sched As IScheduler
 
     ''' <summary>
     ''' Quartz log provider that writes Information-level entries and above to the event log. It has
