@@ -94,7 +94,7 @@ def api(name, query):
     if name == "getDataVersions":
         return [{"ENT_ID": i, "VER": str(e["VER"])} for i, e in enterprises() if "VER" in e]
     if name == "getSoftwareVersion":
-        return {"version": software.get("version", ""), "download_url": software.get("download_url", "")}
+        return {"version": software.get("version", "")}
     if name == "checkDeprecation":
         version = query.get("version", [""])[0]
         dep = software.get("deprecated", {}).get(version)

@@ -8,7 +8,7 @@ using System.Linq;
 
 namespace System.DirectoryServices.AccountManagement
 {
-    public enum ContextType { Machine, Domain, ApplicationDirectory }
+    public enum ContextType { Machine }
 
     public class PrincipalContext
     {

@@ -93,7 +93,12 @@ namespace LanleVelSpecification.Tests
         {
             var db = NewProject(out _);
             foreach (var part in new[] { 1, 2, 3 })
-                db.PerformCommand($"INSERT INTO PART_OPTIONS (PART_ID, PROMPT, CODE, DESCRIPTION, PRICE, SWATCH_NAME) VALUES ({part}, 'Finish', '{(part == 3 ? "OAK" : "ASH")}', 'Wood', 12.5, 'Red'), ({part}, 'Base', 'CHR', 'Chrome', 5, '')");
+            {
+                var insert = new SQLiteCommand("INSERT INTO PART_OPTIONS (PART_ID, PROMPT, CODE, DESCRIPTION, PRICE, SWATCH_NAME) VALUES (@part, 'Finish', @code, 'Wood', 12.5, 'Red'), (@part, 'Base', 'CHR', 'Chrome', 5, '')");
+                insert.Parameters.AddWithValue("@part", part);
+                insert.Parameters.AddWithValue("@code", part == 3 ? "OAK" : "ASH");
+                db.PerformCommand(insert);
+            }
             db.PerformCommand("INSERT INTO ATTRIBUTE_DATA (PART_ID, NOTE, DESCRIPTION) VALUES (1, 'N1', 'Fabric grade')");
 
             var options = db.GetOptionList("1");

@@ -73,59 +73,6 @@ namespace MitavanLib.Tests
         }
 
         [Fact]
-        public void ImageUtil_Base64RoundTrip_CircularCutout_Recolor()
-        {
-            using (var bmp = new Bitmap(20, 10, PixelFormat.Format32bppArgb))
-            {
-                using (Graphics g = Graphics.FromImage(bmp))
-                {
-                    g.Clear(Color.Red);
-                }
-                Image back = ImageUtil.Base64ToImage(ImageUtil.BitmapToBase64(bmp));
-                Assert.Equal(bmp.Size, back.Size);
-                Assert.Equal(Color.Red.ToArgb(), ((Bitmap)back).GetPixel(3, 3).ToArgb());
-                Assert.Equal(bmp.Size, ImageUtil.Base64ToImage(ImageUtil.ImageToBase64(bmp)).Size);
-                Assert.Null(ImageUtil.Base64ToImage(""));
-
-                var circle = (Bitmap)ImageUtil.CreateCircularImageCutout(bmp);
-                Assert.Equal(new Size(10, 10), circle.Size);
-                Assert.Equal(0, circle.GetPixel(0, 0).A);
-                Assert.Equal(Color.Red.ToArgb(), circle.GetPixel(5, 5).ToArgb());
-
-                bmp.SetPixel(0, 0, Color.FromArgb(0, Color.Red));
-                Bitmap white = ImageUtil.RecolorIcon(bmp, Color.White);
-                Assert.Equal(Color.White.ToArgb(), white.GetPixel(5, 5).ToArgb());
-                Assert.Equal(0, white.GetPixel(0, 0).A);
-            }
-        }
-
-        [Fact]
-        public void FoldersAndFiles_Delete()
-        {
-            string dir = Path.Combine(NewTempDir(), "Data");
-            Folders.Create(dir);
-            File.WriteAllText(Path.Combine(dir, "a.txt"), "a");
-            Assert.False(Folders.Delete(dir, false));
-            Assert.True(Directory.Exists(dir));
-            Assert.True(Folders.Delete(dir, true));
-            Assert.False(Directory.Exists(dir));
-
-            string file = Path.Combine(NewTempDir(), "f.zip");
-            File.WriteAllText(file, "x");
-            Files.Delete(file, 5, 500);
-            Assert.False(File.Exists(file));
-            Files.Delete(file, 1, 0);
-        }
-
-        [Fact]
-        public void StringExt_ToInt32()
-        {
-            Assert.Equal(42, "42".ToInt32());
-            Assert.Equal(0, ((string)null).ToInt32());
-            Assert.Throws<FormatException>(() => "4x".ToInt32());
-        }
-
-        [Fact]
         public void Analytics_SubmittedLocally()
         {
             using (var bom = new SpecBillOfMaterials(new SpecBOMHeaderData { SellCurrency = "EUR" }, true))

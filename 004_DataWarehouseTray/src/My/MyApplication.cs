@@ -16,10 +16,7 @@ namespace DataWarehouseTray.My
     {
         public MyApplication() : base(AuthenticationMode.Windows)
         {
-            IsSingleInstance = false;
-            EnableVisualStyles = true;
             SaveMySettingsOnExit = true;
-            ShutdownStyle = ShutdownMode.AfterMainFormCloses;
         }
 
         /// <summary>

@@ -108,7 +108,7 @@ namespace Mitavan.Lib.Credentials.Legacy
                 // The program's own name: a host such as mono-service gives the process its name.
                 SoftwareName = Assembly.GetEntryAssembly()?.GetName().Name ?? Process.GetCurrentProcess().ProcessName;
 
-                // The process name sets the role flags. isServer and isSetup later suppress
+                // The program's name sets the role flags. isServer and isSetup later suppress
                 // dialogs, session enforcement and the data-path setup, and isSetup also skips
                 // notifications.
                 if (SoftwareId == (int)LicenseGUID.DataWarehouse)
