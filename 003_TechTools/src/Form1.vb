@@ -29,7 +29,7 @@ Public Class Form1
         WriteOutput("PMPointer Path: " & PMPointer.GetPointerPath)
         WriteOutput("Data Path: " & PMPointer.GetDataPath)
         WriteOutput("AWS Data Path: https://data.warehouse.example")
-        WriteOutput("AWS API Path: https://api.warehouse.example")
+        WriteOutput("AWS API Path: " & My.Settings.ApiServer)
         WriteOutput("Your Address: " & sandbox_address)
         WriteOutput("Your Port: " & sandbox_port)
     End Sub

@@ -135,14 +135,17 @@ Public Class Form1Tests
     ' The stand-in data server (stubs/DataServer) answers the ping; the licence server refuses here, and the
     ' library shows its error in a message box, which is closed as it opens.
     <Fact>
-    Public Sub TestServers_AwsOkFromTheDataServer_FailedWhenStopped_LicenseFailed()
+    Public Sub TestServers_OutputNamesTheApiServer_AwsOkFromTheDataServer_FailedWhenStopped_LicenseFailed()
         Dim server = Process.Start(New ProcessStartInfo("python3", """" & Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../stubs/DataServer/dataserver.py")) & """ """ & NewDataFolder() & """") With {.UseShellExecute = False, .RedirectStandardOutput = True})
         Dim settings = GetType(Form1).Assembly.GetType("TechTools.My.MySettings").GetProperty("Default").GetValue(Nothing)
-        CType(settings, Configuration.ApplicationSettingsBase)("ApiServer") = server.StandardOutput.ReadLine().Split(" "c).Last()
+        Dim api = server.StandardOutput.ReadLine().Split(" "c).Last()
+        CType(settings, Configuration.ApplicationSettingsBase)("ApiServer") = api
         Dim closeBoxes As EventHandler = Sub() Application.OpenForms.Cast(Of Form)().Where(Function(box) TypeOf box IsNot Form1).ToList().ForEach(Sub(box) box.Close())
         Try
             Using f As New Form1()
+                f.Show()
                 Dim aws = Click(f, "Button6_Click")
+                Assert.Contains("AWS API Path: " & api, aws)
                 server.Kill()
                 server.WaitForExit()
                 AddHandler Application.Idle, closeBoxes
