@@ -5,19 +5,21 @@ namespace LanleVel.Specification.DataDefinitions
 {
     /// <summary>
     /// One ITEM_DATA row. The strings of the AREA group start as "", because GetItemDataList
-    /// leaves them as constructed when the file has no AREA column.
+    /// leaves them as constructed when the file has no AREA column. Numbers and flags here and in
+    /// OptionData and AttributeData are nullable, since LINQ puts a NULL column only into a
+    /// nullable member; they start as 0 or false.
     /// </summary>
     [Table(Name = "ITEM_DATA")]
     public class ItemData
     {
         [Column(Name = "ID", IsPrimaryKey = true)] public int ID { get; set; }
-        [Column(Name = "STATUS")] public int Status { get; set; }
+        [Column(Name = "STATUS")] public int? Status { get; set; } = 0;
         [Column(Name = "ENT_CODE")] public string EnterpriseCode { get; set; }
         [Column(Name = "ENT_DESC")] public string EnterpriseDescription { get; set; }
         [Column(Name = "CAT_CODE")] public string CatalogCode { get; set; }
         [Column(Name = "CAT_DESC")] public string CatalogDescription { get; set; }
         [Column(Name = "CAT_VERSION")] public string CatalogVersion { get; set; }
-        [Column(Name = "QTY")] public double Quantity { get; set; }
+        [Column(Name = "QTY")] public double? Quantity { get; set; } = 0;
         [Column(Name = "PART_NUM")] public string PartNumber { get; set; }
         [Column(Name = "PART_DESC")] public string PartDescription { get; set; }
         [Column(Name = "PART_DESC_EXT")] public string PartDescriptionExtended { get; set; }
@@ -27,30 +29,30 @@ namespace LanleVel.Specification.DataDefinitions
         [Column(Name = "TAG3")] public string Tag3 { get; set; }
         [Column(Name = "TAG4")] public string Tag4 { get; set; }
         [Column(Name = "TAG5")] public string Tag5 { get; set; }
-        [Column(Name = "LIST_PRICE")] public double ListPrice { get; set; }
-        [Column(Name = "LIST_PRICE_LOCKED")] public bool ListPriceLocked { get; set; }
-        [Column(Name = "LIST_PRICE_EXT")] public double ListPriceExtended { get; set; }
-        [Column(Name = "CUSTOMER_PERCENT")] public double SellPercent { get; set; }
-        [Column(Name = "CUSTOMER_PRICE")] public double SellPrice { get; set; }
-        [Column(Name = "CUSTOMER_EXT")] public double SellPriceExtended { get; set; }
-        [Column(Name = "DEALER_PRICE")] public double PurchasePrice { get; set; }
-        [Column(Name = "DEALER_PERCENT")] public double PurchasePercent { get; set; }
-        [Column(Name = "DEALER_EXT")] public double PurchasePriceExtended { get; set; }
-        [Column(Name = "MARGIN")] public double Margin { get; set; }
-        [Column(Name = "MARGIN_PERCENT")] public double MarginPercent { get; set; }
-        [Column(Name = "MARGIN_EXT")] public double MarginExtended { get; set; }
-        [Column(Name = "PRICE_ZONE")] public int PriceZone { get; set; }
+        [Column(Name = "LIST_PRICE")] public double? ListPrice { get; set; } = 0;
+        [Column(Name = "LIST_PRICE_LOCKED")] public bool? ListPriceLocked { get; set; } = false;
+        [Column(Name = "LIST_PRICE_EXT")] public double? ListPriceExtended { get; set; } = 0;
+        [Column(Name = "CUSTOMER_PERCENT")] public double? SellPercent { get; set; } = 0;
+        [Column(Name = "CUSTOMER_PRICE")] public double? SellPrice { get; set; } = 0;
+        [Column(Name = "CUSTOMER_EXT")] public double? SellPriceExtended { get; set; } = 0;
+        [Column(Name = "DEALER_PRICE")] public double? PurchasePrice { get; set; } = 0;
+        [Column(Name = "DEALER_PERCENT")] public double? PurchasePercent { get; set; } = 0;
+        [Column(Name = "DEALER_EXT")] public double? PurchasePriceExtended { get; set; } = 0;
+        [Column(Name = "MARGIN")] public double? Margin { get; set; } = 0;
+        [Column(Name = "MARGIN_PERCENT")] public double? MarginPercent { get; set; } = 0;
+        [Column(Name = "MARGIN_EXT")] public double? MarginExtended { get; set; } = 0;
+        [Column(Name = "PRICE_ZONE")] public int? PriceZone { get; set; } = 0;
         [Column(Name = "PRICE_ZONE_DESC")] public string PriceZoneDescription { get; set; } = "";
-        [Column(Name = "TAXABLE")] public bool Taxable { get; set; }
+        [Column(Name = "TAXABLE")] public bool? Taxable { get; set; } = false;
         [Column(Name = "IMAGE_FILE")] public string ImageFileName { get; set; }
         [Column(Name = "PART_CLASS")] public string PartClass { get; set; }
         [Column(Name = "GENERIC_CODE")] public string GenericCode { get; set; }
-        [Column(Name = "WEIGHT")] public double Weight { get; set; }
-        [Column(Name = "WEIGHT_EXT")] public double ExtendedWeight { get; set; }
-        [Column(Name = "VOLUME")] public double Volume { get; set; }
-        [Column(Name = "VOLUME_EXT")] public double ExtendedVolume { get; set; }
+        [Column(Name = "WEIGHT")] public double? Weight { get; set; } = 0;
+        [Column(Name = "WEIGHT_EXT")] public double? ExtendedWeight { get; set; } = 0;
+        [Column(Name = "VOLUME")] public double? Volume { get; set; } = 0;
+        [Column(Name = "VOLUME_EXT")] public double? ExtendedVolume { get; set; } = 0;
         [Column(Name = "TYPE_PATH")] public string TypePath { get; set; }
-        [Column(Name = "TOC_INDEX")] public int TocIndex { get; set; }
+        [Column(Name = "TOC_INDEX")] public int? TocIndex { get; set; } = 0;
         [Column(Name = "SPECIAL_NUMBER")] public string SpecialNumber { get; set; }
         [Column(Name = "SIF_NOTE")] public string SifNote { get; set; }
         [Column(Name = "REPORT_NOTE")] public string ReportNote { get; set; }
@@ -59,11 +61,11 @@ namespace LanleVel.Specification.DataDefinitions
         [Column(Name = "MODIFICATION_DATE_TIME")] public string ModificationDateTime { get; set; }
         [Column(Name = "MODIFICATION_USER")] public string ModificationUser { get; set; }
         [Column(Name = "LINE_ITEM_NOTES")] public string LineItemNotes { get; set; }
-        [Column(Name = "LINE_NUMBER")] public int LineNumber { get; set; }
+        [Column(Name = "LINE_NUMBER")] public int? LineNumber { get; set; } = 0;
         [Column(Name = "ALIAS")] public string Alias { get; set; }
         [Column(Name = "ALIAS_DESC")] public string AliasDescription { get; set; }
-        [Column(Name = "PROJECT_ID")] public int ProjectID { get; set; }
-        [Column(Name = "RECORD_LOCKED")] public bool RecordLocked { get; set; }
+        [Column(Name = "PROJECT_ID")] public int? ProjectID { get; set; } = 0;
+        [Column(Name = "RECORD_LOCKED")] public bool? RecordLocked { get; set; } = false;
         [Column(Name = "BLOCK_ID")] public string BlockId { get; set; }
         [Column(Name = "BREAD_CRUMB_TRAIL")] public string CatalogLocation { get; set; }
         [Column(Name = "BLANK3")] public string Blank3 { get; set; }
@@ -72,12 +74,12 @@ namespace LanleVel.Specification.DataDefinitions
         [Column(Name = "BLANK6")] public string Blank6 { get; set; }
         [Column(Name = "BLANK7")] public string Blank7 { get; set; }
         [Column(Name = "BLANK8")] public string Blank8 { get; set; }
-        [Column(Name = "BLANK9")] public double Blank9 { get; set; }
-        [Column(Name = "BLANK10")] public double Blank10 { get; set; }
+        [Column(Name = "BLANK9")] public double? Blank9 { get; set; } = 0;
+        [Column(Name = "BLANK10")] public double? Blank10 { get; set; } = 0;
         [Column(Name = "AREA")] public string Area { get; set; } = "";
-        [Column(Name = "BASE")] public double Base { get; set; }
+        [Column(Name = "BASE")] public double? Base { get; set; } = 0;
         [Column(Name = "CATEGORY")] public string Category { get; set; } = "";
-        [Column(Name = "MARKUP_PERCENT")] public double MarkupPercent { get; set; }
+        [Column(Name = "MARKUP_PERCENT")] public double? MarkupPercent { get; set; } = 0;
         [Column(Name = "PART_KEY")] public string PartKey { get; set; } = "";
         [Column(Name = "PREVIEW")] public byte[] Preview { get; set; }
         [Column(Name = "PRICELIST")] public string PriceList { get; set; } = "";
@@ -94,11 +96,11 @@ namespace LanleVel.Specification.DataDefinitions
     public class OptionData
     {
         [Column(Name = "ID", IsPrimaryKey = true)] public int ID { get; set; }
-        [Column(Name = "PART_ID")] public int PartID { get; set; }
+        [Column(Name = "PART_ID")] public int? PartID { get; set; } = 0;
         [Column(Name = "PROMPT")] public string Prompt { get; set; }
         [Column(Name = "CODE")] public string Code { get; set; }
         [Column(Name = "DESCRIPTION")] public string Description { get; set; }
-        [Column(Name = "PRICE")] public double Price { get; set; }
+        [Column(Name = "PRICE")] public double? Price { get; set; } = 0;
         [Column(Name = "G_TABLE_REFERENCE")] public string SubOptionGroup { get; set; }
         [Column(Name = "KEY_NUMBER")] public string KeyNumber { get; set; }
         [Column(Name = "OPTION_TABLE_REFERENCE")] public string OptionTableReference { get; set; }
@@ -109,7 +111,7 @@ namespace LanleVel.Specification.DataDefinitions
     public class AttributeData
     {
         [Column(Name = "ID", IsPrimaryKey = true)] public int ID { get; set; }
-        [Column(Name = "PART_ID")] public int PartId { get; set; }
+        [Column(Name = "PART_ID")] public int? PartId { get; set; } = 0;
         [Column(Name = "NOTE")] public string Note { get; set; }
         [Column(Name = "DESCRIPTION")] public string Description { get; set; }
     }

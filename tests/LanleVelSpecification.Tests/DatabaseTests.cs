@@ -69,7 +69,7 @@ namespace LanleVelSpecification.Tests
             Assert.Equal(1, items[0].ProjectID);
             Assert.True(items[1].Taxable);
             Assert.Equal("", items[0].Area);
-            Assert.Equal(new[] { 8.0, 12.0 }, db.GetItemDataList(true, 4).Select(i => i.Quantity));
+            Assert.Equal(new double?[] { 8, 12 }, db.GetItemDataList(true, 4).Select(i => i.Quantity));
 
             DataRow totals = db.GetExtendedTotals().Rows[0];
             Assert.Equal(400.0, (double)totals["TOTAL_LIST"]);
@@ -80,12 +80,20 @@ namespace LanleVelSpecification.Tests
             Assert.Equal("B-2 : Desk", db.GetPartNameAndDescription(items[1].ID));
             Assert.Equal(3, db.GetNextIdFrom("ITEM_DATA"));
 
+            // Partial rows: their unnamed value columns hold NULL.
+            db.PerformCommand("INSERT INTO PART_OPTIONS (CODE) VALUES ('ASH'); INSERT INTO ATTRIBUTE_DATA (NOTE) VALUES ('N1'); " +
+                              "INSERT INTO PROJECT_INFORMATION (NAME) VALUES ('Office'); INSERT INTO DISCOUNTS (TAG1) VALUES ('Office')");
             var linq = new LINQConnection(path);
+            var rows = linq.Items.Where(i => i.ListPrice > 10).ToList();
+            Assert.Equal(new double?[] { 100, 50 }, rows.Select(i => i.ListPrice));
+            Assert.Null(rows[1].Status);
+            Assert.Equal("ASH N1 Office 1", linq.PartOptions.ToList()[0].Code + " " + linq.AttibuteData.ToList()[0].Note + " " + linq.ProjectData.ToList()[0].Name + " " + linq.Discounts.ToList()[0].ID);
+            rows[1].Quantity = 5;
             linq.Items.InsertOnSubmit(new ItemData { ID = 10, LineNumber = 3, PartNumber = "C-3", Quantity = 1, ProjectID = 1 });
             linq.Items.Context.SubmitChanges();
             Assert.Equal(2, linq.Items.Count(i => i.LineNumber < 3));
             linq.CloseConnection();
-            Assert.Equal("C-3", db.GetItemDataList().Last().PartNumber);
+            Assert.Equal("A-1 5 B-2 3 C-3 1", string.Join(" ", db.GetItemDataList().Select(i => i.PartNumber + " " + i.Quantity)));
         }
 
         [Fact]
