@@ -494,8 +494,8 @@ Namespace DataSyncService
 
                 Dim ds As New DataSet
                 'get download datatable
-                ds.ReadXml(New StringReader(status))
                 ds.ReadXmlSchema(New StringReader(status_schema))
+                ds.ReadXml(New StringReader(status))
                 If ds.Tables.Count <> 0 Then
                     'download and convert/extract files
                     modVars.myUpdater.PrepareDownloads(ds.Tables(0))
