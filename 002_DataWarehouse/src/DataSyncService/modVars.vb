@@ -79,7 +79,8 @@ Public Module modVars
     End Sub
 
     Public Function isFaulted() As Boolean
-        Return callback Is Nothing OrElse CType(callback, ICommunicationObject).State <> CommunicationState.Opened
+        ' On Mono the channel of a client that has gone stays Opened: one dropped from the list counts as faulted.
+        Return callback Is Nothing OrElse CType(callback, ICommunicationObject).State <> CommunicationState.Opened OrElse Not m_callbackList.Exists(Function(c) c.CallBack Is callback)
     End Function
 
     Public Sub CancelFinished()
