@@ -186,9 +186,9 @@ Public Module modVars
     Public Sub UpgradeSettings()
         If Not My.Settings.isUpgraded Then
             My.Settings.Upgrade()
-            ' Mono saves the settings that were never read as empty values: reading them keeps their defaults.
+            ' Mono saves the settings that were never assigned as empty values: assigning each its own value keeps its default.
             For Each setting As SettingsProperty In My.Settings.Properties
-                Dim value As Object = My.Settings(setting.Name)
+                My.Settings(setting.Name) = My.Settings(setting.Name)
             Next
             My.Settings.isUpgraded = True
             My.Settings.Save()
