@@ -344,6 +344,7 @@ Public Class clsDownload
 
     Private Sub myHttp_ErrorOccurred(ByVal dlInfo As DownloadFileInfo, ByVal message As String) Handles myHttp.ErrorOccurred
         ErrorDownloads += 1
+        ActiveDownloads = 0
         WriteToEventLog($"Error Downloading: {dlInfo.LocalFile}{vbNewLine}Error Message: {message}", EventLogEntryType.Warning)
         Try
             ' The ".err" file holds the error message. The partial download is removed so it is
@@ -354,6 +355,8 @@ Public Class clsDownload
         Catch ex As Exception
             WriteToEventLog(ex.ToString, EventLogEntryType.Error)
         End Try
+        ' A failed last file ends the batch as a finished one does.
+        If _downloadUrls.Count = 0 Then TotalDownloadCompletedHandler()
     End Sub
 
     Private Sub UpdateStatusGUI(ByVal catid As String, ByVal entid As String)
