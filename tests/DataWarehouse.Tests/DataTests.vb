@@ -69,6 +69,7 @@ End Class
 Public Class RecordingClient
     Implements IService1DuplexCallback, ICommunicationObject
     Public ReadOnly Calls As New List(Of String)
+    Public Xml, Schema As String
     Private Sub Add(call_ As String)
         SyncLock Calls
             Calls.Add(call_)
@@ -89,6 +90,8 @@ Public Class RecordingClient
         Add($"ImportsComplete {total}")
     End Sub
     Public Sub PushData(xml As String, schema As String) Implements IService1DuplexCallback.PushData
+        Me.Xml = xml
+        Me.Schema = schema
         Add("PushData")
     End Sub
     Public Sub isBusy(busy As Boolean) Implements IService1DuplexCallback.isBusy
@@ -135,15 +138,18 @@ Public Class RecordingClient
 End Class
 
 ''' <summary>
-''' The data jobs of the service (clsUpdater and what it joins) against the stand-in data server,
-''' behind the licence: the test sets isAllowed itself.
+''' The data jobs of the service (clsUpdater and what it joins, or the service itself started in the
+''' test host for a duplex client) against the stand-in data server, behind the licence: the test
+''' sets isAllowed itself.
 ''' </summary>
 <Collection("DataWarehouse")>
 Public Class DataTests
-    Implements IClassFixture(Of DataServerFixture)
+    Implements IClassFixture(Of DataServerFixture), IDisposable
     Private ReadOnly fx As DataServerFixture
     Private ReadOnly client As New RecordingClient
     Private ReadOnly updater As New clsUpdater
+    Private svc As DataSyncService.DataSyncService
+    Private host As ServiceHost
 
     Public Sub New(fixture As DataServerFixture)
         fx = fixture
@@ -174,10 +180,11 @@ Public Class DataTests
     ' The service's user settings (its My.Settings).
     Private ReadOnly Settings As System.Configuration.ApplicationSettingsBase = GetType(clsUpdater).Assembly.GetType("DataWarehouse.My.MySettings").GetProperty("Default", Reflection.BindingFlags.Static Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic).GetValue(Nothing)
 
-    Private Function Rows(catids As String()) As DataTable
-        Dim dt As DataTable = ds.status.Clone
+    Private Function Rows(catids As String(), Optional status As DataTable = Nothing) As DataTable
+        status = If(status, ds.status)
+        Dim dt As DataTable = status.Clone
         For Each catid In catids
-            Dim r = ds.status.Select($"CAT_ID={catid}")
+            Dim r = status.Select($"CAT_ID={catid}")
             dt.ImportRow(r(0))
         Next
         Return dt
@@ -191,6 +198,40 @@ Public Class DataTests
             End Using
         End Using
     End Function
+
+    ''' <summary>
+    ''' The service's own start, hosted on a free port, and a duplex client that registers and gets
+    ''' the data. It starts offline (no data API), as its sign-in would show a dialog in a process
+    ''' that is not the service; GetData then finds the stand-in.
+    ''' </summary>
+    Private Function StartService(rec As RecordingClient) As IDataSync
+        clsAWS.ApiServer = "http://127.0.0.1:9"
+        svc = New DataSyncService.DataSyncService("")
+        clsAWS.ApiServer = fx.Url
+        s3_server = fx.Url
+        isAllowed = True
+        m_callbackList.Clear()
+        Dim free As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        free.Start()
+        Dim address As String = $"net.tcp://127.0.0.1:{CType(free.LocalEndpoint, Net.IPEndPoint).Port}/DataSyncService"
+        free.Stop()
+        host = New ServiceHost(svc)
+        host.AddServiceEndpoint(GetType(IDataSync), New NetTcpBinding(SecurityMode.None), address)
+        host.Open()
+        Dim c = ServiceTests.Connect(rec, address)
+        c.Register("A")
+        c.GetData()
+        ServiceTests.WaitFor(Function() rec.Has("isBusy False") = 1)
+        Return c
+    End Function
+
+    ' The service a test started. The tests also clear the ambient transaction Mono's WCF client
+    ' leaves on the test thread (see ServiceTests) before they read master.db.
+    Public Sub Dispose() Implements IDisposable.Dispose
+        System.Transactions.Transaction.Current = Nothing
+        host?.Abort()
+        svc?.Dispose()
+    End Sub
 
     <Fact>
     Public Sub LoadData_FillsRemoteAndLocalTablesAndPushesThem()
@@ -221,6 +262,26 @@ Public Class DataTests
         Assert.True(client.Has("DownloadProgress") > 0)
         Assert.Contains("id=""201""", File.ReadAllText($"{data_path}/RecentlyUpdated.xml"))
         Assert.False(isDownloading)
+    End Sub
+
+    <Fact>
+    Public Sub Download_OfTheStatusRowsAClientMarked_ImportsThem_PastAFailedLastFile()
+        Dim rec As New RecordingClient
+        Dim c = StartService(rec)
+        ' the client reads the pushed status table and sends the rows it marks, last one the server lacks
+        Dim pushed As New DataSet
+        pushed.ReadXmlSchema(New StringReader(rec.Schema))
+        pushed.ReadXml(New StringReader(rec.Xml))
+        Dim marked As New DataSet
+        marked.Tables.Add(Rows({"101", "202"}, pushed.Tables("status")))
+        marked.Tables(0).Rows.Add(9999, 13)
+        c.Download(marked.GetXml, marked.GetXmlSchema)
+        ServiceTests.WaitFor(Function() rec.Has("ImportsComplete") = 1)
+        System.Transactions.Transaction.Current = Nothing
+        Assert.Equal(1, rec.Has("ImportsComplete 3"))
+        Assert.Equal("101,202", Master("SELECT GROUP_CONCAT(CAT_ID) FROM CAT_INFO"))
+        Assert.True(File.Exists($"{data_path}/13/Catalogs/9999.zip.err"))
+        Assert.False(File.Exists($"{data_path}/13/Catalogs/202.zip"))
     End Sub
 
     <Fact>
@@ -317,14 +378,19 @@ Public Class DataTests
     End Sub
 
     <Fact>
-    Public Sub Update_DownloadsNewerVersions_ExceptExcludedEnterprises()
+    Public Sub ScheduledUpdate_AfterAClientLeft_DownloadsNewerVersions_ExceptExcludedEnterprises()
         updater.LoadData()
         updater.PrepareDownloads(Rows({"101", "201"}))
         fx.MakeCatalog(12, 101, "2", "Chairs")
         fx.MakeCatalog(13, 201, "2", "Lamps")
         Try
             Settings("EnterpriseExceptions") = "13"
-            updater.Update()
+            ' the client goes as a Mono client must (Abort); the offline start left the scheduler off
+            CType(StartService(New RecordingClient), ICommunicationObject).Abort()
+            myScheduler.Start().Wait()
+            clsScheduler.sched.TriggerJob(New Quartz.JobKey("Job1", "Group")).Wait()
+            ServiceTests.WaitFor(Function() ds.main_dt.Select("CAT_ID=101")(0)("status").ToString <> "Update Available" And Not isDownloading)
+            System.Transactions.Transaction.Current = Nothing
             Assert.Equal("2", Master("SELECT VER FROM CAT_INFO WHERE CAT_ID=101"))
             Assert.Equal("1", Master("SELECT VER FROM CAT_INFO WHERE CAT_ID=201"))
             Assert.Equal("Installed", ds.main_dt.Select("CAT_ID=101")(0)("status"))

@@ -40,6 +40,13 @@ Public Class ServiceTests
 
     Private ReadOnly started As New List(Of Process)
 
+    ' Mono keeps the user settings beside the exe: each test starts from a fresh profile.
+    Public Sub New()
+        For Each profile In Directory.GetDirectories(AppDomain.CurrentDomain.BaseDirectory, "DataWarehouse.exe_Url_*")
+            Directory.Delete(profile, True)
+        Next
+    End Sub
+
     ' a service a failed test left running
     Public Sub Dispose() Implements IDisposable.Dispose
         ' Mono's WCF client leaves an ambient transaction on the test thread; SQLite connections
@@ -77,10 +84,10 @@ Public Class ServiceTests
         Return p
     End Function
 
-    Private Function Connect(rec As RecordingClient) As IDataSync
+    Friend Shared Function Connect(rec As RecordingClient, Optional address As String = "net.tcp://127.0.0.1:53697/DataSyncService") As IDataSync
         Dim binding As New NetTcpBinding(SecurityMode.None) With {.MaxReceivedMessageSize = Integer.MaxValue}
         binding.ReaderQuotas.MaxStringContentLength = Integer.MaxValue
-        Return New DuplexChannelFactory(Of IDataSync)(New InstanceContext(rec), binding, New EndpointAddress("net.tcp://127.0.0.1:53697/DataSyncService")).CreateChannel()
+        Return New DuplexChannelFactory(Of IDataSync)(New InstanceContext(rec), binding, New EndpointAddress(address)).CreateChannel()
     End Function
 
     ''' <summary>
@@ -93,7 +100,7 @@ Public Class ServiceTests
         Return p.StandardOutput.ReadToEnd().Trim()
     End Function
 
-    Private Shared Sub WaitFor(check As Func(Of Boolean))
+    Friend Shared Sub WaitFor(check As Func(Of Boolean))
         For i = 1 To 100
             If check() Then Return
             Threading.Thread.Sleep(100)
@@ -134,10 +141,18 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
-    Public Sub SavedSettings_OutliveARestart_AndRescheduleTheCatalogUpdate()
+    Public Sub DefaultAndSavedSettings_OutliveARestart_AndRescheduleTheCatalogUpdate()
         Dim svc = Start()
         Dim client = Connect(New RecordingClient)
+        Dim defaults = client.GetSettings()
+        CType(client, ICommunicationObject).Abort()
+        [Stop](svc)
+
+        svc = Start()
+        client = Connect(New RecordingClient)
         Dim original = client.GetSettings()
+        Assert.Equal("2019-08-01 19:00:00", original("Schedule"))
+        Assert.Equal(defaults, original)
         Dim settings As New Dictionary(Of String, String)(original)
         settings("Schedule") = "2021-03-04 06:45:00"
         settings("SpeedLimit") = "321"
@@ -149,8 +164,6 @@ Public Class ServiceTests
         svc = Start()
         client = Connect(New RecordingClient)
         settings = client.GetSettings()
-        ' Mono keeps the user settings beside the exe, so the other tests see them
-        client.SaveSettings(original)
         CType(client, ICommunicationObject).Abort()
         [Stop](svc)
         Assert.Equal("2021-03-04 06:45:00", settings("Schedule"))
