@@ -20,7 +20,6 @@ Public Class DataServerFixture
         While Not Directory.Exists(Path.Combine(Repo, "stubs"))
             Repo = Path.GetDirectoryName(Repo.TrimEnd("/"c))
         End While
-        If Environment.GetEnvironmentVariable("PUBLIC") Is Nothing Then Environment.SetEnvironmentVariable("PUBLIC", Root & "-public")
         For Each c In {(12, 101, "Chairs"), (12, 102, "Tables"), (13, 201, "Lamps"), (13, 202, "Desks")}
             MakeCatalog(c.Item1, c.Item2, "1", c.Item3)
         Next

@@ -5,14 +5,8 @@ using Xunit;
 
 public class TrayTests
 {
-    static readonly string dir = Path.Combine(Path.GetTempPath(), "TrayTests");
-
-    static TrayTests()
-    {
-        if (Directory.Exists(dir)) Directory.Delete(dir, true);
-        Directory.CreateDirectory(dir);
-        Environment.SetEnvironmentVariable("PUBLIC", dir);
-    }
+    // the public folder of this run (Directory.Build.targets)
+    static readonly string dir = Directory.CreateDirectory(Environment.GetEnvironmentVariable("PUBLIC")).FullName;
 
     static void Groups(string text)
     {
