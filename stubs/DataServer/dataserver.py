@@ -105,6 +105,8 @@ def api(name, query):
 
 
 class Handler(BaseHTTPRequestHandler):
+    protocol_version = "HTTP/1.1"  # keeps each connection open: every answer has a Content-Length
+
     def answer(self, code, body, ctype="application/octet-stream", head=False):
         self.send_response(code)
         self.send_header("Content-Type", ctype)
