@@ -85,17 +85,18 @@ Public Class Form1
                 Dim cat_path As String = di.FullName & "\Catalogs"
                 Dim lst_catalog_files As New List(Of String)
                 Dim catalog_directory As New DirectoryInfo(cat_path)
+                If catalog_directory.Exists = False Then Continue For
                 Dim insert_statement As String = ""
                 For Each fi In catalog_directory.GetFiles("*.db")
                     Dim catid = Path.GetFileNameWithoutExtension(fi.Name)
-                    insert_statement += String.Format("ATTACH '{1}\{0}.db' as CAT{0} KEY 'CATALOG_KEY_PLACEHOLDER';", catid, cat_path.Replace("'", "''")).Replace("\"c, Path.DirectorySeparatorChar)
-                    insert_statement += String.Format("INSERT OR IGNORE INTO ENT_INFO SELECT * FROM CAT{0}.ENT_INFO;", catid)
+                    insert_statement += String.Format("ATTACH '{1}' as [CAT{0}] KEY 'CATALOG_KEY_PLACEHOLDER';", catid, fi.FullName.Replace("'", "''")).Replace("\"c, Path.DirectorySeparatorChar)
+                    insert_statement += String.Format("INSERT OR IGNORE INTO ENT_INFO SELECT * FROM [CAT{0}].ENT_INFO;", catid)
                     insert_statement += String.Format("INSERT OR IGNORE INTO ENT_DATA (ENT_ID,VERSION) VALUES ({0},@version);", entid)
-                    insert_statement += String.Format("INSERT OR IGNORE INTO CAT_INFO SELECT * FROM CAT{0}.CAT_INFO;", catid)
-                    insert_statement += String.Format("INSERT OR IGNORE INTO CAT_DESC (CAT_ID,LANG_ID,CAT_NAME,CAT_DESC) SELECT CAT_ID,LANG_ID,CAT_NAME,CAT_DESC FROM CAT{0}.CAT_DESC;", catid)
-                    insert_statement += String.Format("INSERT OR IGNORE INTO CAT_LANG (CAT_ID,LANG_ID) SELECT CAT_ID,LANG_ID FROM CAT{0}.CAT_LANG;", catid)
-                    insert_statement += String.Format("INSERT OR IGNORE INTO PRICE_LIST (CAT_ID,PRICE_ZONE,PRICE_DESC,START_DATE,END_DATE,CUR_ID) SELECT CAT_ID,PRICE_ZONE,PRICE_DESC,START_DATE,END_DATE,CUR_ID FROM CAT{0}.PRICE_LIST;", catid)
-                    insert_statement += String.Format("DETACH DATABASE CAT{0};", catid)
+                    insert_statement += String.Format("INSERT OR IGNORE INTO CAT_INFO SELECT * FROM [CAT{0}].CAT_INFO;", catid)
+                    insert_statement += String.Format("INSERT OR IGNORE INTO CAT_DESC (CAT_ID,LANG_ID,CAT_NAME,CAT_DESC) SELECT CAT_ID,LANG_ID,CAT_NAME,CAT_DESC FROM [CAT{0}].CAT_DESC;", catid)
+                    insert_statement += String.Format("INSERT OR IGNORE INTO CAT_LANG (CAT_ID,LANG_ID) SELECT CAT_ID,LANG_ID FROM [CAT{0}].CAT_LANG;", catid)
+                    insert_statement += String.Format("INSERT OR IGNORE INTO PRICE_LIST (CAT_ID,PRICE_ZONE,PRICE_DESC,START_DATE,END_DATE,CUR_ID) SELECT CAT_ID,PRICE_ZONE,PRICE_DESC,START_DATE,END_DATE,CUR_ID FROM [CAT{0}].PRICE_LIST;", catid)
+                    insert_statement += String.Format("DETACH DATABASE [CAT{0}];", catid)
                 Next
                 Using master_connection = MasterDBConnection(True)
                     master_connection.Open()
@@ -277,7 +278,7 @@ Public Class Form1
                 End If
             End If
         Catch ex As Exception
-            Return Nothing
+            Throw
         End Try
         Return New SQLiteConnection(connection_string, True)
     End Function
