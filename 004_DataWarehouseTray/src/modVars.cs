@@ -50,18 +50,19 @@ namespace DataWarehouseTray
             // earlier true.
             isAdmin = false;
 
-            PrincipalContext yourDomain = new PrincipalContext(ContextType.Machine);
-            UserPrincipal questionUser = new UserPrincipal(yourDomain);
+            using PrincipalContext yourDomain = new PrincipalContext(ContextType.Machine);
+            using UserPrincipal questionUser = new UserPrincipal(yourDomain);
             // Matches only on the logged-on user name on the local machine, not on a domain
             // account.
             questionUser.Name = SystemInformation.UserName;
 
-            PrincipalSearcher searcher = new PrincipalSearcher();
+            using PrincipalSearcher searcher = new PrincipalSearcher();
             searcher.QueryFilter = questionUser;
-            PrincipalSearchResult<Principal> result = searcher.FindAll();
+            using PrincipalSearchResult<Principal> result = searcher.FindAll();
             foreach (Principal p in result)
             {
-                foreach (Principal p2 in p.GetGroups())
+                using PrincipalSearchResult<Principal> groups = p.GetGroups();
+                foreach (Principal p2 in groups)
                 {
                     // Compares the group's display text exactly, so a group named differently, for
                     // example on a localised system, is not counted.

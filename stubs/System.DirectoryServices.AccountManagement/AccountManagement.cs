@@ -1,6 +1,6 @@
 // Stand-in for System.DirectoryServices.AccountManagement (not in Mono): the machine's users and groups are read from
 // /etc/passwd and /etc/group; the environment variable GROUP_FILE points the group lookup at another file.
-// Only the members DataWarehouseTray's modVars calls.
+// Only the members DataWarehouseTray's modVars calls; Dispose has nothing to release.
 using System.Collections;
 using System.Collections.Generic;
 using System.IO;
@@ -10,8 +10,10 @@ namespace System.DirectoryServices.AccountManagement
 {
     public enum ContextType { Machine }
 
-    public class PrincipalContext
+    public class PrincipalContext : IDisposable
     {
+        public void Dispose() { }
+
         internal readonly string[][] users;
         internal readonly string[][] groups;
 
@@ -28,8 +30,10 @@ namespace System.DirectoryServices.AccountManagement
         }
     }
 
-    public class Principal
+    public class Principal : IDisposable
     {
+        public void Dispose() { }
+
         internal string primaryGroupId;
 
         internal Principal(PrincipalContext context)
@@ -64,8 +68,10 @@ namespace System.DirectoryServices.AccountManagement
         }
     }
 
-    public class PrincipalSearcher
+    public class PrincipalSearcher : IDisposable
     {
+        public void Dispose() { }
+
         public Principal QueryFilter { get; set; }
 
         public PrincipalSearchResult<Principal> FindAll()
@@ -76,8 +82,10 @@ namespace System.DirectoryServices.AccountManagement
         }
     }
 
-    public class PrincipalSearchResult<T> : IEnumerable<T>
+    public class PrincipalSearchResult<T> : IEnumerable<T>, IDisposable
     {
+        public void Dispose() { }
+
         private readonly IEnumerable<T> items;
 
         internal PrincipalSearchResult(IEnumerable<T> items)
