@@ -59,6 +59,22 @@ namespace MitavanLib.Tests
         }
 
         [Fact]
+        public void ClearedProfileKeepsNothingOfTheLastUser()
+        {
+            var profile = new MCProfileInfo();
+            profile.Update(new Dictionary<string, string> { { "firstname", "Ann" }, { "uid", "7" }, { "country", "DE" }, { "company", "Acme" },
+                { "custom.clp.testcat.1", "12" }, { "app.clp.spec:custom.clp.level", "pro" } });
+            profile.Clear();
+
+            Assert.Null(profile.firstName);
+            Assert.Null(profile.uid);
+            Assert.Null(profile.country);
+            Assert.Null(profile.company);
+            Assert.Null(profile.TestEnterprises);
+            Assert.Empty(profile.dtUserSoftware.Rows);
+        }
+
+        [Fact]
         public void LicenceFileRoundTrips()
         {
             MCSettings.Initialize();

@@ -39,6 +39,11 @@ namespace Mitavan.Lib.Credentials
             lastChanged = -1;
             userImagePath = null;
             profileData = null;
+            uid = null;
+            country = null;
+            company = null;
+            TestEnterprises = null;
+            dtUserSoftware?.Clear();
         }
 
         public void Clear()
