@@ -367,7 +367,10 @@ namespace Mitavan.Lib.Images
             MemoryStream ms = new MemoryStream(encryptedBytes);
             CryptoStream cs = new CryptoStream(ms, decryptor, CryptoStreamMode.Read);
             byte[] decryptedBytes = new byte[encryptedBytes.Length];
-            cs.Read(decryptedBytes, 0, decryptedBytes.Length);
+            int total = 0, read;
+            while ((read = cs.Read(decryptedBytes, total, decryptedBytes.Length - total)) > 0)
+                total += read;
+            Array.Resize(ref decryptedBytes, total);
             ms.Close();
             cs.Close();
 
@@ -386,9 +389,8 @@ namespace Mitavan.Lib.Images
 
         private static Image ToImage(byte[] byteArrayIn)
         {
-            Image image;
-            using (MemoryStream ms = new MemoryStream(byteArrayIn))
-                image = Image.FromStream(ms);
+            // The image reads from its stream for as long as it lives, so the stream stays open.
+            Image image = Image.FromStream(new MemoryStream(byteArrayIn));
 
             if (IsCmyk(image))
             {
