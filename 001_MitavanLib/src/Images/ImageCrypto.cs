@@ -277,7 +277,7 @@ namespace Mitavan.Lib.Images
 
         private ImageCodecInfo GetEncoder(ImageFormat format)
         {
-            foreach (var codec in ImageCodecInfo.GetImageDecoders())
+            foreach (var codec in ImageCodecInfo.GetImageEncoders())
             {
                 if (codec.FormatID == format.Guid)
                     return codec;
