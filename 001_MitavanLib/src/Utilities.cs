@@ -32,8 +32,8 @@ namespace Mitavan.Lib
         }
 
         /// <summary>
-        /// The image is decoded while the stream is open, so the file is not kept locked. Read or
-        /// format errors return null.
+        /// The file is copied into memory while the stream is open, so it is not kept locked and the
+        /// image keeps its bytes for as long as it lives. Read or format errors return null.
         /// </summary>
         public static Image GetImageFromFileNonLocking(string imageFilePath)
         {
@@ -42,7 +42,9 @@ namespace Mitavan.Lib
             {
                 using (var stream = new FileStream(imageFilePath, FileMode.Open, FileAccess.Read))
                 {
-                    image = Image.FromStream(stream);
+                    var copy = new MemoryStream();
+                    stream.CopyTo(copy);
+                    image = Image.FromStream(copy);
                 }
                 return image;
             }
@@ -59,6 +61,7 @@ namespace Mitavan.Lib
                 // Copying to a new Bitmap first means any source format is saved as PNG.
                 var bitmap = new Bitmap(image);
                 bitmap.Save(stream, ImageFormat.Png);
+                bitmap.Dispose();
                 return stream.ToArray();
             }
         }
