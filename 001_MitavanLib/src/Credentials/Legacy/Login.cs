@@ -1125,6 +1125,7 @@ namespace Mitavan.Lib.Credentials.Legacy
                     osname = osname.Replace("Windows 10", "Windows 11");
                 }
             }
+            key?.Close();
             return osname;
         }
 
@@ -1133,6 +1134,7 @@ namespace Mitavan.Lib.Credentials.Legacy
             string registryKey = @"SOFTWARE\Wow6432Node\Microsoft\Windows NT\CurrentVersion";
             RegistryKey key = Registry.LocalMachine.OpenSubKey(registryKey);
             int buildnum = int.Parse(key.GetValue("CurrentBuild") as string);
+            key.Close();
             if (buildnum >= 22000) return true;
             else return false;
         }
@@ -1199,11 +1201,8 @@ namespace Mitavan.Lib.Credentials.Legacy
         {
             if (byteArray != null)
             {
-                Image image;
-                using (var ms = new MemoryStream(byteArray))
-                {
-                    image = Image.FromStream(ms);
-                }
+                // The image reads from its stream for as long as it lives, so the stream stays open.
+                Image image = Image.FromStream(new MemoryStream(byteArray));
 
                 return image;
             }
