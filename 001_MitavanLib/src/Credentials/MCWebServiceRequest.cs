@@ -22,7 +22,7 @@ namespace Mitavan.Lib.Credentials
             return this._response != null;
         }
 
-        public string ResponseXml { get; set; }
+        public string ResponseXml { get { return this._response; } set { this._response = value; } }
 
         public MCWebServiceRequest(string methodName)
         {
@@ -103,7 +103,7 @@ namespace Mitavan.Lib.Credentials
             }
             else
             {
-                valueElement.InnerText = "<typeInvalid>invalid</typeInvalid>";
+                valueElement.InnerXml = "<typeInvalid>invalid</typeInvalid>";
             }
 
             return doc.OuterXml;
