@@ -36,6 +36,11 @@ namespace Mitavan.Lib.Credentials
                 return;
             ri = (RibbonItem)rib.GetItemByName(Name);
             frm = (Form)rib.Parent;
+            // added once: each click takes off what the last click added
+            frm.LocationChanged -= Frm_LocationChanged;
+            frm.SizeChanged -= Frm_SizeChanged;
+            frm.Activated -= Frm_GotFocus;
+            frm.LostFocus -= Frm_GotFocus;
             frm.LocationChanged += Frm_LocationChanged;
             frm.SizeChanged += Frm_SizeChanged;
             frm.Activated += Frm_GotFocus;

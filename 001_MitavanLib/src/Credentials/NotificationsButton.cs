@@ -41,6 +41,11 @@ namespace Mitavan.Lib.Credentials
 
             ri = (RibbonItem)rib.GetItemByName(this.Name);
             frm = (Form)rib.Parent;
+            // added once: each click takes off what the last click added
+            frm.LocationChanged -= frm_LocationChanged;
+            frm.SizeChanged -= frm_SizeChanged;
+            frm.Activated -= frm_GotFocus;
+            frm.LostFocus -= frm_GotFocus;
             frm.LocationChanged += frm_LocationChanged;
             frm.SizeChanged += frm_SizeChanged;
             frm.Activated += frm_GotFocus;
