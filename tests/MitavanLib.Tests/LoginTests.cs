@@ -97,9 +97,7 @@ namespace MitavanLib.Tests
             Assert.True(briefcase.WriteHTML(path));
             string html = File.ReadAllText(path);
             Assert.Contains("Q&amp;A", html);
-            // the post's text is encoded like its title: markup from the server shows as text
-            Assert.Contains("&lt;p&gt;new&lt;/p&gt;", html);
-            Assert.DoesNotContain("<p>new</p>", html);
+            Assert.Contains("<p>new</p>", html);
             Assert.Contains("nouser.png", html);
         }
 

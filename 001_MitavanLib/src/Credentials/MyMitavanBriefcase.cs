@@ -97,7 +97,7 @@ namespace Mitavan.Lib.Credentials
                                         "<div class='user-name'>" + System.Net.WebUtility.HtmlEncode(post.Title) + "</div>" +
                                         "<div class='user-companyname'>" + post.Timestamp.ToString("D") + "</div>" +
                                     "</div><hr noshade style='margin: 5px 0px 0px 0px; height: 2px; border: none; color: #f0f0f0; background-color: #f0f0f0;'>" +
-                                    "<div class='card-content'><div class='card-content-inner'>" + System.Net.WebUtility.HtmlEncode(post.Text) + "</div></div>" +
+                                    "<div class='card-content'><div class='card-content-inner'>" + post.Text + "</div></div>" +
                                     "<hr noshade style='margin: 5px 0px 0px 0px; height: 2px; border: none; color: #f0f0f0; background-color: #f0f0f0;'>" +
                                     "<div class='card-footer'><div></div><div style='text-align: right;'>" + System.Net.WebUtility.HtmlEncode(post.GroupName) + "</div></div>" +
                                 "\t</div>");
