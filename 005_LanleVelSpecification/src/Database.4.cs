@@ -828,9 +828,8 @@ namespace LanleVel.Specification
                 using (SQLiteConnection conn = new SQLiteConnection(ConnectionString, true))
                 {
                     conn.Open();
-                    // Rows are matched by PART_ID, not by a row ID. Every PICTURE_DATA row whose
-                    // PART_ID equals in_PictureData.PartID is overwritten with these same values.
-                    // When no row has that PART_ID, nothing is changed and no error is raised.
+                    // The row is matched by its ID, so the other pictures of the part stay as they
+                    // are. When no row has that ID, nothing is changed and no error is raised.
                     using (SQLiteCommand updatecommand = new SQLiteCommand("UPDATE PICTURE_DATA " +
                                                                             "SET  " +
                                                                             "PART_ID=@partId, " +
@@ -843,10 +842,11 @@ namespace LanleVel.Specification
                                                                             "TAG4=@tag4, " +
                                                                             "TAG5=@tag5, " +
                                                                             "PATH=@path, " +
-                                                                            "LOCK=@locked WHERE PART_ID=@partId", conn))
+                                                                            "LOCK=@locked WHERE ID=@id", conn))
                     {
 
 
+                        updatecommand.Parameters.AddWithValue("@id", id);
                         updatecommand.Parameters.AddWithValue("@partId", in_PictureData.PartID);
                         updatecommand.Parameters.AddWithValue("@name", in_PictureData.Name);
                         updatecommand.Parameters.AddWithValue("@image", in_PictureData.Picture);

@@ -171,8 +171,10 @@ namespace LanleVelSpecification.Tests
             db.InsertPictureData(new PictureData { PartID = 1, Name = "front.png", Picture = new byte[] { 1, 2 }, Lock = true });
             db.CopyPartImage(1, 2);
             Assert.Equal("front.png", db.GetPartPictureName(2));
-            db.UpdatePictureData(new PictureData { PartID = 2, Name = "side.png" }, 0);
-            Assert.Equal("side.png", db.GetPartPictureName(2));
+            int side = db.InsertPictureData(new PictureData { PartID = 2, Name = "side.png" });
+            db.UpdatePictureData(new PictureData { PartID = 2, Name = "back.png" }, side);
+            Assert.Equal("back.png", db.GetPartPictureName(2));
+            Assert.Equal(1, Count(db, "SELECT COUNT(*) FROM PICTURE_DATA WHERE PART_ID=2 AND NAME='front.png'"));
             Assert.Equal("front.png", db.GetPartPictureName(1));
 
             db.PerformCommand("INSERT INTO STATUS_ICON_DATA (PART_ID, ICON) VALUES (1, x'01')");
