@@ -23,8 +23,8 @@ namespace LanleVel.Specification
             List <DataDefinitions.ItemData> itemData = new List<DataDefinitions.ItemData>();
 
             // Any exception in the loop, such as a cast on an unexpected column type or a missing
-            // column, ends the read quietly. The caller then gets the rows converted so far, in
-            // order, and cannot tell them from a complete list.
+            // column, is tagged and rethrown, so the caller never takes a partial list for a
+            // complete one.
             try
             {
                 DataView myview = this.GetItemData().DefaultView;
@@ -957,9 +957,10 @@ namespace LanleVel.Specification
 
                 return itemData;
             }
-            catch (Exception)
+            catch (Exception ex)
             {
-                return itemData;
+                ex.Data.Add("GetItemDataList", "GetItemDataList");
+                throw ex;
             }
         }
 

@@ -94,6 +94,13 @@ namespace LanleVelSpecification.Tests
             Assert.Equal(2, linq.Items.Count(i => i.LineNumber < 3));
             linq.CloseConnection();
             Assert.Equal("A-1 5 B-2 3 C-3 1", string.Join(" ", db.GetItemDataList().Select(i => i.PartNumber + " " + i.Quantity)));
+
+            // A file whose ITEM_DATA declares PROJECT_ID INTEGER: the read fails, rather than listing no rows.
+            var create = new DataTable();
+            db.FillData("SELECT sql FROM sqlite_master WHERE name='ITEM_DATA'", ref create);
+            db.PerformCommand("DROP TABLE ITEM_DATA; " + ((string)create.Rows[0][0]).Replace("'PROJECT_ID' INT,", "'PROJECT_ID' INTEGER,"));
+            db.PerformCommand("INSERT INTO ITEM_DATA (LINE_NUMBER, PART_NUM, PROJECT_ID) VALUES (1, 'A-1', 7)");
+            Assert.True(Assert.Throws<InvalidCastException>(() => db.GetItemDataList()).Data.Contains("GetItemDataList"));
         }
 
         [Fact]
