@@ -696,7 +696,7 @@ namespace LanleVel.Specification
             /// Only the first row of the table is read. When the table is empty the passed object
             /// is left exactly as it was. Text columns are cast straight to string, so a NULL in
             /// GROUP_BY, NAME, DESCRIPTION, MFG_IN_GROUP or OPTIONS_IN_GROUP throws
-            /// InvalidCastException here. PROJECT_ID is not copied into the object.
+            /// InvalidCastException here.
             /// </summary>
             private static void FillGroupingInfo(ref DataDefinitions.GroupInformation groupingInfo, DataTable dt)
         {
@@ -707,6 +707,7 @@ namespace LanleVel.Specification
                     // INTEGER columns come back from the driver as Int64. Convert.ToInt32 throws
                     // OverflowException for a value outside the int range, for example 3000000000.
                     groupingInfo.ID = Convert.ToInt32((Int64)dt.Rows[0]["ID"]);
+                    groupingInfo.ProjectID = Convert.ToInt32((Int64)dt.Rows[0]["PROJECT_ID"]);
                     groupingInfo.GroupedBy = (string)dt.Rows[0]["GROUP_BY"];
                     groupingInfo.GroupName = (string)dt.Rows[0]["NAME"];
                     groupingInfo.GroupDescription = (string)dt.Rows[0]["DESCRIPTION"];

@@ -153,17 +153,19 @@ namespace LanleVelSpecification.Tests
         public void Grouping_ReadsBackTotalsAndPurgesEmptyGroups()
         {
             var db = NewProject(out _);
-            int id = db.InsertGroupInformation(new GroupInformation { GroupedBy = "TAG1", GroupName = "Office", TotalRecords = 2, TotalList = 400, TotalMargin = 55 });
+            int id = db.InsertGroupInformation(new GroupInformation { ProjectID = 7, GroupedBy = "TAG1", GroupName = "Office", TotalRecords = 2, TotalList = 400, TotalMargin = 55 });
             db.InsertGroupInformation(new GroupInformation { GroupedBy = "TAG2", GroupName = "Empty" });
 
             var group = db.GetGroupingInformation(id);
             Assert.Equal(55.0, group.TotalMargin);
+            Assert.Equal(7, group.ProjectID);
             Assert.Equal(400.0, db.GetGroupingInformation("Office").TotalList);
             Assert.Null(db.GetGroupingInformationByTag("TAG9"));
             group.GroupName = "Office 2";
             db.UpdateGroupInformation(group);
             Assert.Equal("TAG1", db.GetGroupingInformationByTag("TAG1").GroupedBy);
             Assert.Equal(id, db.GetGroupingInformation("Office 2").ID);
+            Assert.Equal(1, Count(db, "SELECT COUNT(*) FROM GROUPING_DATA WHERE PROJECT_ID=7 AND TOTAL_MARGIN=55"));
             db.PurgeGroupInformation();
             Assert.Equal(1, db.GetGroupingInformation().Rows.Count);
             db.DeleteGroupInformation("Office 2");
