@@ -326,17 +326,17 @@ namespace LanleVel.Specification
 
             for (int idx = 0; idx < partOptionTable1.Rows.Count; idx++)
             {
-                // The (string) cast throws InvalidCastException when a column holds DBNull. The !=
+                // A DBNull column reads as null, which only matches another null. The !=
                 // operator on strings compares values, ordinally and case-sensitively.
-                if ((string)partOptionTable1.Rows[idx]["PROMPT"] != (string)partOptionTable2.Rows[idx]["PROMPT"])
+                if ((partOptionTable1.Rows[idx]["PROMPT"] as string) != (partOptionTable2.Rows[idx]["PROMPT"] as string))
                 {
                     return same;
                 }
-                if ((string)partOptionTable1.Rows[idx]["CODE"] != (string)partOptionTable2.Rows[idx]["CODE"])
+                if ((partOptionTable1.Rows[idx]["CODE"] as string) != (partOptionTable2.Rows[idx]["CODE"] as string))
                 {
                     return same;
                 }
-                if ((string)partOptionTable1.Rows[idx]["DESCRIPTION"] != (string)partOptionTable2.Rows[idx]["DESCRIPTION"])
+                if ((partOptionTable1.Rows[idx]["DESCRIPTION"] as string) != (partOptionTable2.Rows[idx]["DESCRIPTION"] as string))
                 {
                     return same;
                 }
@@ -371,15 +371,15 @@ namespace LanleVel.Specification
 
             for (int idx = 0; idx < rows1.Length; idx++)
             {
-                if ((string)rows1[idx]["PROMPT"] != (string)rows2[idx]["PROMPT"])
+                if ((rows1[idx]["PROMPT"] as string) != (rows2[idx]["PROMPT"] as string))
                 {
                     return same;
                 }
-                if ((string)rows1[idx]["CODE"] != (string)rows2[idx]["CODE"])
+                if ((rows1[idx]["CODE"] as string) != (rows2[idx]["CODE"] as string))
                 {
                     return same;
                 }
-                if ((string)rows1[idx]["DESCRIPTION"] != (string)rows2[idx]["DESCRIPTION"])
+                if ((rows1[idx]["DESCRIPTION"] as string) != (rows2[idx]["DESCRIPTION"] as string))
                 {
                     return same;
                 }

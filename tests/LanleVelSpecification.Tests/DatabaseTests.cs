@@ -124,6 +124,11 @@ namespace LanleVelSpecification.Tests
             Assert.False(db.ComparePartOptions(1, 3));
             Assert.Equal(17.5, (double)db.GetPartOptionTotal(1).Rows[0]["TOTAL"]);
             Assert.Equal(3, db.GetPartOptionsGrouped().Rows.Count);
+            // Options with no prompt (NULL) compare as well.
+            db.PerformCommand("INSERT INTO PART_OPTIONS (PART_ID, CODE) VALUES (4, 'ASH'), (5, 'ASH'), (6, 'OAK')");
+            Assert.True(db.ComparePartOptions(4, 5));
+            Assert.True(db.ComparePartOptions(db.GetPartOptions(), 4, 5));
+            Assert.False(db.ComparePartOptions(db.GetPartOptions(), 4, 6));
             var attr = db.GetAttributeList(1).Single();
             Assert.Equal("N1 Fabric grade", attr.Note + " " + attr.Description);
 
