@@ -986,7 +986,7 @@ namespace LanleVel.Specification {
         }
 
         /// <summary>
-        /// String form of PerformCommand. Unlike the SQLiteCommand overload, it rolls back and
+        /// String form of PerformCommand. Like the SQLiteCommand overload, it rolls back and
         /// rethrows on failure. It returns LastInsertRowId when the text contains "INSERT",
         /// otherwise 0. The text may hold several statements separated by ';', and all of them run
         /// in one transaction.
@@ -1059,8 +1059,8 @@ namespace LanleVel.Specification {
         /// <summary>
         /// Runs a command that was prepared without a connection, on a fresh connection inside its
         /// own transaction. It returns the new rowid when the text contains "INSERT", 0 for other
-        /// statements, and -1 when the input is null or execution fails. On failure the transaction
-        /// is rolled back and the error is not passed on, so callers only see -1.
+        /// statements, and -1 when the input is null. On failure the transaction is rolled back and
+        /// the error is rethrown.
         /// </summary>
         public long PerformCommand(SQLiteCommand inputCommand) {
             long storedRowNum = -1;
@@ -1093,10 +1093,9 @@ namespace LanleVel.Specification {
                         }
                         connection.Close();
                     }
-                    catch (Exception) {
-                        // You can choose to swallow the exception here
-                        // (not recommended except for demo code)
+                    catch (Exception ex) {
                         t.Rollback();
+                        throw ex;
                     }
                     finally {
                         command.Dispose();
@@ -1342,8 +1341,8 @@ namespace LanleVel.Specification {
         }
 
         /// <summary>
-        /// Same insert as InsertCompanyAddressSQLite. The return value is the new row ID, or -1
-        /// when PerformCommand fails.
+        /// Same insert as InsertCompanyAddressSQLite. The return value is the new row ID; a failed
+        /// insert throws.
         /// </summary>
         public int InsertCompanyAddress(CompanyInformation in_company) {
             int status =1;
@@ -1376,8 +1375,8 @@ namespace LanleVel.Specification {
         }
 
         /// <summary>
-        /// Returns the new row ID, which the import methods write back to the record's ID. It
-        /// returns -1 when the insert fails, because PerformCommand does not rethrow.
+        /// Returns the new row ID, which the import methods write back to the record's ID. A failed
+        /// insert throws, because PerformCommand rethrows.
         /// </summary>
         public int InsertCompanyAddressSQLite(CompanyInformation in_company) {
             int status = 1;

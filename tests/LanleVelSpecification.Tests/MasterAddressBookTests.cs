@@ -86,9 +86,16 @@ namespace LanleVelSpecification.Tests
         [Fact]
         public void PerformCommand_RethrowsTheSqliteError()
         {
-            var book = NewBook(out _);
+            var book = NewBook(out string folder);
             var ex = Assert.Throws<SQLiteException>(() => book.PerformCommand("INSERT INTO NO_SUCH_TABLE VALUES (1)"));
             Assert.True(ex.Data.Contains("PerformCommand"));
+            ex = Assert.Throws<SQLiteException>(() => book.PerformCommand(new SQLiteCommand("INSERT INTO NO_SUCH_TABLE VALUES (1)")));
+            Assert.True(ex.Data.Contains("PerformCommand"));
+
+            // An import whose inserts fail reports no success.
+            File.WriteAllText(folder + "c.cif", "[Company]\nCompany=Beta Desk\n");
+            book.dropTable("COMPANY");
+            Assert.Equal(DialogResult.None, book.ImportPSCIF(folder + "c.cif"));
         }
     }
 }
