@@ -1632,14 +1632,13 @@ namespace LanleVel.Specification {
         }
 
         /// <summary>
-        /// Matches by substring, so "Spec" also deletes "ProjectSpec". An empty name matches and
-        /// deletes every profile, while a null name matches nothing.
+        /// Deletes the profile of exactly this name. A null name matches nothing.
         /// </summary>
         public void DeleteCustomProfile(string in_profileName) {
             try {
                 using (SQLiteConnection conn = new SQLiteConnection(ConnectionString, true)) {
                     conn.Open();
-                    using (SQLiteCommand cmd = new SQLiteCommand("DELETE FROM CUSTOMSIFCODES WHERE Profile LIKE '%' || @profile || '%' ;", conn)) {
+                    using (SQLiteCommand cmd = new SQLiteCommand("DELETE FROM CUSTOMSIFCODES WHERE Profile = @profile ;", conn)) {
                         cmd.Parameters.AddWithValue("@profile", in_profileName);
                         cmd.ExecuteNonQuery();
                     }
@@ -1652,14 +1651,13 @@ namespace LanleVel.Specification {
         }
 
         /// <summary>
-        /// Substring match: every company whose name contains the text is removed. An empty string
-        /// removes all companies.
+        /// Removes the company of exactly this name.
         /// </summary>
         public void DeleteCompany(string in_companyName) {
             try {
                 using (SQLiteConnection conn = new SQLiteConnection(ConnectionString, true)) {
                     conn.Open();
-                    using (SQLiteCommand cmd = new SQLiteCommand("DELETE FROM COMPANY WHERE COMPANY LIKE '%' || @company || '%' ;", conn)) {
+                    using (SQLiteCommand cmd = new SQLiteCommand("DELETE FROM COMPANY WHERE COMPANY = @company ;", conn)) {
                         cmd.Parameters.AddWithValue("@company", in_companyName);
                         cmd.ExecuteNonQuery();
                     }
@@ -1705,14 +1703,14 @@ namespace LanleVel.Specification {
         }
 
         /// <summary>
-        /// Needs both the stored name and the ID to match, so changing Company here updates
-        /// nothing. The ID comes from the object and is placed straight into the SQL text.
+        /// Matches on the object's ID, so the company name itself can be changed.
         /// </summary>
         public void UpdateCompanyAddress(CompanyInformation in_company) {
             try {
                 using (SQLiteConnection conn = new SQLiteConnection(ConnectionString, true)) {
                     conn.Open();
-                    using (SQLiteCommand cmd = new SQLiteCommand("UPDATE COMPANY SET TYPE =@type, CODE=@code,  COMPANY=@Company, ADDRESS1=@Address1,ADDRESS2=@Address2,ADDRESS3=@Address3, CITY=@city, STATE=@state, COUNTRY=@country, POSTALCODE=@zip, CONTACTNAME=@name, PHONE=@phone, EMAIL=@email, CUSTOM=@custom WHERE COMPANY=@Company and ID=" + in_company.ID.ToString(), conn)) {
+                    using (SQLiteCommand cmd = new SQLiteCommand("UPDATE COMPANY SET TYPE =@type, CODE=@code,  COMPANY=@Company, ADDRESS1=@Address1,ADDRESS2=@Address2,ADDRESS3=@Address3, CITY=@city, STATE=@state, COUNTRY=@country, POSTALCODE=@zip, CONTACTNAME=@name, PHONE=@phone, EMAIL=@email, CUSTOM=@custom WHERE ID=@Id", conn)) {
+                        cmd.Parameters.AddWithValue("@Id", in_company.ID);
                         cmd.Parameters.AddWithValue("@type", in_company.Type);
                         cmd.Parameters.AddWithValue("@code", in_company.Code);
                         cmd.Parameters.AddWithValue("@Company", in_company.Company);
@@ -2121,11 +2119,16 @@ namespace LanleVel.Specification {
         }
 
         /// <summary>
-        /// The filter runs against an empty, column-less DataTable, not the database.
+        /// Substring search on the company name; returns the matching COMPANY rows.
         /// </summary>
         public DataRow[] searchRow(string searchstring) {
             DataTable dataTable = new DataTable();
-            return dataTable.Select("select * from COMPANY where COMPANY.company like  '%'" + searchstring + "'%';");
+            using (SQLiteConnection conn = new SQLiteConnection(ConnectionString, true)) {
+                SQLiteDataAdapter sda = new SQLiteDataAdapter("select * from COMPANY where COMPANY.company like '%' || @company || '%';", conn);
+                sda.SelectCommand.Parameters.AddWithValue("@company", searchstring);
+                sda.Fill(dataTable);
+            }
+            return dataTable.Select();
         }
     }
 }

@@ -33,7 +33,9 @@ namespace LanleVelSpecification.Tests
             Assert.Equal("Custom 1", book.ReadAllCustomerLabels().DealerCustom1LBL);
             book.UpdateDealerCustomerLabel(1, new DealerCustomerLabel { DealerCustom1LBL = "Region" });
             Assert.Equal("Region", book.ReadAllCustomerLabels().DealerCustom1LBL);
-            Assert.Contains("ProjectSpec", book.GetCustomSIFProfileName());
+            book.InsertCustomSIFCodes(new CustomSIFCodes { Profile = "Spec" });
+            book.DeleteCustomProfile("Spec");
+            Assert.Equal(new[] { "ProjectSpec" }, book.GetCustomSIFProfileName());
         }
 
         [Fact]
@@ -43,18 +45,22 @@ namespace LanleVelSpecification.Tests
             int id = book.InsertCompanyAddressSQLite(new CompanyInformation { Company = "Acme Office", City = "Springfield" });
             Assert.Equal(new[] { "Acme Office" }, book.SearchCompanys("Acme"));
             book.UpdateCompanyAddress(id, new CompanyInformation { Company = "Acme Office", City = "Shelbyville" });
-            Assert.Equal("Shelbyville", book.GetAllCompanyInfo(book.ConnectionString).Single().City);
+            var acme = book.GetAllCompanyInfo(book.ConnectionString).Single();
+            Assert.Equal("Shelbyville", acme.City);
+            acme.Company = "Acme Office Supply";
+            book.UpdateCompanyAddress(acme);
+            Assert.Equal(new[] { "Acme Office Supply" }, book.searchRow("Office").Select(r => (string)r["COMPANY"]));
 
-            File.WriteAllText(folder + "c.csv", "COMPANY,CITY\nBeta Desk,Ogdenville\n");
+            File.WriteAllText(folder + "c.csv", "COMPANY,CITY\nBeta Desk,Ogdenville\nBeta,Capital City\n");
             Assert.Equal(DialogResult.Yes, book.ImportCompanyAddressCSV(folder + "c.csv"));
             File.WriteAllText(folder + "c.cif", "[Company]\nCompany=It's Chairs\nZip=12345\n");
             Assert.Equal(DialogResult.Yes, book.ImportPSCIF(folder + "c.cif"));
             var all = book.GetAllCompanyInfo(book.ConnectionString);
-            Assert.Equal(new[] { "Acme Office", "Beta Desk", "It's Chairs" }, all.Select(c => c.Company));
-            Assert.Equal("12345", all[2].PostalCode);
+            Assert.Equal(new[] { "Acme Office Supply", "Beta Desk", "Beta", "It's Chairs" }, all.Select(c => c.Company));
+            Assert.Equal("12345", all[3].PostalCode);
 
-            book.DeleteCompany("Acme");
-            Assert.Equal(2, book.GetAllCompanyInfo(book.ConnectionString).Count);
+            book.DeleteCompany("Beta");
+            Assert.Equal(new[] { "Acme Office Supply", "Beta Desk", "It's Chairs" }, book.GetAllCompanyInfo(book.ConnectionString).Select(c => c.Company));
             Assert.True(book.HasData("COMPANY"));
             Assert.False(book.HasData("NO_SUCH_TABLE"));
         }
