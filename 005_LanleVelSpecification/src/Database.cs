@@ -246,10 +246,12 @@ namespace LanleVel.Specification
         {
             // This opens without a password, so the file must not be encrypted yet. It is then
             // encrypted with the password captured in the constructor.
-            SQLiteConnection conn = new SQLiteConnection(ConnectionStringNoPassword, true);
-            conn.Open();
-            conn.ChangePassword(m_password);
-            conn.Close();
+            using (SQLiteConnection conn = new SQLiteConnection(ConnectionStringNoPassword, true))
+            {
+                conn.Open();
+                conn.ChangePassword(m_password);
+                conn.Close();
+            }
         }
 
         /// <summary>
@@ -259,10 +261,12 @@ namespace LanleVel.Specification
         {
             // This needs the current password to open. ChangePassword with an empty string removes
             // the encryption.
-            SQLiteConnection conn = new SQLiteConnection(ConnectionStringWithPassword, true);
-            conn.Open();
-            conn.ChangePassword("");
-            conn.Close();
+            using (SQLiteConnection conn = new SQLiteConnection(ConnectionStringWithPassword, true))
+            {
+                conn.Open();
+                conn.ChangePassword("");
+                conn.Close();
+            }
         }
 
         /// <summary>
@@ -271,10 +275,12 @@ namespace LanleVel.Specification
         public void ClearPassword()
         {
             // This does the same as ResetPassword, through the ConnectionString getter.
-            SQLiteConnection conn = new SQLiteConnection(ConnectionString, true);
-            conn.Open();
-            conn.ChangePassword("");
-            conn.Close();
+            using (SQLiteConnection conn = new SQLiteConnection(ConnectionString, true))
+            {
+                conn.Open();
+                conn.ChangePassword("");
+                conn.Close();
+            }
         }
 
         /// <summary>
