@@ -324,11 +324,9 @@ namespace LanleVel.Specification
 
                         while (reader.Read())
                         {
-                            // The comparison is ordinal and case-sensitive, while SQLite column
-                            // names are not. Asking for "price" when the column is "PRICE" returns
-                            // false, and the ADD COLUMN that follows would then fail as a
-                            // duplicate.
-                            if (reader.GetString(columnNameIndex).Equals(columnName))
+                            // SQLite column names are not case-sensitive, so neither is the
+                            // comparison: "price" finds the column "PRICE".
+                            if (reader.GetString(columnNameIndex).Equals(columnName, StringComparison.OrdinalIgnoreCase))
                             {
                                 reader.Close();
                                 conn.Close();
@@ -343,11 +341,9 @@ namespace LanleVel.Specification
             catch (Exception ex)
             {
                 ex.Data.Add("CheckIfColumnExists", "CheckIfColumnExists");
-                // Any failure, including a missing table or a bad name, is reported as "column
-                // exists", so callers will skip an ADD COLUMN rather than attempt it on an
-                // unreadable schema. The Data entry added here is never seen, because the
-                // exception is swallowed.
-                return true;
+                // A failure, such as a locked file or a bad name, is rethrown rather than taken
+                // for an answer. A missing table gives no rows, so it reports false.
+                throw ex;
             }
 
             return false;

@@ -232,7 +232,7 @@ namespace LanleVelSpecification.Tests
             Assert.True(db.tableExists("SHIPTO"));
             Assert.False(db.tableExists("Old_SHIPTO"));
             Assert.True(db.CheckIfColumnExists("ITEM_DATA", "YARDAGE"));
-            Assert.False(db.CheckIfColumnExists("ITEM_DATA", "yardage"));
+            Assert.True(db.CheckIfColumnExists("ITEM_DATA", "yardage"));
             Assert.False(db.CheckIfColumnExists("NO_SUCH_TABLE", "ID"));
             db.AlterTableAddColumn("SHIPTO", "CUSTOM", "nvarchar(80)", "''");
             Assert.Equal(18, db.GetTableInfo("SHIPTO").Rows.Count);
