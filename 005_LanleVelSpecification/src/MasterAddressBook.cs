@@ -1241,8 +1241,9 @@ namespace LanleVel.Specification {
         /// </summary>
         public DialogResult ImportPSCIF(string psCIFName, ToolStripProgressBar progressbar = null) {
             if (File.Exists(psCIFName)) {
+                StreamReader sr = null;
                 try {
-                    StreamReader sr = new StreamReader(psCIFName);
+                    sr = new StreamReader(psCIFName);
                     string line;
                     string lhs = "";
                     string rhs = "";
@@ -1335,6 +1336,11 @@ namespace LanleVel.Specification {
                 catch (Exception ex) {
                     ex.Data.Add("ImportPSCIF", "ImportPSCIF");
                     return DialogResult.None;
+                }
+                finally {
+                    if (sr != null) {
+                        sr.Close();
+                    }
                 }
             }
             return DialogResult.None;
