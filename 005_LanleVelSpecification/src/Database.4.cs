@@ -696,7 +696,7 @@ namespace LanleVel.Specification
             /// Only the first row of the table is read. When the table is empty the passed object
             /// is left exactly as it was. Text columns are cast straight to string, so a NULL in
             /// GROUP_BY, NAME, DESCRIPTION, MFG_IN_GROUP or OPTIONS_IN_GROUP throws
-            /// InvalidCastException here. PROJECT_ID is not copied into the object.
+            /// InvalidCastException here.
             /// </summary>
             private static void FillGroupingInfo(ref DataDefinitions.GroupInformation groupingInfo, DataTable dt)
         {
@@ -707,6 +707,7 @@ namespace LanleVel.Specification
                     // INTEGER columns come back from the driver as Int64. Convert.ToInt32 throws
                     // OverflowException for a value outside the int range, for example 3000000000.
                     groupingInfo.ID = Convert.ToInt32((Int64)dt.Rows[0]["ID"]);
+                    groupingInfo.ProjectID = Convert.ToInt32((Int64)dt.Rows[0]["PROJECT_ID"]);
                     groupingInfo.GroupedBy = (string)dt.Rows[0]["GROUP_BY"];
                     groupingInfo.GroupName = (string)dt.Rows[0]["NAME"];
                     groupingInfo.GroupDescription = (string)dt.Rows[0]["DESCRIPTION"];
@@ -828,9 +829,8 @@ namespace LanleVel.Specification
                 using (SQLiteConnection conn = new SQLiteConnection(ConnectionString, true))
                 {
                     conn.Open();
-                    // Rows are matched by PART_ID, not by a row ID. Every PICTURE_DATA row whose
-                    // PART_ID equals in_PictureData.PartID is overwritten with these same values.
-                    // When no row has that PART_ID, nothing is changed and no error is raised.
+                    // The row is matched by its ID, so the other pictures of the part stay as they
+                    // are. When no row has that ID, nothing is changed and no error is raised.
                     using (SQLiteCommand updatecommand = new SQLiteCommand("UPDATE PICTURE_DATA " +
                                                                             "SET  " +
                                                                             "PART_ID=@partId, " +
@@ -843,10 +843,11 @@ namespace LanleVel.Specification
                                                                             "TAG4=@tag4, " +
                                                                             "TAG5=@tag5, " +
                                                                             "PATH=@path, " +
-                                                                            "LOCK=@locked WHERE PART_ID=@partId", conn))
+                                                                            "LOCK=@locked WHERE ID=@id", conn))
                     {
 
 
+                        updatecommand.Parameters.AddWithValue("@id", id);
                         updatecommand.Parameters.AddWithValue("@partId", in_PictureData.PartID);
                         updatecommand.Parameters.AddWithValue("@name", in_PictureData.Name);
                         updatecommand.Parameters.AddWithValue("@image", in_PictureData.Picture);

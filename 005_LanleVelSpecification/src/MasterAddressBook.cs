@@ -986,7 +986,7 @@ namespace LanleVel.Specification {
         }
 
         /// <summary>
-        /// String form of PerformCommand. Unlike the SQLiteCommand overload, it rolls back and
+        /// String form of PerformCommand. Like the SQLiteCommand overload, it rolls back and
         /// rethrows on failure. It returns LastInsertRowId when the text contains "INSERT",
         /// otherwise 0. The text may hold several statements separated by ';', and all of them run
         /// in one transaction.
@@ -1059,8 +1059,8 @@ namespace LanleVel.Specification {
         /// <summary>
         /// Runs a command that was prepared without a connection, on a fresh connection inside its
         /// own transaction. It returns the new rowid when the text contains "INSERT", 0 for other
-        /// statements, and -1 when the input is null or execution fails. On failure the transaction
-        /// is rolled back and the error is not passed on, so callers only see -1.
+        /// statements, and -1 when the input is null. On failure the transaction is rolled back and
+        /// the error is rethrown.
         /// </summary>
         public long PerformCommand(SQLiteCommand inputCommand) {
             long storedRowNum = -1;
@@ -1093,10 +1093,9 @@ namespace LanleVel.Specification {
                         }
                         connection.Close();
                     }
-                    catch (Exception) {
-                        // You can choose to swallow the exception here
-                        // (not recommended except for demo code)
+                    catch (Exception ex) {
                         t.Rollback();
+                        throw ex;
                     }
                     finally {
                         command.Dispose();
@@ -1242,8 +1241,9 @@ namespace LanleVel.Specification {
         /// </summary>
         public DialogResult ImportPSCIF(string psCIFName, ToolStripProgressBar progressbar = null) {
             if (File.Exists(psCIFName)) {
+                StreamReader sr = null;
                 try {
-                    StreamReader sr = new StreamReader(psCIFName);
+                    sr = new StreamReader(psCIFName);
                     string line;
                     string lhs = "";
                     string rhs = "";
@@ -1337,13 +1337,18 @@ namespace LanleVel.Specification {
                     ex.Data.Add("ImportPSCIF", "ImportPSCIF");
                     return DialogResult.None;
                 }
+                finally {
+                    if (sr != null) {
+                        sr.Close();
+                    }
+                }
             }
             return DialogResult.None;
         }
 
         /// <summary>
-        /// Same insert as InsertCompanyAddressSQLite. The return value is the new row ID, or -1
-        /// when PerformCommand fails.
+        /// Same insert as InsertCompanyAddressSQLite. The return value is the new row ID; a failed
+        /// insert throws.
         /// </summary>
         public int InsertCompanyAddress(CompanyInformation in_company) {
             int status =1;
@@ -1376,8 +1381,8 @@ namespace LanleVel.Specification {
         }
 
         /// <summary>
-        /// Returns the new row ID, which the import methods write back to the record's ID. It
-        /// returns -1 when the insert fails, because PerformCommand does not rethrow.
+        /// Returns the new row ID, which the import methods write back to the record's ID. A failed
+        /// insert throws, because PerformCommand rethrows.
         /// </summary>
         public int InsertCompanyAddressSQLite(CompanyInformation in_company) {
             int status = 1;
@@ -1633,14 +1638,13 @@ namespace LanleVel.Specification {
         }
 
         /// <summary>
-        /// Matches by substring, so "Spec" also deletes "ProjectSpec". An empty name matches and
-        /// deletes every profile, while a null name matches nothing.
+        /// Deletes the profile of exactly this name. A null name matches nothing.
         /// </summary>
         public void DeleteCustomProfile(string in_profileName) {
             try {
                 using (SQLiteConnection conn = new SQLiteConnection(ConnectionString, true)) {
                     conn.Open();
-                    using (SQLiteCommand cmd = new SQLiteCommand("DELETE FROM CUSTOMSIFCODES WHERE Profile LIKE '%' || @profile || '%' ;", conn)) {
+                    using (SQLiteCommand cmd = new SQLiteCommand("DELETE FROM CUSTOMSIFCODES WHERE Profile = @profile ;", conn)) {
                         cmd.Parameters.AddWithValue("@profile", in_profileName);
                         cmd.ExecuteNonQuery();
                     }
@@ -1653,14 +1657,13 @@ namespace LanleVel.Specification {
         }
 
         /// <summary>
-        /// Substring match: every company whose name contains the text is removed. An empty string
-        /// removes all companies.
+        /// Removes the company of exactly this name.
         /// </summary>
         public void DeleteCompany(string in_companyName) {
             try {
                 using (SQLiteConnection conn = new SQLiteConnection(ConnectionString, true)) {
                     conn.Open();
-                    using (SQLiteCommand cmd = new SQLiteCommand("DELETE FROM COMPANY WHERE COMPANY LIKE '%' || @company || '%' ;", conn)) {
+                    using (SQLiteCommand cmd = new SQLiteCommand("DELETE FROM COMPANY WHERE COMPANY = @company ;", conn)) {
                         cmd.Parameters.AddWithValue("@company", in_companyName);
                         cmd.ExecuteNonQuery();
                     }
@@ -1706,14 +1709,14 @@ namespace LanleVel.Specification {
         }
 
         /// <summary>
-        /// Needs both the stored name and the ID to match, so changing Company here updates
-        /// nothing. The ID comes from the object and is placed straight into the SQL text.
+        /// Matches on the object's ID, so the company name itself can be changed.
         /// </summary>
         public void UpdateCompanyAddress(CompanyInformation in_company) {
             try {
                 using (SQLiteConnection conn = new SQLiteConnection(ConnectionString, true)) {
                     conn.Open();
-                    using (SQLiteCommand cmd = new SQLiteCommand("UPDATE COMPANY SET TYPE =@type, CODE=@code,  COMPANY=@Company, ADDRESS1=@Address1,ADDRESS2=@Address2,ADDRESS3=@Address3, CITY=@city, STATE=@state, COUNTRY=@country, POSTALCODE=@zip, CONTACTNAME=@name, PHONE=@phone, EMAIL=@email, CUSTOM=@custom WHERE COMPANY=@Company and ID=" + in_company.ID.ToString(), conn)) {
+                    using (SQLiteCommand cmd = new SQLiteCommand("UPDATE COMPANY SET TYPE =@type, CODE=@code,  COMPANY=@Company, ADDRESS1=@Address1,ADDRESS2=@Address2,ADDRESS3=@Address3, CITY=@city, STATE=@state, COUNTRY=@country, POSTALCODE=@zip, CONTACTNAME=@name, PHONE=@phone, EMAIL=@email, CUSTOM=@custom WHERE ID=@Id", conn)) {
+                        cmd.Parameters.AddWithValue("@Id", in_company.ID);
                         cmd.Parameters.AddWithValue("@type", in_company.Type);
                         cmd.Parameters.AddWithValue("@code", in_company.Code);
                         cmd.Parameters.AddWithValue("@Company", in_company.Company);
@@ -2122,11 +2125,16 @@ namespace LanleVel.Specification {
         }
 
         /// <summary>
-        /// The filter runs against an empty, column-less DataTable, not the database.
+        /// Substring search on the company name; returns the matching COMPANY rows.
         /// </summary>
         public DataRow[] searchRow(string searchstring) {
             DataTable dataTable = new DataTable();
-            return dataTable.Select("select * from COMPANY where COMPANY.company like  '%'" + searchstring + "'%';");
+            using (SQLiteConnection conn = new SQLiteConnection(ConnectionString, true)) {
+                SQLiteDataAdapter sda = new SQLiteDataAdapter("select * from COMPANY where COMPANY.company like '%' || @company || '%';", conn);
+                sda.SelectCommand.Parameters.AddWithValue("@company", searchstring);
+                sda.Fill(dataTable);
+            }
+            return dataTable.Select();
         }
     }
 }

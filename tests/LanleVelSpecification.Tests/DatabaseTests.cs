@@ -94,6 +94,13 @@ namespace LanleVelSpecification.Tests
             Assert.Equal(2, linq.Items.Count(i => i.LineNumber < 3));
             linq.CloseConnection();
             Assert.Equal("A-1 5 B-2 3 C-3 1", string.Join(" ", db.GetItemDataList().Select(i => i.PartNumber + " " + i.Quantity)));
+
+            // A file whose ITEM_DATA declares PROJECT_ID INTEGER: the read fails, rather than listing no rows.
+            var create = new DataTable();
+            db.FillData("SELECT sql FROM sqlite_master WHERE name='ITEM_DATA'", ref create);
+            db.PerformCommand("DROP TABLE ITEM_DATA; " + ((string)create.Rows[0][0]).Replace("'PROJECT_ID' INT,", "'PROJECT_ID' INTEGER,"));
+            db.PerformCommand("INSERT INTO ITEM_DATA (LINE_NUMBER, PART_NUM, PROJECT_ID) VALUES (1, 'A-1', 7)");
+            Assert.True(Assert.Throws<InvalidCastException>(() => db.GetItemDataList()).Data.Contains("GetItemDataList"));
         }
 
         [Fact]
@@ -117,6 +124,11 @@ namespace LanleVelSpecification.Tests
             Assert.False(db.ComparePartOptions(1, 3));
             Assert.Equal(17.5, (double)db.GetPartOptionTotal(1).Rows[0]["TOTAL"]);
             Assert.Equal(3, db.GetPartOptionsGrouped().Rows.Count);
+            // Options with no prompt (NULL) compare as well.
+            db.PerformCommand("INSERT INTO PART_OPTIONS (PART_ID, CODE) VALUES (4, 'ASH'), (5, 'ASH'), (6, 'OAK')");
+            Assert.True(db.ComparePartOptions(4, 5));
+            Assert.True(db.ComparePartOptions(db.GetPartOptions(), 4, 5));
+            Assert.False(db.ComparePartOptions(db.GetPartOptions(), 4, 6));
             var attr = db.GetAttributeList(1).Single();
             Assert.Equal("N1 Fabric grade", attr.Note + " " + attr.Description);
 
@@ -146,17 +158,19 @@ namespace LanleVelSpecification.Tests
         public void Grouping_ReadsBackTotalsAndPurgesEmptyGroups()
         {
             var db = NewProject(out _);
-            int id = db.InsertGroupInformation(new GroupInformation { GroupedBy = "TAG1", GroupName = "Office", TotalRecords = 2, TotalList = 400, TotalMargin = 55 });
+            int id = db.InsertGroupInformation(new GroupInformation { ProjectID = 7, GroupedBy = "TAG1", GroupName = "Office", TotalRecords = 2, TotalList = 400, TotalMargin = 55 });
             db.InsertGroupInformation(new GroupInformation { GroupedBy = "TAG2", GroupName = "Empty" });
 
             var group = db.GetGroupingInformation(id);
             Assert.Equal(55.0, group.TotalMargin);
+            Assert.Equal(7, group.ProjectID);
             Assert.Equal(400.0, db.GetGroupingInformation("Office").TotalList);
             Assert.Null(db.GetGroupingInformationByTag("TAG9"));
             group.GroupName = "Office 2";
             db.UpdateGroupInformation(group);
             Assert.Equal("TAG1", db.GetGroupingInformationByTag("TAG1").GroupedBy);
             Assert.Equal(id, db.GetGroupingInformation("Office 2").ID);
+            Assert.Equal(1, Count(db, "SELECT COUNT(*) FROM GROUPING_DATA WHERE PROJECT_ID=7 AND TOTAL_MARGIN=55"));
             db.PurgeGroupInformation();
             Assert.Equal(1, db.GetGroupingInformation().Rows.Count);
             db.DeleteGroupInformation("Office 2");
@@ -171,8 +185,10 @@ namespace LanleVelSpecification.Tests
             db.InsertPictureData(new PictureData { PartID = 1, Name = "front.png", Picture = new byte[] { 1, 2 }, Lock = true });
             db.CopyPartImage(1, 2);
             Assert.Equal("front.png", db.GetPartPictureName(2));
-            db.UpdatePictureData(new PictureData { PartID = 2, Name = "side.png" }, 0);
-            Assert.Equal("side.png", db.GetPartPictureName(2));
+            int side = db.InsertPictureData(new PictureData { PartID = 2, Name = "side.png" });
+            db.UpdatePictureData(new PictureData { PartID = 2, Name = "back.png" }, side);
+            Assert.Equal("back.png", db.GetPartPictureName(2));
+            Assert.Equal(1, Count(db, "SELECT COUNT(*) FROM PICTURE_DATA WHERE PART_ID=2 AND NAME='front.png'"));
             Assert.Equal("front.png", db.GetPartPictureName(1));
 
             db.PerformCommand("INSERT INTO STATUS_ICON_DATA (PART_ID, ICON) VALUES (1, x'01')");
@@ -216,7 +232,7 @@ namespace LanleVelSpecification.Tests
             Assert.True(db.tableExists("SHIPTO"));
             Assert.False(db.tableExists("Old_SHIPTO"));
             Assert.True(db.CheckIfColumnExists("ITEM_DATA", "YARDAGE"));
-            Assert.False(db.CheckIfColumnExists("ITEM_DATA", "yardage"));
+            Assert.True(db.CheckIfColumnExists("ITEM_DATA", "yardage"));
             Assert.False(db.CheckIfColumnExists("NO_SUCH_TABLE", "ID"));
             db.AlterTableAddColumn("SHIPTO", "CUSTOM", "nvarchar(80)", "''");
             Assert.Equal(18, db.GetTableInfo("SHIPTO").Rows.Count);
