@@ -137,7 +137,7 @@ Public Class RecordingClient
 End Class
 
 ''' <summary>
-''' The data jobs of the service (clsUpdater and what it joins, or the service itself started in the
+''' The data jobs of the service (clsUpdater and what it joins, or the service itself hosted in the
 ''' test host for a duplex client) against the stand-in data server, behind the licence: the test
 ''' sets isAllowed itself.
 ''' </summary>
@@ -199,16 +199,20 @@ Public Class DataTests
     End Function
 
     ''' <summary>
-    ''' The service's own start, hosted on a free port, and a duplex client that registers and gets
-    ''' the data. It starts offline (no data API), as its sign-in would show a dialog in a process
-    ''' that is not the service; GetData then finds the stand-in.
+    ''' The service class without its start.
+    ''' </summary>
+    Private Shared Function NewService() As DataSyncService.DataSyncService
+        Return CType(Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(DataSyncService.DataSyncService)), DataSyncService.DataSyncService)
+    End Function
+
+    ''' <summary>
+    ''' The service hosted on a free port, and a duplex client that registers and gets the data. Its
+    ''' start (run by ServiceTests) is left out, as its sign-in would show a dialog in a process that
+    ''' is not the service; the test makes the scheduler that the start makes.
     ''' </summary>
     Private Function StartService(rec As RecordingClient) As IDataSync
-        clsAWS.ApiServer = "http://127.0.0.1:9"
-        svc = New DataSyncService.DataSyncService("")
-        clsAWS.ApiServer = fx.Url
-        s3_server = fx.Url
-        isAllowed = True
+        svc = NewService()
+        myScheduler = New clsScheduler
         m_callbackList.Clear()
         Dim free As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
         free.Start()
@@ -384,7 +388,7 @@ Public Class DataTests
         fx.MakeCatalog(13, 201, "2", "Lamps")
         Try
             Settings("EnterpriseExceptions") = "13"
-            ' the client goes as a Mono client must (Abort); the offline start left the scheduler off
+            ' the client goes as a Mono client must (Abort)
             CType(StartService(New RecordingClient), ICommunicationObject).Abort()
             myScheduler.Start().Wait()
             clsScheduler.sched.TriggerJob(New Quartz.JobKey("Job1", "Group")).Wait()

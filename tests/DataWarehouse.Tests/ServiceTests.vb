@@ -197,4 +197,17 @@ Public Class ServiceTests
             server.Kill()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub OfflineStart_SignsIn_StartsTheScheduler_AndRemovesTheDataFolder()
+        ' no data server: the service starts offline
+        Directory.CreateDirectory(DataPath)
+        Dim svc = Start("-rd")
+        Assert.True(svc.WaitForExit(60000))
+        Assert.False(Directory.Exists(DataPath))
+        Dim log = EventLog()
+        Assert.Contains("Offline Mode", log)
+        Assert.Contains("Checking Login", log)
+        Assert.Contains("Added Scheduled Job for CatalogUpdate", log)
+    End Sub
 End Class

@@ -53,7 +53,6 @@ Namespace DataSyncService
             If Not login_response Then
                 ' CheckAppUpdate returned false, indicating we couldn't reach the server - set offline mode
                 modVars.SetOfflineMode()
-                Return
             Else
                 'device has internet connection, set to online mode
                 modVars.SetOnlineMode()
