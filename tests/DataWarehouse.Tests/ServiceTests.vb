@@ -178,7 +178,8 @@ Public Class ServiceTests
         client.SetCatalogStatus("7", 4)
         Master("INSERT INTO CAT_INFO (CAT_ID, ENT_ID, DISABLE) VALUES (7, 1, 0), (8, 1, 0), (9, 1, 0)")
         client.SetCatalogStatus("7;8", 4)
-        Assert.Equal("4,4,0", Master("SELECT GROUP_CONCAT(DISABLE) FROM (SELECT DISABLE FROM CAT_INFO ORDER BY CAT_ID)"))
+        client.SetCatalogStatus("9", 2)
+        Assert.Equal("4,4,2", Master("SELECT GROUP_CONCAT(DISABLE) FROM (SELECT DISABLE FROM CAT_INFO ORDER BY CAT_ID)"))
         CType(client, ICommunicationObject).Abort()
         [Stop](svc)
     End Sub

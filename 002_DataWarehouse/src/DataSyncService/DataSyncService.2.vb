@@ -521,7 +521,7 @@ Namespace DataSyncService
         End Sub
 
         Sub SetCatalogStatus(catalog_ids As String, status_number As Integer) Implements IDataSync.SetCatalogStatus
-            SetCatalogsStatus(catalog_ids, 4) 'delete
+            SetCatalogsStatus(catalog_ids, status_number)
         End Sub
 
         Public Function GetSettings() As Dictionary(Of String, String) Implements IDataSync.GetSettings
