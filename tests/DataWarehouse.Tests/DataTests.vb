@@ -357,6 +357,9 @@ Public Class DataTests
     <Fact>
     Public Sub ServerStopped_GoesOfflineAndReadsTheJsonCache()
         updater.LoadData()
+        ' the service stops and starts again: the cache outlives it
+        NewService().Dispose()
+        myJsonCache = New clsJsonCache
         clsAWS.ApiServer = "http://127.0.0.1:9"
         Assert.False(modVars.CheckForServerSoftwareUpdate())
         modVars.SetOfflineMode()

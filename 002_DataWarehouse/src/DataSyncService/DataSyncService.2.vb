@@ -742,7 +742,7 @@ Namespace DataSyncService
                     End If
                     ' Dispose JSON cache
                     If myJsonCache IsNot Nothing Then
-                        myJsonCache.ClearCache()
+                        myJsonCache.Dispose()
                         myJsonCache = Nothing
                     End If
                     If myScheduler IsNot Nothing Then

@@ -249,11 +249,10 @@ Namespace DataSyncService
 
 		Protected Overridable Sub Dispose(disposing As Boolean)
 			If Not disposedValue Then
-				' This deletes every .json file in the cache folder, including entries written by
-				' other instances using the same path.
+				' Only expired entries are deleted; the others serve later runs until they expire.
 				If disposing Then
 					' Clean up managed resources if any
-					ClearCache()
+					CleanupExpiredCache()
 				End If
 				disposedValue = True
 			End If
