@@ -288,6 +288,26 @@ Public Class DataTests
     End Sub
 
     <Fact>
+    Public Sub Download_OfAnUpdateThatFails_KeepsTheInstalledCatalog()
+        updater.LoadData()
+        updater.PrepareDownloads(Rows({"101"}))
+        fx.MakeCatalog(12, 101, "2", "Chairs")
+        updater.LoadData()
+        client.Calls.Clear()
+        ' the server lists the update but no longer has its file
+        File.Delete(Path.Combine(fx.Root, "12", "Catalogs", "101.db"))
+        Try
+            updater.PrepareDownloads(Rows({"101"}))
+        Finally
+            fx.MakeCatalog(12, 101, "1", "Chairs")
+        End Try
+        Assert.True(File.Exists($"{data_path}/12/Catalogs/101.db"))
+        Assert.Equal("1", Master("SELECT VER FROM CAT_INFO WHERE CAT_ID=101"))
+        Assert.Equal("Update Available", ds.main_dt.Select("CAT_ID=101")(0)("status"))
+        Assert.Equal(1, client.Has("ImportsComplete 1"))
+    End Sub
+
+    <Fact>
     Public Sub DataSet_DownloadsOnlyChangedFilesAndExtracts7z()
         updater.LoadData()
         updater.PrepareDownloads(Rows({"0"}))
@@ -337,6 +357,17 @@ Public Class DataTests
         Finally
             File.Delete(Path.Combine(fx.Root, "13", "Catalogs", "299.db"))
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub ImportNow_StopsAtACancel_AndCompletesWhenRunAgain()
+        updater.LoadData()
+        Dim import As New clsImport
+        isCancelled = True
+        import.ImportNow({New PMCatalog("12", "101"), New PMCatalog("12", "102")}, ds.ent_remote)
+        Assert.Equal(0, client.Has("ImportProgress 102"))
+        import.ImportNow({New PMCatalog("12", "102")}, ds.ent_remote)
+        Assert.Equal(1, client.Has("ImportsComplete 1"))
     End Sub
 
     <Fact>

@@ -68,6 +68,7 @@ Public Class clsImport
 
     Public Sub ImportNow(ByVal catalogs As IEnumerable(Of PMCatalog), ByVal enterprises As DataTable)
         cancel = False
+        filesdone = 0
         Import(catalogs, enterprises, False)
     End Sub
     Public Sub ImportDataNow(ByVal data As IEnumerable(Of PMCatalog), ByVal enterprises As DataTable)
@@ -89,9 +90,10 @@ Public Class clsImport
             totalfiles = catalogs.Count
             For Each cat As PMCatalog In catalogs
                 ImportOne(cat, enterprises, dataonly)
+                If cancel Then Exit For
             Next
-            ' Analytics are submitted once, after every catalog has been attempted, whether or not
-            ' each import succeeded.
+            ' Analytics are submitted once, after the catalogs have been attempted (up to a cancel),
+            ' whether or not each import succeeded.
             If myAnalytics.Submit Then
                 WriteToEventLog("Submitted Installed Analytics", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
             Else
@@ -123,6 +125,8 @@ Public Class clsImport
 
 
             Dim _attach_cat As String = ""
+            ' True when the catalog file on disk is an earlier one that this import did not extract.
+            Dim _oldfile As Boolean = False
             Dim _catdir As String = String.Format("{0}\{1}\Catalogs", data_path, entid)
             Dim _zipfilename As String = String.Format("{0}.zip", catid)
             Dim _zippath As String = $"{_catdir}\{_zipfilename}"
@@ -148,12 +152,13 @@ Public Class clsImport
                 ' a later connection.
                 _attach_cat &= String.Format("DETACH DATABASE CAT{0};", catid)
 
-                ' ZipFile.ExtractToDirectory throws if a target file already exists, so any
-                ' earlier .db is removed first.
-                If File.Exists(db_file) Then
+                ' ZipFile.ExtractToDirectory throws if a target file already exists, so an
+                ' earlier .db is removed first, once a downloaded zip is there to replace it.
+                If File.Exists(db_file) AndAlso File.Exists(_zippath) Then
                     WriteToEventLog(String.Format("Deleting file before extraction.{0}{0}{1}", vbCrLf, db_file), EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
                     clsFiles.DeleteFile(db_file)
                 End If
+                _oldfile = File.Exists(db_file)
 
 
                 WriteToEventLog(String.Format("Starting to extract {0}", _zippath), EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
@@ -161,14 +166,14 @@ Public Class clsImport
                 Try
                     If File.Exists(_zippath) Then
                         ' DeleteFile swallows its own failures. If the old file survived,
-                        ' extraction is skipped and that old file is what gets imported.
+                        ' extraction is skipped and that old file is neither imported nor synced.
                         If Not File.Exists(db_file) Then
                             WriteToEventLog(String.Format("Extracting {0} to {1}", _zippath, _catdir), EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
 
                             ZipFile.ExtractToDirectory(_zippath, _catdir)
                             WriteToEventLog("Done Extracting Zip", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
                         Else
-                            WriteToEventLog(String.Format("Extracted file already exists. {0}", db_file), EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+                            WriteToEventLog(String.Format("Extracted file already exists. {0}", db_file), EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
 
                         End If
                     Else
@@ -192,7 +197,7 @@ Public Class clsImport
 
             ' Or evaluates both sides. File.Exists returns False for a null path, so this does not
             ' throw in data-only mode before db_file has ever been set.
-            If dataonly Or File.Exists(db_file) Then
+            If dataonly Or (File.Exists(db_file) And Not _oldfile) Then
                 ' MasterDBConnection returns Nothing when the master database is unavailable. The
                 ' Using block below disposes the connection it returns.
                 Dim con_sqlite As SQLite.SQLiteConnection = MasterDBConnection(True)
@@ -296,12 +301,13 @@ Public Class clsImport
             End If
 
             ' Cancellation is checked only after the current catalog has been fully processed. It
-            ' returns before the remote sync and the completion callback.
+            ' returns before the remote sync and the completion callback, and ends the import loop.
             If isCancelled Then
+                cancel = True
                 CancelFinished()
                 Exit Sub
             End If
-            If Not dataonly Then
+            If Not dataonly And Not _oldfile Then
                 SyncCatalogStatus(catid)
             End If
 
