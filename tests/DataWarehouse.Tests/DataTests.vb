@@ -329,6 +329,12 @@ Public Class DataTests
         Assert.Equal("second", File.ReadAllText($"{data_path}/12/Data/readme.txt"))
         Assert.False(File.Exists($"{data_path}/12/Data/old.txt"))
         Assert.Equal(0, client.Has("TotalProgress Downloading"))
+
+        ' Files in place without their manifest: readme.txt, unchanged, is skipped; the 7z alone ends the set.
+        File.Delete($"{data_path}/12/manifest.xml")
+        updater.PrepareDownloads(Rows({"0"}))
+        Assert.Equal(1, client.Has("TotalProgress Downloading"))
+        Assert.True(File.Exists($"{data_path}/12/manifest.xml"))
         File.WriteAllText(Path.Combine(fx.Root, "12", "Data", "readme.txt"), "first")
     End Sub
 

@@ -156,6 +156,11 @@ Public Class clsDownload
                         End If
                     Next
 
+                    ' TotalFiles counts the files queued for this set, the last FileNo in the list, so
+                    ' its last file still ends the set when some rows were skipped.
+                    For Each queued In downloadurls.Skip(downloadurls.Count - FileNo)
+                        queued.TotalFiles = FileNo
+                    Next
                     WriteToEventLog($"{mycat.CatName} Download Size: {FormatBytes(DownloadSize)}")
 
                     If isCancelled Then
