@@ -249,6 +249,14 @@ Public Class DataTests
     End Sub
 
     <Fact>
+    Public Sub LocalTables_WhenMasterDbCannotBeCreated_LeaveNoDbWithoutTables()
+        ' the test host, the entry assembly here, has no MasterSchema.sql beside it
+        File.Delete(PMPointer.GetMasterDBPath())
+        updater.GetLocalTables()
+        Assert.False(File.Exists(PMPointer.GetMasterDBPath()))
+    End Sub
+
+    <Fact>
     Public Sub Download_TwoCatalogs_DownloadsExtractsAndImports()
         updater.LoadData()
         updater.PrepareDownloads(Rows({"101", "201"}))

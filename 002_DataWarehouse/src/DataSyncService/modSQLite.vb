@@ -26,6 +26,9 @@ Module modSQLite
 
             End If
         Catch ex As Exception
+            WriteToEventLog(ex.ToString, EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
+            ' A database without its tables is not left behind for the next call to open.
+            clsFiles.DeleteFile(DBPath)
             Return Nothing
         End Try
 
