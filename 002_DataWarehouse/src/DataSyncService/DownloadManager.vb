@@ -37,6 +37,8 @@ Public Class DownloadManager
     Public Sub DownloadFiles(files As IEnumerable(Of FileInfo))
         _downloadUrls.Clear()
         TotalDownloads = files.Count
+        CompletedDownloads = 0
+        ErrorDownloads = 0
         For Each f In files
             _downloadUrls.Enqueue(f)
         Next
@@ -83,19 +85,19 @@ Public Class DownloadManager
 
     Private Sub client_DownloadFileCompleted(sender As Object, e As System.ComponentModel.AsyncCompletedEventArgs)
         Try
-            CompletedDownloads += 1
+            If e.Error Is Nothing Then CompletedDownloads += 1
             ActiveDownloads = 0
             Dim elapsed = sw.ElapsedMilliseconds
             sw.Reset()
 
-            Dim filename As String, entid As Integer, catid As Integer, filenumber As Integer, totalfiles As Integer, filesize As Integer
+            Dim filename As String, entid As Integer, catid As Integer, filenumber As Integer, totalfiles As Integer, filesize As Long
             Using client = CType(sender, WebClient)
                 filename = client.QueryString("file")
                 entid = CType(client.QueryString("entid"), Integer)
                 catid = CType(client.QueryString("catid"), Integer)
                 filenumber = CType(client.QueryString("filenumber"), Integer)
                 totalfiles = CType(client.QueryString("totalfiles"), Integer)
-                filesize = CType(client.QueryString("filesize"), Integer)
+                filesize = CType(client.QueryString("filesize"), Long)
             End Using
 
             Dim avrgspeedN As Double = filesize / (elapsed / 1000) / 1024
@@ -103,7 +105,7 @@ Public Class DownloadManager
 
 
 
-            RaiseEvent DownloadCompleted(filename, TotalDownloads, CompletedDownloads, entid, catid, filenumber, totalfiles, avrgspeed)
+            If e.Error Is Nothing Then RaiseEvent DownloadCompleted(filename, TotalDownloads, CompletedDownloads, entid, catid, filenumber, totalfiles, avrgspeed)
 
             If e.Error IsNot Nothing Then
                 ErrorDownloads += 1

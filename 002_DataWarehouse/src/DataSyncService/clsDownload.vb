@@ -42,6 +42,9 @@ Public Class clsDownload
     Public Sub PrepareDownloadFiles(ByVal _catalogs As PMCatalog(), ByVal _catalogsdata As PMCatalog())
         Try
             counter = 0
+            CompletedDownloads = 0
+            ErrorDownloads = 0
+            CompletedCatalogs = 0
             ' Catalogs and data sets together form the denominator for the TotalProgress
             ' "Downloaded" count.
             TotalCatalogs = _catalogs.Count + _catalogsdata.Count
@@ -303,7 +306,7 @@ Public Class clsDownload
             CompletedDownloads += 1
             ActiveDownloads = 0
             Dim MilliSeconds As Long = sw.ElapsedMilliseconds
-            Dim avgspeed = Convert.ToInt64((dlInfo.FileSize / (MilliSeconds / 1000)))
+            Dim avgspeed = Convert.ToInt64((dlInfo.FileSize / Math.Max(MilliSeconds / 1000, 0.001)))
             Dim progressspeed As String = FormatBytes(avgspeed) & "/s"
             sw.Reset()
 
