@@ -24,11 +24,10 @@ Public Class clsFiles
     Public Shared Sub DeleteFiles(ByVal _deletefiles As List(Of String))
         Try
 
-            ' The Try wraps the whole loop, so one failed delete leaves the remaining files in
-            ' place.
+            ' DeleteFile logs a failed delete, so the remaining files are still deleted.
             For Each _file As String In _deletefiles
                 If System.IO.File.Exists(_file) Then
-                    Mitavan.Lib.Files.Delete(_file, 5, 500)
+                    DeleteFile(_file)
                 End If
             Next
         Catch ex As Exception
@@ -182,6 +181,8 @@ Public Class clsImport
                 Catch ex2 As Exception
                     WriteToEventLog(ex2.ToString, EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
                     Mitavan.Lib.Files.Delete(_zippath, 5, 500)
+                    ' A partly extracted file is not imported.
+                    clsFiles.DeleteFile(db_file)
                 End Try
 
 
