@@ -343,7 +343,7 @@ Namespace DataSyncService
 
                     End If
                 Catch ex As Exception
-                    Console.WriteLine(ex.ToString)
+                    WriteToEventLog(ex.ToString, EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
                 End Try
 
             End If
@@ -874,7 +874,7 @@ Namespace DataSyncService
                     End If
                 End If
             Catch ex As Exception
-                Console.WriteLine(ex.ToString)
+                WriteToEventLog(ex.ToString, EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
             End Try
 
             Return modVars.isAllowed

@@ -56,7 +56,7 @@ Module modSQLite
                 End Using
             End Using
         Catch ex As Exception
-            Call WriteToEventLog("Error while trying to read results from statement: " & statement, EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
+            Call WriteToEventLog("Error while trying to read results from statement: " & statement & vbNewLine & vbNewLine & ex.ToString, EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
         End Try
 
         Return rval
