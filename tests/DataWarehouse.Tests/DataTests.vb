@@ -137,7 +137,7 @@ Public Class RecordingClient
 End Class
 
 ''' <summary>
-''' The data jobs of the service (clsUpdater and what it joins, or the service itself started in the
+''' The data jobs of the service (clsUpdater and what it joins, or the service itself hosted in the
 ''' test host for a duplex client) against the stand-in data server, behind the licence: the test
 ''' sets isAllowed itself.
 ''' </summary>
@@ -199,16 +199,20 @@ Public Class DataTests
     End Function
 
     ''' <summary>
-    ''' The service's own start, hosted on a free port, and a duplex client that registers and gets
-    ''' the data. It starts offline (no data API), as its sign-in would show a dialog in a process
-    ''' that is not the service; GetData then finds the stand-in.
+    ''' The service class without its start.
+    ''' </summary>
+    Private Shared Function NewService() As DataSyncService.DataSyncService
+        Return CType(Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(DataSyncService.DataSyncService)), DataSyncService.DataSyncService)
+    End Function
+
+    ''' <summary>
+    ''' The service hosted on a free port, and a duplex client that registers and gets the data. Its
+    ''' start (run by ServiceTests) is left out, as its sign-in would show a dialog in a process that
+    ''' is not the service; the test makes the scheduler that the start makes.
     ''' </summary>
     Private Function StartService(rec As RecordingClient) As IDataSync
-        clsAWS.ApiServer = "http://127.0.0.1:9"
-        svc = New DataSyncService.DataSyncService("")
-        clsAWS.ApiServer = fx.Url
-        s3_server = fx.Url
-        isAllowed = True
+        svc = NewService()
+        myScheduler = New clsScheduler
         m_callbackList.Clear()
         Dim free As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
         free.Start()
@@ -242,6 +246,14 @@ Public Class DataTests
         Assert.Equal(4, ds.main_dt.Select("status='Not Installed'").Length)
         Assert.Equal("Alpha Data", ds.status.Select("CAT_ID=0 AND ENT_ID=12")(0)("CAT_NAME"))
         Assert.Equal(1, client.Has("PushData"))
+    End Sub
+
+    <Fact>
+    Public Sub LocalTables_WhenMasterDbCannotBeCreated_LeaveNoDbWithoutTables()
+        ' the test host, the entry assembly here, has no MasterSchema.sql beside it
+        File.Delete(PMPointer.GetMasterDBPath())
+        updater.GetLocalTables()
+        Assert.False(File.Exists(PMPointer.GetMasterDBPath()))
     End Sub
 
     <Fact>
@@ -284,6 +296,26 @@ Public Class DataTests
     End Sub
 
     <Fact>
+    Public Sub Download_OfAnUpdateThatFails_KeepsTheInstalledCatalog()
+        updater.LoadData()
+        updater.PrepareDownloads(Rows({"101"}))
+        fx.MakeCatalog(12, 101, "2", "Chairs")
+        updater.LoadData()
+        client.Calls.Clear()
+        ' the server lists the update but no longer has its file
+        File.Delete(Path.Combine(fx.Root, "12", "Catalogs", "101.db"))
+        Try
+            updater.PrepareDownloads(Rows({"101"}))
+        Finally
+            fx.MakeCatalog(12, 101, "1", "Chairs")
+        End Try
+        Assert.True(File.Exists($"{data_path}/12/Catalogs/101.db"))
+        Assert.Equal("1", Master("SELECT VER FROM CAT_INFO WHERE CAT_ID=101"))
+        Assert.Equal("Update Available", ds.main_dt.Select("CAT_ID=101")(0)("status"))
+        Assert.Equal(1, client.Has("ImportsComplete 1"))
+    End Sub
+
+    <Fact>
     Public Sub DataSet_DownloadsOnlyChangedFilesAndExtracts7z()
         updater.LoadData()
         updater.PrepareDownloads(Rows({"0"}))
@@ -305,6 +337,12 @@ Public Class DataTests
         Assert.Equal("second", File.ReadAllText($"{data_path}/12/Data/readme.txt"))
         Assert.False(File.Exists($"{data_path}/12/Data/old.txt"))
         Assert.Equal(0, client.Has("TotalProgress Downloading"))
+
+        ' Files in place without their manifest: readme.txt, unchanged, is skipped; the 7z alone ends the set.
+        File.Delete($"{data_path}/12/manifest.xml")
+        updater.PrepareDownloads(Rows({"0"}))
+        Assert.Equal(1, client.Has("TotalProgress Downloading"))
+        Assert.True(File.Exists($"{data_path}/12/manifest.xml"))
         File.WriteAllText(Path.Combine(fx.Root, "12", "Data", "readme.txt"), "first")
     End Sub
 
@@ -336,6 +374,17 @@ Public Class DataTests
     End Sub
 
     <Fact>
+    Public Sub ImportNow_StopsAtACancel_AndCompletesWhenRunAgain()
+        updater.LoadData()
+        Dim import As New clsImport
+        isCancelled = True
+        import.ImportNow({New PMCatalog("12", "101"), New PMCatalog("12", "102")}, ds.ent_remote)
+        Assert.Equal(0, client.Has("ImportProgress 102"))
+        import.ImportNow({New PMCatalog("12", "102")}, ds.ent_remote)
+        Assert.Equal(1, client.Has("ImportsComplete 1"))
+    End Sub
+
+    <Fact>
     Public Sub RemoveCatalogs_RemovesFilesAndRows_UnlessLocked()
         updater.LoadData()
         updater.PrepareDownloads(Rows({"101", "102"}))
@@ -353,6 +402,9 @@ Public Class DataTests
     <Fact>
     Public Sub ServerStopped_GoesOfflineAndReadsTheJsonCache()
         updater.LoadData()
+        ' the service stops and starts again: the cache outlives it
+        NewService().Dispose()
+        myJsonCache = New clsJsonCache
         clsAWS.ApiServer = "http://127.0.0.1:9"
         Assert.False(modVars.CheckForServerSoftwareUpdate())
         modVars.SetOfflineMode()
@@ -384,7 +436,7 @@ Public Class DataTests
         fx.MakeCatalog(13, 201, "2", "Lamps")
         Try
             Settings("EnterpriseExceptions") = "13"
-            ' the client goes as a Mono client must (Abort); the offline start left the scheduler off
+            ' the client goes as a Mono client must (Abort)
             CType(StartService(New RecordingClient), ICommunicationObject).Abort()
             myScheduler.Start().Wait()
             clsScheduler.sched.TriggerJob(New Quartz.JobKey("Job1", "Group")).Wait()

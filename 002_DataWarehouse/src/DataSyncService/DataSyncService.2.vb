@@ -53,7 +53,6 @@ Namespace DataSyncService
             If Not login_response Then
                 ' CheckAppUpdate returned false, indicating we couldn't reach the server - set offline mode
                 modVars.SetOfflineMode()
-                Return
             Else
                 'device has internet connection, set to online mode
                 modVars.SetOnlineMode()
@@ -344,7 +343,7 @@ Namespace DataSyncService
 
                     End If
                 Catch ex As Exception
-                    Console.WriteLine(ex.ToString)
+                    WriteToEventLog(ex.ToString, EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
                 End Try
 
             End If
@@ -522,7 +521,7 @@ Namespace DataSyncService
         End Sub
 
         Sub SetCatalogStatus(catalog_ids As String, status_number As Integer) Implements IDataSync.SetCatalogStatus
-            SetCatalogsStatus(catalog_ids, 4) 'delete
+            SetCatalogsStatus(catalog_ids, status_number)
         End Sub
 
         Public Function GetSettings() As Dictionary(Of String, String) Implements IDataSync.GetSettings
@@ -743,7 +742,7 @@ Namespace DataSyncService
                     End If
                     ' Dispose JSON cache
                     If myJsonCache IsNot Nothing Then
-                        myJsonCache.ClearCache()
+                        myJsonCache.Dispose()
                         myJsonCache = Nothing
                     End If
                     If myScheduler IsNot Nothing Then
@@ -875,7 +874,7 @@ Namespace DataSyncService
                     End If
                 End If
             Catch ex As Exception
-                Console.WriteLine(ex.ToString)
+                WriteToEventLog(ex.ToString, EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
             End Try
 
             Return modVars.isAllowed

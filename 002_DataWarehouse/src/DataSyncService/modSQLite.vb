@@ -26,6 +26,9 @@ Module modSQLite
 
             End If
         Catch ex As Exception
+            WriteToEventLog(ex.ToString, EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
+            ' A database without its tables is not left behind for the next call to open.
+            clsFiles.DeleteFile(DBPath)
             Return Nothing
         End Try
 
@@ -53,7 +56,7 @@ Module modSQLite
                 End Using
             End Using
         Catch ex As Exception
-            Call WriteToEventLog("Error while trying to read results from statement: " & statement, EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
+            Call WriteToEventLog("Error while trying to read results from statement: " & statement & vbNewLine & vbNewLine & ex.ToString, EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
         End Try
 
         Return rval
