@@ -19,7 +19,7 @@ namespace SevenZip
         public SevenZipException(string message, Exception inner) : base(message, inner) { }
     }
 
-    public sealed class SevenZipExtractor
+    public sealed class SevenZipExtractor : IDisposable
     {
         private readonly string _archiveFile;
 
@@ -30,6 +30,9 @@ namespace SevenZip
 
         /// <summary>No native 7-zip library is loaded: SharpCompress is managed, so the path is not needed.</summary>
         public static void SetLibraryPath(string libraryPath) { }
+
+        /// <summary>The archive is opened and closed inside ExtractArchive: nothing to release here.</summary>
+        public void Dispose() { }
 
         public void ExtractArchive(string directory)
         {

@@ -28,10 +28,11 @@ Namespace DataSyncService
 				If System.IO.File.Exists(LocalFile) Then
 					modVars.WriteToEventLog("Extracting " & LocalFile & " to " & myExtractFolder, EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
 
-					Dim extractor As New SevenZip.SevenZipExtractor(LocalFile)
-					AddHandler extractor.Extracting, AddressOf ExtractingZip
-					AddHandler extractor.ExtractionFinished, AddressOf ExtractingZipFinished
-					extractor.ExtractArchive(myExtractFolder)
+					Using extractor As New SevenZip.SevenZipExtractor(LocalFile)
+						AddHandler extractor.Extracting, AddressOf ExtractingZip
+						AddHandler extractor.ExtractionFinished, AddressOf ExtractingZipFinished
+						extractor.ExtractArchive(myExtractFolder)
+					End Using
 
 					' The archive is deleted only after ExtractArchive returns. If extraction
 					' throws, the file stays.
