@@ -43,7 +43,7 @@ Public Class Form1
         Try
             Cursor = Cursors.WaitCursor
             Dim rtn As Boolean = False
-            WriteOutput("HostName:" & Dns.GetHostName().ToString)
+            WriteOutput("HostName:" & Dns.GetHostName())
             For Each ipaddress As IPAddress In Dns.GetHostEntry(Dns.GetHostName()).AddressList
                 WriteOutput("Address:" & ipaddress.ToString)
                 WriteOutput("AddressFamily:" & ipaddress.AddressFamily.ToString)
@@ -83,7 +83,6 @@ Public Class Form1
                 Dim ent_version As String = "-1"
                 ent_version = GetVersionFromXML(di.FullName)
                 Dim cat_path As String = di.FullName & "\Catalogs"
-                Dim lst_catalog_files As New List(Of String)
                 Dim catalog_directory As New DirectoryInfo(cat_path)
                 If catalog_directory.Exists = False Then Continue For
                 Dim insert_statement As String = ""
@@ -120,9 +119,9 @@ Public Class Form1
     End Sub
 
     Private Sub Button2_Click(sender As Object, e As EventArgs) Handles Button2.Click
-        Dim fileReader As String = If(System.Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) = "", Environment.GetEnvironmentVariable("ProgramFiles"), System.Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles)) & "\Configura Library Platform"
+        Dim templateFolder As String = If(System.Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) = "", Environment.GetEnvironmentVariable("ProgramFiles"), System.Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles)) & "\Configura Library Platform"
         Dim frmSave As New SaveFileDialog
-        frmSave.InitialDirectory = fileReader
+        frmSave.InitialDirectory = templateFolder
         frmSave.FileName = "Enterprises.txt"
         frmSave.Filter = "Text File (*.txt)|*.txt"
         If frmSave.ShowDialog = Windows.Forms.DialogResult.OK Then
@@ -135,10 +134,10 @@ Public Class Form1
         Dim base As String = ""
         base += If(System.Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) = "", Environment.GetEnvironmentVariable("ProgramFiles"), System.Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles))
         base += "\Configura Library Platform\Enterprises.txt"
-        Dim fileReader As New OpenFileDialog
-        fileReader.Filter = "Text File (*.txt)|*.txt"
-        If fileReader.ShowDialog = Windows.Forms.DialogResult.OK Then
-            System.IO.File.Copy(fileReader.FileName, base, True)
+        Dim frmOpen As New OpenFileDialog
+        frmOpen.Filter = "Text File (*.txt)|*.txt"
+        If frmOpen.ShowDialog = Windows.Forms.DialogResult.OK Then
+            System.IO.File.Copy(frmOpen.FileName, base, True)
         End If
         MsgBox("Done")
     End Sub
@@ -160,10 +159,7 @@ Public Class Form1
         Dim file_path As String = String.Format("{0}\manifest.xml", data_path)
         Try
             If File.Exists(file_path) = True Then
-                Dim xmlFile As New XmlDocument
-                Dim xDoc As XmlDocument
-                xDoc = ReadXML(file_path)
-                Return xDoc.SelectSingleNode("enterprise/version").InnerText
+                Return ReadXML(file_path).SelectSingleNode("enterprise/version").InnerText
             End If
         Catch ex As Exception
         End Try
@@ -218,8 +214,8 @@ Public Class Form1
         Try
             Cursor = Cursors.WaitCursor
             WriteOutput("Testing PMAccess Connection")
-            Dim connection_lock As Boolean = New Credentials.Legacy.Login().TestConnection
-            If connection_lock = True Then
+            Dim connection_ok As Boolean = New Credentials.Legacy.Login().TestConnection
+            If connection_ok = True Then
                 WriteOutput("OK")
             Else
                 WriteOutput("Failed")
@@ -283,7 +279,7 @@ Public Class Form1
         Return New SQLiteConnection(connection_string, True)
     End Function
     Public Sub CreateMasterDBTables(ByRef conn As SQLiteConnection)
-        Dim sql_statement = File.ReadAllText(Directory.GetParent(Reflection.Assembly.GetEntryAssembly.Location).FullName & "\\MasterSchema.sql")
+        Dim sql_statement = File.ReadAllText(Directory.GetParent(Reflection.Assembly.GetEntryAssembly.Location).FullName & "\MasterSchema.sql")
         Dim comm As New SQLiteCommand(sql_statement, conn)
         comm.ExecuteNonQuery()
         comm.Dispose()
