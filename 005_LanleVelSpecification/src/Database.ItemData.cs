@@ -35,7 +35,7 @@ namespace LanleVel.Specification
  
                 for (int i = 0; i < table.Rows.Count; i++)
                 {
-                    DataRow row = table.Rows[i] as DataRow;
+                    DataRow row = table.Rows[i];
                     DataDefinitions.ItemData data = new DataDefinitions.ItemData();
 
                     if (row["ID"] != System.DBNull.Value)
@@ -1044,8 +1044,7 @@ namespace LanleVel.Specification
         public string GetPartNameAndDescription(int in_partID)
         {            
             string returnString = "";
-            DataTable partTable = new DataTable();
-            partTable = GetItemData(in_partID);
+            DataTable partTable = GetItemData(in_partID);
             if(partTable.Rows.Count >0)
             {
                 returnString = (string)partTable.Rows[0]["PART_NUM"];
@@ -1062,8 +1061,7 @@ namespace LanleVel.Specification
         public string GetPartName(int in_partID)
         {
             string returnString = "";
-            DataTable partTable = new DataTable();
-            partTable = GetItemData(in_partID);
+            DataTable partTable = GetItemData(in_partID);
             if (partTable.Rows.Count > 0)
             {
                 returnString = (string)partTable.Rows[0]["PART_NUM"];
@@ -1079,8 +1077,7 @@ namespace LanleVel.Specification
         public string GetPartDescription(int in_partID)
         {
             string returnString = "";
-            DataTable partTable = new DataTable();
-            partTable = GetItemData(in_partID);
+            DataTable partTable = GetItemData(in_partID);
             if (partTable.Rows.Count > 0)
             {
                 returnString = (string)partTable.Rows[0]["PART_DESC"];

@@ -129,10 +129,8 @@ namespace LanleVel.Specification
                 command.Parameters.AddWithValue("@optionPrompt10", partSwathes.OptionPrompt10.ToString());
 
               
-                String query = command.CommandText;
 
-                var result = (int)PerformCommand(command);
-                return result;
+                return (int)PerformCommand(command);
             }
             catch (Exception ex)
             {
@@ -157,9 +155,7 @@ namespace LanleVel.Specification
                     + " distinct "
                     + "  NAME, IMAGE from Old_SWATCH_DATA;");
 
-                string sql = query;
-
-                PerformCommand(sql, "");
+                PerformCommand(query, "");
             }
             catch (Exception ex)
             {
@@ -294,8 +290,6 @@ namespace LanleVel.Specification
                 command.Parameters.AddWithValue("@Note3", in_projectCustomInfo.ProjectNote3);
                 command.Parameters.AddWithValue("@Note4", in_projectCustomInfo.ProjectNote4);
 
-                String query = command.CommandText;
-
                 result = (int)PerformCommand(command);
             }
             catch (Exception ex)
@@ -332,29 +326,25 @@ namespace LanleVel.Specification
                         var tmp = sqlReader["PROJECT_IMAGE1"];
                         if (tmp != System.DBNull.Value)
                         {
-                            byte[] pic = (byte[])tmp;
-                            in_customInfo.ProjectImage1 = pic;
+                            in_customInfo.ProjectImage1 = (byte[])tmp;
                         }
 
                         tmp = sqlReader["PROJECT_IMAGE2"];
                         if (tmp != System.DBNull.Value)
                         {
-                            byte[] pic = (byte[])tmp;
-                            in_customInfo.ProjectImage2 = pic;
+                            in_customInfo.ProjectImage2 = (byte[])tmp;
                         }
 
                         tmp = sqlReader["PROJECT_IMAGE3"];
                         if (tmp != System.DBNull.Value)
                         {
-                            byte[] pic = (byte[])tmp;
-                            in_customInfo.ProjectImage3 = pic;
+                            in_customInfo.ProjectImage3 = (byte[])tmp;
                         }
 
                         tmp = sqlReader["PROJECT_IMAGE4"];
                         if (tmp != System.DBNull.Value)
                         {
-                            byte[] pic = (byte[])tmp;
-                            in_customInfo.ProjectImage4 = pic;
+                            in_customInfo.ProjectImage4 = (byte[])tmp;
                         }
 
                         // DBNull.ToString() gives an empty string, so NULL notes come back as ""
@@ -481,10 +471,7 @@ namespace LanleVel.Specification
                 command.Parameters.AddWithValue("@img3", in_GroupInformation.Image3);
                 command.Parameters.AddWithValue("@img4", in_GroupInformation.Image4);
 
-                String query = command.CommandText;
-
-                var result = (int)PerformCommand(command);
-                return result;
+                return (int)PerformCommand(command);
             }
             catch (Exception ex)
             {
@@ -730,30 +717,26 @@ namespace LanleVel.Specification
                     var tmp = dt.Rows[0]["IMAGE1"];
                     if (tmp != System.DBNull.Value)
                     {
-                        byte[] pic = (byte[])tmp;
-                        groupingInfo.Image1 = pic;
+                        groupingInfo.Image1 = (byte[])tmp;
                     }
 
 
                     tmp = dt.Rows[0]["IMAGE2"];
                     if (tmp != System.DBNull.Value)
                     {
-                        byte[] pic = (byte[])tmp;
-                        groupingInfo.Image2 = pic;
+                        groupingInfo.Image2 = (byte[])tmp;
                     }
 
                     tmp = dt.Rows[0]["IMAGE3"];
                     if (tmp != System.DBNull.Value)
                     {
-                        byte[] pic = (byte[])tmp;
-                        groupingInfo.Image3 = pic;
+                        groupingInfo.Image3 = (byte[])tmp;
                     }
 
                     tmp = dt.Rows[0]["IMAGE4"];
                     if (tmp != System.DBNull.Value)
                     {
-                        byte[] pic = (byte[])tmp;
-                        groupingInfo.Image4 = pic;
+                        groupingInfo.Image4 = (byte[])tmp;
                     }
                 }
                 catch (Exception ex)
@@ -805,8 +788,6 @@ namespace LanleVel.Specification
                     command.Parameters.AddWithValue("@tag5", in_PictureData.Tag5);
                     command.Parameters.AddWithValue("@path", in_PictureData.FilePath);
                     command.Parameters.AddWithValue("@locked", in_PictureData.Lock);
-
-                    String query = command.CommandText;
 
                     result = (int)PerformCommand(command);
                 }

@@ -716,11 +716,10 @@ namespace LanleVel.Specification
         /// <returns></returns>
         public DataTable GetManufacturersByTag(string tagName, string tagValue)
         {
-            string tagColumnName = tagName;
             DataTable localTable = new DataTable();
             // DISTINCT returns each ENT_DESC only once, including a single null if some rows have
             // none.
-            string selection_command = "SELECT DISTINCT ENT_DESC FROM ITEM_DATA WHERE ITEM_DATA." + QuoteIdentifier(tagColumnName) + "='" + EscapeSqlValue(tagValue) + "' ; ";
+            string selection_command = "SELECT DISTINCT ENT_DESC FROM ITEM_DATA WHERE ITEM_DATA." + QuoteIdentifier(tagName) + "='" + EscapeSqlValue(tagValue) + "' ; ";
             FillData(selection_command, ref localTable);
             return localTable;
         }
