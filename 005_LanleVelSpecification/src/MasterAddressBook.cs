@@ -1223,8 +1223,7 @@ namespace LanleVel.Specification {
         /// New IDs are assigned, so repeating the import duplicates the rows.
         /// </summary>
         public DialogResult ImportCompanyAddressTable(string in_connection) {
-            List<CompanyInformation> cmpyAddress = new List<CompanyInformation>();
-            cmpyAddress = GetAllCompanyInfo(in_connection);
+            List<CompanyInformation> cmpyAddress = GetAllCompanyInfo(in_connection);
             if (cmpyAddress.Count > 0) {
                 foreach (var address in cmpyAddress) {
                     address.ID = InsertCompanyAddressSQLite(address);
