@@ -891,12 +891,12 @@ namespace LanleVel.Specification
                             data.Length = "";
                         }
 
-                        string ItemSchemaAssembly_IND_Tag = "INDTAG";
-                        // --- ItemSchemaAssembly_IND_Tag --------------------------------  
+                        string INDTAG = "INDTAG";
+                        // --- INDTAG --------------------------------  
 
-                        if (row[ItemSchemaAssembly_IND_Tag] != System.DBNull.Value)
+                        if (row[INDTAG] != System.DBNull.Value)
                         {
-                            data.IND_Tag = (String)row[ItemSchemaAssembly_IND_Tag];
+                            data.IND_Tag = (String)row[INDTAG];
                         }
                         else
                         {

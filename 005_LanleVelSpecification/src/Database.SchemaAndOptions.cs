@@ -571,7 +571,7 @@ namespace LanleVel.Specification
 
         public List<OptionClipboard> GetOptionClipboardList(string in_Name)
         {
-            List<OptionClipboard> dt = new List<OptionClipboard>();
+            List<OptionClipboard> clipboardList = new List<OptionClipboard>();
             try
             {
                 DataTable optClipboard = GetPartOptionClipboard(in_Name);
@@ -613,10 +613,10 @@ namespace LanleVel.Specification
                         obj.ClipboardOptionPrice = value.ToString();
 
 
-                    dt.Add(obj);
+                    clipboardList.Add(obj);
 
                 }
-                return dt;
+                return clipboardList;
             }
             catch (Exception ex)
             {

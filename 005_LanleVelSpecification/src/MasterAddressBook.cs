@@ -1825,8 +1825,8 @@ namespace LanleVel.Specification {
                     con.Open();
                     SQLiteDataReader reader = new SQLiteCommand("select profile from CUSTOMSIFCODES;", con).ExecuteReader();
                     while (reader.Read()) {
-                        string rdr = (reader["Profile"]).ToString();
-                        if (rdr != "") { customProfileName.Add(rdr); }
+                        string profileName = (reader["Profile"]).ToString();
+                        if (profileName != "") { customProfileName.Add(profileName); }
                     }
                     reader.Close();
                 }
@@ -1933,7 +1933,7 @@ namespace LanleVel.Specification {
         /// Clears orderTypeList. The order types are returned as a new list.
         /// </summary>
         public List<orderType> ReadOrderTYPE() {
-            List<orderType> companyType = new List<orderType>();
+            List<orderType> orderTypes = new List<orderType>();
             orderTypeList.Clear();
             try {
                 using (SQLiteConnection con = new SQLiteConnection(ConnectionString, true)) {
@@ -1941,11 +1941,11 @@ namespace LanleVel.Specification {
                     SQLiteDataReader reader = new SQLiteCommand("select * from ORDERTYPE;", con).ExecuteReader();
                     while (reader.Read()) {
                         orderType sType = new orderType( (reader["CODE"]).ToString(), (reader["DESCRIPTION"]).ToString());
-                        companyType.Add(sType);
+                        orderTypes.Add(sType);
                     }
                     reader.Close();
                 }
-                return companyType;
+                return orderTypes;
             }
             catch (SystemException se) {
                 se.Data.Add("ReadOrderTYPE", "ReadOrderTYPE");
