@@ -639,7 +639,7 @@ namespace LanleVel.Specification
                 cmd.Parameters.AddWithValue("@price", in_optionClipboard.ClipboardOptionPrice);
 
                 // The statement has no connection set here, so PerformCommand is expected to
-                // supply one. The (int) cast requires PerformCommand to return a boxed int.
+                // supply one. The (int) cast narrows the long rowid that PerformCommand returns.
                 return (int)PerformCommand(cmd);
             }
             catch (Exception ex)
