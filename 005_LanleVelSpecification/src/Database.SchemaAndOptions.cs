@@ -571,7 +571,7 @@ namespace LanleVel.Specification
 
         public List<OptionClipboard> GetOptionClipboardList(string in_Name)
         {
-            List<OptionClipboard> dt = new List<OptionClipboard>();
+            List<OptionClipboard> clipboardList = new List<OptionClipboard>();
             try
             {
                 DataTable optClipboard = GetPartOptionClipboard(in_Name);
@@ -613,10 +613,10 @@ namespace LanleVel.Specification
                         obj.ClipboardOptionPrice = value.ToString();
 
 
-                    dt.Add(obj);
+                    clipboardList.Add(obj);
 
                 }
-                return dt;
+                return clipboardList;
             }
             catch (Exception ex)
             {
@@ -639,7 +639,7 @@ namespace LanleVel.Specification
                 cmd.Parameters.AddWithValue("@price", in_optionClipboard.ClipboardOptionPrice);
 
                 // The statement has no connection set here, so PerformCommand is expected to
-                // supply one. The (int) cast requires PerformCommand to return a boxed int.
+                // supply one. The (int) cast narrows the long rowid that PerformCommand returns.
                 return (int)PerformCommand(cmd);
             }
             catch (Exception ex)
