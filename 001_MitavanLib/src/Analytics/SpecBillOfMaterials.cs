@@ -22,9 +22,9 @@ namespace Mitavan.Lib.Analytics
 
         private bool _disposed = false;
 
-        public SpecBillOfMaterials(SpecBOMHeaderData hd, bool processLocal = false, bool useRemoveTestServer=false)
+        public SpecBillOfMaterials(SpecBOMHeaderData hd, bool processLocal = false, bool useRemoteTestServer=false)
         {
-            sp = new Snowplow("Spec Application", processLocal, useRemoveTestServer);
+            sp = new Snowplow("Spec Application", processLocal, useRemoteTestServer);
 
             partData = new List<IContext>();
 
