@@ -83,11 +83,10 @@ namespace Mitavan.Lib.Analytics
         /// </summary>
         public bool Submit()
         {
-            bool r = true;
             sp.SubmitBOM(m_dataId, headerEventData, contextList);
             // clear data
             Clear();
-            return r;
+            return true;
         }
 
         #region IDispose implementation
