@@ -219,7 +219,7 @@ namespace Mitavan.Lib.Images
 
                 if (CropMe == true)
                 {
-                    g.DrawImage((Image)img,
+                    g.DrawImage(img,
                      new Rectangle(0, 0, targetWidth, targetHeight), // destination rectangle
                      0,                   // source x (start at left)
                      0,                  // source y (start at top)
@@ -229,7 +229,7 @@ namespace Mitavan.Lib.Images
                 }
                 else
                 {
-                    g.DrawImage((Image)img, new Rectangle(0, 0, targetWidth, targetHeight));
+                    g.DrawImage(img, new Rectangle(0, 0, targetWidth, targetHeight));
                 }
                 
                 outStream = new MemoryStream();
@@ -263,9 +263,7 @@ namespace Mitavan.Lib.Images
 
                 img.Save(outStream, ice, ps);
 
-                Image outImage = Image.FromStream(outStream);
-
-                return outImage;
+                return Image.FromStream(outStream);
             }
             catch (Exception ex)
             {
