@@ -36,7 +36,7 @@ namespace Mitavan.Lib.Credentials
                 return;
             ri = (RibbonItem)rib.GetItemByName(Name);
             frm = (Form)rib.Parent;
-            // added once: each click takes off what the last click added
+            // Each click first takes off the handlers the last click added, so each is added once.
             frm.LocationChanged -= Frm_LocationChanged;
             frm.SizeChanged -= Frm_SizeChanged;
             frm.Activated -= Frm_GotFocus;

@@ -41,7 +41,7 @@ namespace Mitavan.Lib.Credentials
 
             ri = (RibbonItem)rib.GetItemByName(this.Name);
             frm = (Form)rib.Parent;
-            // added once: each click takes off what the last click added
+            // Each click first takes off the handlers the last click added, so each is added once.
             frm.LocationChanged -= frm_LocationChanged;
             frm.SizeChanged -= frm_SizeChanged;
             frm.Activated -= frm_GotFocus;
