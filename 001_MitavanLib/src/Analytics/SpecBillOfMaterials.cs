@@ -22,9 +22,9 @@ namespace Mitavan.Lib.Analytics
 
         private bool _disposed = false;
 
-        public SpecBillOfMaterials(SpecBOMHeaderData hd, bool processLocal = false, bool useRemoveTestServer=false)
+        public SpecBillOfMaterials(SpecBOMHeaderData hd, bool processLocal = false, bool useRemoteTestServer=false)
         {
-            sp = new Snowplow("Spec Application", processLocal, useRemoveTestServer);
+            sp = new Snowplow("Spec Application", processLocal, useRemoteTestServer);
 
             partData = new List<IContext>();
 
@@ -83,11 +83,10 @@ namespace Mitavan.Lib.Analytics
         /// </summary>
         public bool Submit()
         {
-            bool r = true;
             sp.SubmitBOM(m_dataId, headerEventData, contextList);
             // clear data
             Clear();
-            return r;
+            return true;
         }
 
         #region IDispose implementation
