@@ -15,7 +15,7 @@ Imports System.Data.SQLite
 
 Namespace DataSyncService
     <ServiceBehavior(InstanceContextMode:=InstanceContextMode.Single, ConcurrencyMode:=ConcurrencyMode.Multiple, IncludeExceptionDetailInFaults:=True)>
-    Public Class DataSyncService
+    Partial Public Class DataSyncService
         Implements IDataSync, IDisposable
 
         ''' <summary>
