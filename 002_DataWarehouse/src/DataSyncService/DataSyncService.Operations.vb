@@ -360,7 +360,7 @@ Namespace DataSyncService
             modVars.client = modVars.m_callbackList.Find(Function(c As RegisteredClient) c.SystemName = systemName)
             If modVars.client IsNot Nothing Then
                 modVars.m_callbackList.Remove(modVars.client)
-                WriteToEventLog($"Connection {"Disconnected"}: {modVars.client.SystemName} ({modVars.client.IPAddress})", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+                WriteToEventLog($"Connection Disconnected: {modVars.client.SystemName} ({modVars.client.IPAddress})", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
                 WriteToEventLog("User connected to service: " & modVars.m_callbackList.Count, EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
             End If
         End Sub
@@ -593,7 +593,6 @@ Namespace DataSyncService
                      $"IncludeMaterials: {mysettings("IncludeMaterials")}{vbCrLf}" &
                      $"UseInitialZips: {mysettings("useInitialZips")}",
                      EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
-                Dim cleanup_schedule = My.Settings.CleanupSchedule.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture)
                 My.Settings.EnableSpeedLimit = mysettings("EnableSpeedLimit")
                 My.Settings.SpeedLimit = mysettings("SpeedLimit")
                 My.Settings.ManualProxyConfig = mysettings("ManualProxyConfig")
@@ -827,8 +826,7 @@ Namespace DataSyncService
         ''' <returns>JSON string with deprecation info or empty string if software is active</returns>
         Public Function CheckDeprecation() As String Implements IDataSync.CheckDeprecation
             Try
-                Dim deprecationResult = clsAWS.CheckDeprecation()
-                Return deprecationResult
+                Return clsAWS.CheckDeprecation()
             Catch ex As Exception
                 WriteToEventLog($"Error checking deprecation status: {ex.Message}", EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
                 Return ""

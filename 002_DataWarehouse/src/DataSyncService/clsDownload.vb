@@ -64,7 +64,7 @@ Public Class clsDownload
                 End If
 
                 Dim myfilename As String = $"{mycat.CatId}.zip"
-                Dim myurl As String = $"{linktype}/{mycat.EntId}/{EnterpriseHash(mycat.EntId.ToString)}/Catalogs/{myfilename}"
+                Dim myurl As String = $"{linktype}/{mycat.EntId}/{EnterpriseHash(mycat.EntId)}/Catalogs/{myfilename}"
                 Dim myfile As String = $"{data_path}\{mycat.EntId}\Catalogs\{myfilename}"
                 Dim myremoteurl As String = $"{s3_server}/{myurl}"
 
@@ -229,7 +229,7 @@ Public Class clsDownload
         End Try
 
         WriteToEventLog($"URL: {myurl}{vbNewLine}Filesize: {FormatBytes(fs)}")
-        Return Convert.ToInt64(fs)
+        Return fs
     End Function
 
 #Region "Downloading Files"
@@ -359,7 +359,7 @@ Public Class clsDownload
             ' not mistaken for a complete file.
             File.WriteAllText(dlInfo.LocalFile & ".err", message)
             clsFiles.DeleteFile(dlInfo.LocalFile)
-            UpdateStatusGUI(dlInfo.CatId.ToString, dlInfo.EntId.ToString)
+            UpdateStatusGUI(dlInfo.CatId, dlInfo.EntId)
         Catch ex As Exception
             WriteToEventLog(ex.ToString, EventLogEntryType.Error)
         End Try
@@ -398,7 +398,7 @@ Public Class clsDownload
                     ' Leaving here skips the counter reset below, so every later event retries the
                     ' update.
                     If ds.status.Rows.Count = 0 Then Exit Sub
-                    Dim rows As DataRow() = ds.status.Select($"CAT_ID='{dlInfo.CatId.ToString}' And ENT_ID='{dlInfo.EntId.ToString}'")
+                    Dim rows As DataRow() = ds.status.Select($"CAT_ID='{dlInfo.CatId}' And ENT_ID='{dlInfo.EntId}'")
                     If rows.Count <> 0 Then
                         Dim row As DataRow = rows.First
                         If Not row Is Nothing Then

@@ -74,7 +74,6 @@ Public Class clsScheduler
                 RescheduleJob(context)
                 Return Task.FromResult(0)
             End If
-            Dim myID As String = context.JobDetail.JobDataMap.GetInt("ID").ToString()
             Dim myName As String = context.JobDetail.Description
             WriteToEventLog("Running Scheduled Job: " & myName, EventLogEntryType.Information, _sEventLogName, _sSource, False)
             ' On failure the job returns without calling RescheduleJob. Its one-shot trigger
@@ -104,7 +103,6 @@ Public Class clsScheduler
                 RescheduleJob(context)
                 Return Task.FromResult(0)
             End If
-            Dim myID As String = context.JobDetail.JobDataMap.GetInt("ID").ToString()
             Dim myName As String = context.JobDetail.Description
             WriteToEventLog("Running Scheduled Job: " & myName, EventLogEntryType.Information, _sEventLogName, _sSource, False)
             ' Skipping does not reschedule the job. The daily cron trigger still fires again at
@@ -283,7 +281,6 @@ Public Class clsScheduler
                 Return
             End If
 
-            Dim myName As New ArrayList
             For Each myJobGroup In Await sched.GetJobGroupNames
                 ' GroupContains matches every group whose name contains this group name, not only
                 ' an exact match.

@@ -32,14 +32,12 @@ Module modHash
                 Using md5Crypto As New System.Security.Cryptography.MD5CryptoServiceProvider()
                     Dim hash() As Byte
                     hash = md5Crypto.ComputeHash(stream)
-                    Dim newhash As String
                     Dim sb As New System.Text.StringBuilder()
                     Dim i As Byte
                     For Each i In hash
                         sb.Append(i.ToString("x2").ToUpper())
                     Next
-                    newhash = sb.ToString()
-                    Return newhash
+                    Return sb.ToString()
                 End Using
             End Using
         Catch ex As Exception

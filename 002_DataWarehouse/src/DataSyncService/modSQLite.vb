@@ -33,8 +33,7 @@ Module modSQLite
         End Try
 
 
-        Dim sqlconn As New System.Data.SQLite.SQLiteConnection(dbConSTR, True)
-        Return sqlconn
+        Return New System.Data.SQLite.SQLiteConnection(dbConSTR, True)
     End Function
     Public Sub CreateMasterDBTables(ByRef conn As SQLite.SQLiteConnection)
         Dim sqlQuery As String = System.IO.File.ReadAllText(Directory.GetParent(System.Reflection.Assembly.GetEntryAssembly.Location).FullName & "\\MasterSchema.sql")
