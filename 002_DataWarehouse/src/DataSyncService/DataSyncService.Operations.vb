@@ -49,8 +49,8 @@ Namespace DataSyncService
 
             WriteToEventLog("Checking App Version", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
             'check for app updates
-            Dim login_response As Boolean = modVars.CheckForServerSoftwareUpdate()
-            If Not login_response Then
+            Dim server_reachable As Boolean = modVars.CheckForServerSoftwareUpdate()
+            If Not server_reachable Then
                 ' CheckAppUpdate returned false, indicating we couldn't reach the server - set offline mode
                 modVars.SetOfflineMode()
             Else
@@ -246,9 +246,9 @@ Namespace DataSyncService
                 WriteToEventLog("Service reset to initial state - ready for new operations", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
 
                 ' remove client if it already exists
-                Dim i As RegisteredClient = modVars.m_callbackList.Find(Function(c As RegisteredClient) c.SystemName = systemName)
-                If i IsNot Nothing Then
-                    modVars.m_callbackList.Remove(i)
+                Dim existing As RegisteredClient = modVars.m_callbackList.Find(Function(c As RegisteredClient) c.SystemName = systemName)
+                If existing IsNot Nothing Then
+                    modVars.m_callbackList.Remove(existing)
                     WriteToEventLog($"Removed existing connection for {systemName}", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
                 End If
 
@@ -443,8 +443,8 @@ Namespace DataSyncService
                 End SyncLock
 
                 'check if can access server
-                Dim login_response As Boolean = modVars.CheckForServerSoftwareUpdate()
-                If Not login_response Then
+                Dim server_reachable As Boolean = modVars.CheckForServerSoftwareUpdate()
+                If Not server_reachable Then
                     ' CheckAppUpdate returned false, indicating we couldn't reach the server
                     modVars.SetOfflineMode()
                     modVars.ImNotDownloading()

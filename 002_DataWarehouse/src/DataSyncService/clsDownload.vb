@@ -177,11 +177,11 @@ Public Class clsDownload
                 ' The total is only known after both loops have run, so the estimate is sent to
                 ' clients just before downloading starts.
                 TotalFileSize = CatalogFileSize + DataFileSize
-                Dim bw As String = FormatBytes(TotalFileSize)
-                Dim cs As String = FormatBytes(CatalogFileSize)
-                Dim ds As String = FormatBytes(DataFileSize)
-                WriteToEventLog($"Catalog Download Size: {cs}{vbNewLine}Data Download Size: {ds}{vbNewLine}Total Size: {bw}")
-                If m_callbackList.Count > 0 Then BroadcastToAllClients(Sub(cb) cb.BusyMessage("Estimated Download Size: " & bw))
+                Dim totalsize As String = FormatBytes(TotalFileSize)
+                Dim catalogsize As String = FormatBytes(CatalogFileSize)
+                Dim datasize As String = FormatBytes(DataFileSize)
+                WriteToEventLog($"Catalog Download Size: {catalogsize}{vbNewLine}Data Download Size: {datasize}{vbNewLine}Total Size: {totalsize}")
+                If m_callbackList.Count > 0 Then BroadcastToAllClients(Sub(cb) cb.BusyMessage("Estimated Download Size: " & totalsize))
                 DownloadFiles(downloadurls)
             Else
                 ' With nothing to download, ProgressCompleted is still raised so listeners can
@@ -387,11 +387,11 @@ Public Class clsDownload
         counter += 1
 
         ' The status table is written only at 100% or on every 10th event, which limits lock and
-        ' callback traffic. A Nothing percentage makes NewRow Nothing, and that counts as False.
-        Dim NewRow As Boolean? = progressPercentage = 100
-        NewRow = If(counter >= 10, True, NewRow)
+        ' callback traffic. A Nothing percentage makes writeStatus Nothing, and that counts as False.
+        Dim writeStatus As Boolean? = progressPercentage = 100
+        writeStatus = If(counter >= 10, True, writeStatus)
 
-        If NewRow Then
+        If writeStatus Then
             ' The lock serialises writes to the shared status rows.
             SyncLock locker
                 Try
