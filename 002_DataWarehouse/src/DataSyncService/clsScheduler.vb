@@ -21,7 +21,7 @@ Public Class clsScheduler
     ''' Quartz log provider that writes Information-level entries and above to the event log. It has
     ''' no nested or mapped contexts, so both context methods return Nothing.
     ''' </summary>
-    Private Class ConsoleLogProvider
+    Private Class EventLogProvider
         Implements ILogProvider
 
         Private Function GetLogger(name As String) As Logger Implements ILogProvider.GetLogger
