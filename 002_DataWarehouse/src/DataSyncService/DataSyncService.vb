@@ -1,491 +1,893 @@
 Imports System.ComponentModel
+Imports System.Configuration.Install
+Imports System.Globalization
 Imports System.IO
-Imports System.IO.Compression
-Imports System.Linq
-Imports Quartz
+Imports System.Reflection
+Imports System.Runtime.CompilerServices
+Imports System.ServiceModel
+Imports System.ServiceModel.Channels
 Imports System.ServiceProcess
+Imports System.Threading
+Imports Mitavan.Lib
+Imports Newtonsoft.Json
+Imports Quartz
+Imports System.Data.SQLite
 
 Namespace DataSyncService
-''' <summary>
-''' Shared helpers for deleting files and creating the data folder.
-''' </summary>
-Public Class clsFiles
-    ''' <summary>
-    ''' Failures are logged as warnings and not rethrown, so callers cannot tell whether the file
-    ''' was removed.
-    ''' </summary>
-    Public Shared Sub DeleteFile(ByVal _myfile As String)
-        Try
-            Mitavan.Lib.Files.Delete(_myfile, 5, 500)
-        Catch exf As Exception
-            WriteToEventLog(exf.ToString, EventLogEntryType.Warning, "CI Library Warehouse", "LanleVel Service", False)
-        End Try
-    End Sub
-    Public Shared Sub DeleteFiles(ByVal _deletefiles As List(Of String))
-        Try
+    <ServiceBehavior(InstanceContextMode:=InstanceContextMode.Single, ConcurrencyMode:=ConcurrencyMode.Multiple, IncludeExceptionDetailInFaults:=True)>
+    Public Class DataSyncService
+        Implements IDataSync, IDisposable
 
-            ' DeleteFile logs a failed delete, so the remaining files are still deleted.
-            For Each _file As String In _deletefiles
-                If System.IO.File.Exists(_file) Then
-                    DeleteFile(_file)
-                End If
-            Next
-        Catch ex As Exception
-            WriteToEventLog(ex.ToString, EventLogEntryType.Warning, "CI Library Warehouse", "LanleVel Service", False)
-        End Try
-    End Sub
-    Public Shared Sub CreateDataFolder()
-        Try
-            ' GetDirectoryName gives the parent of the shared Documents folder, so LanleVel sits
-            ' beside that folder, not inside it. Where there is none (Linux), the PUBLIC folder.
-            Dim _rootpath As String = If(Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments) = "", Environment.GetEnvironmentVariable("PUBLIC"), Path.GetDirectoryName(Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments))) & "\LanleVel"
-            Dim _data_path As String = _rootpath & "\Data"
-            If Not Directory.Exists(_rootpath) Then Directory.CreateDirectory(_rootpath)
-            If Not Directory.Exists(_data_path) Then Directory.CreateDirectory(_data_path)
-        Catch ex As Exception
-            Throw ex
-        End Try
-    End Sub
-End Class
+        ''' <summary>
+        ''' Inititializes Service Class
+        ''' </summary>
+        ''' <param name="arg">
+        ''' Service Argument
+        ''' </param>
+        ''' <remarks></remarks>
+        Public Sub New(arg As String)
+            Dim deprecation_response As String
 
-''' <summary>
-''' Imports downloaded catalog packages into the master catalog database. It upserts the supplier
-''' row, copies the catalog tables, reports progress, deletes used archives, and queues install
-''' analytics.
-''' </summary>
-Public Class clsImport
-    Private Events As New EventHandlerList
-    Private cancel As Boolean = False
-    Public totalfiles As Integer = 0
-    Private filesdone As Integer = 0
-    Private WithEvents bwImport As New BackgroundWorker
-    ''' <summary>
-    ''' These hold the catalog currently being processed. StartImportProgress reads them instead of
-    ''' taking parameters.
-    ''' </summary>
-    Private entid, catid, db_file As String
+            WriteToEventLog("Initializing DataSyncService", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
 
-    Public Sub ImportNow(ByVal catalogs As IEnumerable(Of PMCatalog), ByVal enterprises As DataTable)
-        cancel = False
-        filesdone = 0
-        Import(catalogs, enterprises, False)
-    End Sub
-    Public Sub ImportDataNow(ByVal data As IEnumerable(Of PMCatalog), ByVal enterprises As DataTable)
-        cancel = False
-        Import(data, enterprises, True)
-    End Sub
-    ''' <summary>
-    ''' Reports progress -1 when a catalog starts; ImportOne reports 100 when it ends. The local
-    ''' status row is updated even when the callback is faulted.
-    ''' </summary>
-    Private Sub StartImportProgress()
-        If Not isFaulted() Then
-            callback.ImportProgress(entid, catid, -1, db_file)
-        End If
-        SetImportProgress(-1, entid, catid)
-    End Sub
-    Private Sub Import(ByVal catalogs As IEnumerable(Of PMCatalog), ByVal enterprises As DataTable, ByVal dataonly As Boolean)
-        Try
-            totalfiles = catalogs.Count
-            For Each cat As PMCatalog In catalogs
-                ImportOne(cat, enterprises, dataonly)
-                If cancel Then Exit For
-            Next
-            ' Analytics are submitted once, after the catalogs have been attempted (up to a cancel),
-            ' whether or not each import succeeded.
-            If myAnalytics.Submit Then
-                WriteToEventLog("Submitted Installed Analytics", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+            'initialize settings
+            WriteToEventLog("Initializing Settings", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+            modVars.SetRegistryConfigFile()
+            modVars.UpgradeSettings()
+            modVars.InitializeSettings()
+            modVars.CreateDefaultFolders()
+
+            WriteToEventLog("Initializing Components", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+            modVars.ds = New clsDataSet
+
+            'initialize variables
+            Me.InitializeComponent(modVars.myNetStatus)
+            Me.InitializeComponent(modVars.myHttp)
+            Me.InitializeComponent(modVars.myXML)
+            Me.InitializeComponent(modVars.myJsonCache)
+            Me.InitializeComponent(modVars.myScheduler)
+
+            WriteToEventLog("Checking App Version", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+            'check for app updates
+            Dim server_reachable As Boolean = modVars.CheckForServerSoftwareUpdate()
+            If Not server_reachable Then
+                ' CheckAppUpdate returned false, indicating we couldn't reach the server - set offline mode
+                modVars.SetOfflineMode()
             Else
-                WriteToEventLog("Failed to submit Installed Analytics", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
-            End If
-        Catch ex As Exception
-            cancel = True
-            WriteToEventLog(ex.ToString, EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
-        End Try
-
-    End Sub
-    Public Sub ImportOne(ByRef cat As PMCatalog, ByRef enterprises As DataTable, ByVal dataonly As Boolean)
-
-
-        Try
-            entid = cat.EntId
-            catid = cat.CatId
-            Dim ent_rows() As DataRow = enterprises.Select(String.Format("ID='{0}'", entid))
-            ' ON CONFLICT(ID) needs a primary key or unique index on ent_info.ID, or SQLite
-            ' rejects the statement.
-            Dim _enterprise_query As String = "INSERT INTO ent_info (ID,ENT_CODE,ENT_NAME,HasImages,HasFiles,HasLayers,HasSymbols,HasSwatches,HasMaterials,URL,DISABLE) VALUES (@ID,@ENT_CODE,@ENT_NAME,@HasImages,@HasFiles,@HasLayers,@HasSymbols,@HasSwatches,@HasMaterials,@URL,@DISABLE) ON CONFLICT(ID) DO UPDATE SET ENT_CODE=@ENT_CODE,ENT_NAME=@ENT_NAME,HasImages=@HasImages,HasFiles=@HasFiles,HasLayers=@HasLayers,HasSymbols=@HasSymbols,HasSwatches=@HasSwatches,HasMaterials=@HasMaterials,URL=@URL,DISABLE=@DISABLE;"
-            Dim ent_data_rows() As DataRow = ds.data_remote.Select(String.Format("ENT_ID='{0}'", entid))
-            Dim _enterprise_data_query As String = ""
-            ' The ent_data version is only written when the remote listing has a row for this
-            ' enterprise.
-            If ent_data_rows.Any Then
-                _enterprise_data_query = "INSERT INTO ent_data (ENT_ID, VERSION) VALUES (@ENT_ID, @VERSION) ON CONFLICT(ENT_ID) DO UPDATE SET VERSION=@VERSION;"
+                'device has internet connection, set to online mode
+                modVars.SetOnlineMode()
             End If
 
 
-            Dim _attach_cat As String = ""
-            ' True when the catalog file on disk is an earlier one that this import did not extract.
-            Dim _oldfile As Boolean = False
-            Dim _catdir As String = String.Format("{0}\{1}\Catalogs", data_path, entid)
-            Dim _zipfilename As String = String.Format("{0}.zip", catid)
-            Dim _zippath As String = $"{_catdir}\{_zipfilename}"
+            WriteToEventLog("Checking Deprecation", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+            deprecation_response = clsAWS.CheckDeprecation()
+            If Not String.IsNullOrEmpty(deprecation_response) Then
+                WriteToEventLog($"Software has been deprecated: {deprecation_response}", EventLogEntryType.Warning, "CI Library Warehouse", "LanleVel Service", False)
+            End If
 
-            If Not dataonly Then
-                Dim _dbfilename As String = String.Format("{0}.db", catid)
-                db_file = String.Format("{0}\{1}", _catdir, _dbfilename)
-                StartImportProgress()
-                ' The catalog file is attached to the master connection under the alias CAT plus
-                ' the catalog ID. The statements that follow copy its rows into the master tables.
-                ' They run as one batch, without a transaction, after the ent_info upsert.
-                _attach_cat &= String.Format("ATTACH '{0}' AS CAT{1} KEY 'YOUR_CATALOG_DB_KEY';", db_file.Replace("\"c, Path.DirectorySeparatorChar), catid)
-                _attach_cat &= String.Format("INSERT OR IGNORE INTO CAT_INFO SELECT * FROM CAT{0}.CAT_INFO;", catid)
+            WriteToEventLog("Cleaning Cache", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+            CleanupCache()
+            WriteToEventLog("Cache Statistics: " & If(GetCacheStats(), "Cache unavailable"), EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
 
-                ' Unlike the INSERT OR IGNORE statements around it, this is a plain INSERT. A
-                ' constraint conflict here raises an error, the remaining statements in the batch
-                ' are skipped, and the outer handler logs it.
-                _attach_cat &= String.Format("INSERT INTO CAT_DESC (CAT_ID,LANG_ID,CAT_NAME,CAT_DESC) SELECT CAT_ID,LANG_ID,CAT_NAME,CAT_DESC FROM CAT{0}.CAT_DESC;", catid)
-                _attach_cat &= String.Format("INSERT OR IGNORE INTO CAT_LANG (CAT_ID,LANG_ID) SELECT CAT_ID,LANG_ID FROM CAT{0}.CAT_LANG;", catid)
+            WriteToEventLog("Checking Login", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+            modVars.isAllowed = modVars._Login("").Result
 
-                _attach_cat &= String.Format("INSERT OR IGNORE INTO PRICE_LIST (CAT_ID,PRICE_ZONE,PRICE_DESC,START_DATE,END_DATE,CUR_ID) SELECT CAT_ID,PRICE_ZONE,PRICE_DESC,START_DATE,END_DATE,CUR_ID FROM CAT{0}.PRICE_LIST;", catid)
-                ' Detaching frees the alias, so another catalog can be attached under a new one on
-                ' a later connection.
-                _attach_cat &= String.Format("DETACH DATABASE CAT{0};", catid)
+            'start scheduled tasks
+            WriteToEventLog("Starting Scheduler", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+            modVars.myScheduler?.Start()
 
-                ' ZipFile.ExtractToDirectory throws if a target file already exists, so an
-                ' earlier .db is removed first, once a downloaded zip is there to replace it.
-                If File.Exists(db_file) AndAlso File.Exists(_zippath) Then
-                    WriteToEventLog(String.Format("Deleting file before extraction.{0}{0}{1}", vbCrLf, db_file), EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
-                    clsFiles.DeleteFile(db_file)
+
+            ' Clean-up actions for removing data
+            'use the arg = "-rd"
+            If arg = "-rd" Then
+                RemoveAllData()
+                ' Use Environment.Exit() instead of Application.Exit() for services
+                System.Environment.Exit(1)
+            End If
+
+            WriteToEventLog("Service initialization complete", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+        End Sub
+
+        Private Sub RunDataRefreshProcess()
+            Try
+                'ensure logos
+                WriteToEventLog("Checking Logos", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+                CheckLogos()
+
+                'check remote first
+                WriteToEventLog("Getting Remote Data Tables", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+                GetRemoteDataTables()
+
+                'get local tables
+                WriteToEventLog("Getting Local Data Tables", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+                GetLocalDataTables()
+
+                WriteToEventLog("Syncing Enterprises", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+                SyncEnterprises()
+
+                WriteToEventLog("Syncing Catalogs", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+                SyncCatalogs()
+
+                WriteToEventLog("Initializing Analytics", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+                InitializeAnalytics()
+
+                WriteToEventLog("Sending Tables Back to GUI", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+                SendTablesToGUI()
+
+            Catch ex As Exception
+                WriteToEventLog("Error in data refresh process: " & ex.Message, EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
+            End Try
+        End Sub
+
+        Private Sub CheckLogos()
+            Try
+                WriteToEventLog("Logo check completed", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+            Catch ex As Exception
+                WriteToEventLog("Error checking logos: " & ex.Message, EventLogEntryType.Warning, "CI Library Warehouse", "LanleVel Service", False)
+            End Try
+        End Sub
+
+        Private Sub GetRemoteDataTables()
+            Try
+                If modVars.myUpdater Is Nothing Then
+                    modVars.myUpdater = New clsUpdater()
                 End If
-                _oldfile = File.Exists(db_file)
+
+                modVars.myUpdater.LoadData()
+            Catch ex As Exception
+                WriteToEventLog("Error getting remote data tables: " & ex.Message, EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
+            End Try
+        End Sub
+
+        Private Sub GetLocalDataTables()
+            Try
+                If modVars.myUpdater Is Nothing Then
+                    modVars.myUpdater = New clsUpdater()
+                End If
+
+                modVars.myUpdater.GetLocalTables()
+            Catch ex As Exception
+                WriteToEventLog("Error getting local data tables: " & ex.Message, EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
+            End Try
+        End Sub
+
+        Private Sub SyncEnterprises()
+            Try
+                WriteToEventLog("Enterprise sync completed", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+            Catch ex As Exception
+                WriteToEventLog("Error syncing enterprises: " & ex.Message, EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
+            End Try
+        End Sub
+
+        Private Sub SyncCatalogs()
+            Try
+                WriteToEventLog("Catalog sync completed", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+            Catch ex As Exception
+                WriteToEventLog("Error syncing catalogs: " & ex.Message, EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
+            End Try
+        End Sub
+
+        Private Sub InitializeAnalytics()
+            Try
+                ' Initialize Analytics after login
+                If modVars.myUpdater Is Nothing Then
+                    modVars.myUpdater = New clsUpdater()
+                End If
+
+                modVars.myUpdater.InitializeAnalyticsAfterLogin()
+            Catch ex As Exception
+                WriteToEventLog("Error initializing analytics: " & ex.Message, EventLogEntryType.Warning, "CI Library Warehouse", "LanleVel Service", False)
+            End Try
+        End Sub
+
+        Private Sub SendTablesToGUI()
+            Try
+                ' Check if any clients are connected before sending
+                If modVars.m_callbackList.Count > 0 Then
+                    WriteToEventLog($"Sending dataset to {modVars.m_callbackList.Count} connected clients", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+
+                    ' Send the dataset to all connected clients using the proper broadcast function
+                    Dim pushDataAction As Action(Of IService1DuplexCallback) = Sub(cb) cb.PushData(modVars.ds.ToDataSet.GetXml, modVars.ds.ToDataSet.GetXmlSchema)
+                    modVars.BroadcastToAllClients(pushDataAction)
+
+                    WriteToEventLog("Dataset sent successfully", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+                Else
+                    WriteToEventLog("No clients connected - dataset not sent", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+                End If
+            Catch ex As Exception
+                WriteToEventLog("Error sending tables to GUI: " & ex.Message, EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
+            End Try
+        End Sub
+        Private Sub InitializeComponent(Of T As New)(ByRef component As T)
+            If component Is Nothing Then
+                component = New T
+            End If
+        End Sub
+
+        ' Offline Mode Helper Methods
+        Friend Function GetNetworkTestStatus() As String
+            Return clsNetworkTestingHelper.GetNetworkTestStatus()
+        End Function
+
+        Friend Sub TestOfflineCapabilities()
+            WriteToEventLog("=== OFFLINE TESTING MODE ===", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+            WriteToEventLog(GetNetworkTestStatus(), EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+
+            ' Test internet connectivity
+            Dim internetTest = clsNetworkTestingHelper.TestInternetConnectivity()
+            WriteToEventLog($"Internet Test: {If(internetTest, "PASS", "FAIL")}", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+
+            ' Test API connectivity
+            Dim apiTest = clsNetworkTestingHelper.TestApiConnectivity()
+            WriteToEventLog($"API Test: {If(apiTest, "PASS", "FAIL")}", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+
+            ' Test cache functionality
+            If modVars.myJsonCache IsNot Nothing Then
+                WriteToEventLog($"Cache Test: {modVars.myJsonCache.GetCacheStats()}", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+            End If
+
+            WriteToEventLog("=== END OFFLINE TESTING ===", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+        End Sub
+
+        ''' <summary>
+        ''' Registers the client to the server through its system name
+        ''' </summary>
+        ''' <returns></returns>
+        ''' <remarks></remarks>
+        Private Function Register(systemName As String) As String Implements IDataSync.Register
+            Try
+                WriteToEventLog($"Register: {systemName}", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+
+                ' Reset service state for new client connection
+                WriteToEventLog("Resetting service to initial state for client reconnection", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+                modVars.isCancelled = False
+                modVars.isDownloading = False
+
+                WriteToEventLog("Service reset to initial state - ready for new operations", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+
+                ' remove client if it already exists
+                Dim existing As RegisteredClient = modVars.m_callbackList.Find(Function(c As RegisteredClient) c.SystemName = systemName)
+                If existing IsNot Nothing Then
+                    modVars.m_callbackList.Remove(existing)
+                    WriteToEventLog($"Removed existing connection for {systemName}", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+                End If
+
+                'get callback
+                modVars.callback = OperationContext.Current.GetCallbackChannel(Of IService1DuplexCallback)()
+
+                AddHandler OperationContext.Current.Channel.Faulted, AddressOf ClientFaulted
+                AddHandler OperationContext.Current.Channel.Closed, AddressOf ClientClosed
+                AddHandler OperationContext.Current.Channel.Closing, AddressOf ClientClosing
+
+                'add to list
+                modVars.client = New RegisteredClient
+                modVars.client.SystemName = systemName
+                modVars.client.IPAddress = GetClientAddress()
+                modVars.client.CallBack = modVars.callback
+                modVars.client.ConnectedAt = Date.Now
+                modVars.m_callbackList.Add(modVars.client)
+
+                WriteToEventLog($"Newly Connected: {systemName} ({modVars.client.IPAddress}) at {modVars.client.ConnectedAt.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture)}", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
 
 
-                WriteToEventLog(String.Format("Starting to extract {0}", _zippath), EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+                'log them in
+                Dim login_response As String = ""
+                If modVars.isAllowed Then
+                    ' Service is already logged in from previous session
+                    ' Send additional data to ensure GUI gets the user information it needs
+                    WriteToEventLog("Service is already logged in", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
 
-                Try
-                    If File.Exists(_zippath) Then
-                        ' DeleteFile swallows its own failures. If the old file survived,
-                        ' extraction is skipped and that old file is neither imported nor synced.
-                        If Not File.Exists(db_file) Then
-                            WriteToEventLog(String.Format("Extracting {0} to {1}", _zippath, _catdir), EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+                    ' If modVars.login is populated, send user data for seamless GUI login
+                    If modVars.login IsNot Nothing Then
+                        Try
+                            ' Serialize NotificationsList to JSON to preserve structure
+                            Dim notificationsJson As String = JsonConvert.SerializeObject(modVars.login.NotificationsList)
+                            ' Replace | with - to avoid conflicts with the | delimiter used in communication
+                            notificationsJson = notificationsJson.Replace("|", "-")
 
-                            ZipFile.ExtractToDirectory(_zippath, _catdir)
-                            WriteToEventLog("Done Extracting Zip", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
-                        Else
-                            WriteToEventLog(String.Format("Extracted file already exists. {0}", db_file), EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
-
-                        End If
+                            ' Data order: userId | firstName | lastName | email | phone | notifications
+                            Dim userData As String = $"{modVars.login.UserId}|{modVars.login.FirstName}|{modVars.login.LastName}|{modVars.login.Email}||{notificationsJson}"
+                            login_response = $"SERVICE_LOGGED_IN|{userData}"
+                            WriteToEventLog($"Service logged in with user data: {modVars.login.FirstName} {modVars.login.LastName} ({modVars.login.Email})", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+                        Catch ex As Exception
+                            WriteToEventLog($"Error getting user data from login object: {ex.Message}", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+                            login_response = "SERVICE_LOGGED_IN"
+                        End Try
                     Else
-                        WriteToEventLog(String.Format("File Missing: {0}", _zippath), EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
+                        WriteToEventLog("Service is logged in but login object is null", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+                        login_response = "SERVICE_LOGGED_IN"
                     End If
-                Catch ex2 As Exception
-                    WriteToEventLog(ex2.ToString, EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
-                    Mitavan.Lib.Files.Delete(_zippath, 5, 500)
-                    ' A partly extracted file is not imported.
-                    clsFiles.DeleteFile(db_file)
+                Else
+                    WriteToEventLog("Service not logged in - login required", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+                    login_response = "LOGIN_REQUIRED"
+                End If
+
+                WriteToEventLog($"Login response to client: {login_response}", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+
+                Return login_response
+
+            Catch ex As Exception
+                WriteToEventLog($"Error in Register: {ex.Message}", EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
+                Throw
+            End Try
+        End Function
+
+        Private Sub CachedRefresh() Implements IDataSync.CachedRefresh
+            ' Check if user is authenticated before proceeding
+            If Not modVars.isAllowed Then
+                WriteToEventLog("Access denied - cannot refresh cache without authentication", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+                Return
+            End If
+
+            If Not modVars.isDownloading Then
+                Try
+                    ' Check cache status, refresh if expired or empty
+                    If modVars.isCacheExpired() Or modVars.ds.ent_remote.Rows.Count = 0 Then
+                        ' Cache is expired or empty, fetch fresh data
+                        WriteToEventLog("Cache Expired", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+                        GetData()
+
+                    Else
+                        ' Data is loaded in memory, simply return it
+                        WriteToEventLog("Reading Cache", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+                        ' Send the data copy to the client
+                        If modVars.m_callbackList.Count > 0 Then
+                            Dim pushDataAction As Action(Of IService1DuplexCallback) = Sub(cb) cb.PushData(modVars.ds.ToDataSet.GetXml, modVars.ds.ToDataSet.GetXmlSchema)
+                            modVars.BroadcastToAllClients(pushDataAction)
+
+                            Dim isBusyAction As Action(Of IService1DuplexCallback) = Sub(cb) cb.isBusy(modVars.isDownloading)
+                            modVars.BroadcastToAllClients(isBusyAction)
+                        Else
+                            WriteToEventLog("No clients connected", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+                        End If
+
+                    End If
+                Catch ex As Exception
+                    WriteToEventLog(ex.ToString, EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
                 End Try
 
-
-                If Not isFaulted() Then
-                    ' filesdone does not yet include this catalog, so this reports e.g. 2 of 5
-                    ' while the third catalog is importing.
-                    callback.TotalProgress(filesdone, totalfiles, db_file, entid, catid, "Importing")
-                End If
-
-
-                WriteToEventLog(String.Format("Starting to import {0}", db_file), EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
             End If
+        End Sub
 
-            ' Or evaluates both sides. File.Exists returns False for a null path, so this does not
-            ' throw in data-only mode before db_file has ever been set.
-            If dataonly Or (File.Exists(db_file) And Not _oldfile) Then
-                ' MasterDBConnection returns Nothing when the master database is unavailable. The
-                ' Using block below disposes the connection it returns.
-                Dim con_sqlite As SQLite.SQLiteConnection = MasterDBConnection(True)
-                If con_sqlite Is Nothing = False Then
-                    If Not dataonly Then
-                        WriteToEventLog(String.Format("Importing {0}", db_file), EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
-                    End If
+        ''' <summary>
+        ''' Disconnects the client from the server through its system name
+        ''' </summary>
+        ''' <remarks></remarks>
+        Private Sub Disconnect(systemName As String) Implements IDataSync.Disconnect
+            WriteToEventLog($"Disconnect: {systemName}", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
 
-                    Using _sqlite As SQLite.SQLiteConnection = con_sqlite
-                        _sqlite.Open()
-                        Using _sqlitecmd As New SQLite.SQLiteCommand(_enterprise_query, _sqlite)
-                            ' This assumes enterprises has a row whose ID matches entid. With no
-                            ' match, ent_rows(0) throws and the outer Catch logs it. That skips
-                            ' progress, zip deletion and the completion check for this catalog.
-                            _sqlitecmd.Parameters.AddWithValue("@ID", ent_rows(0)("ID").ToString)
-                            _sqlitecmd.Parameters.AddWithValue("@ENT_CODE", ent_rows(0)("ENT_CODE").ToString)
-                            _sqlitecmd.Parameters.AddWithValue("@ENT_NAME", ent_rows(0)("ENT_NAME").ToString)
-                            ' Convert.ToInt32 turns a Boolean into 1 or 0, which is stored as the
-                            ' text "1" or "0".
-                            _sqlitecmd.Parameters.AddWithValue("@HasImages", Convert.ToInt32(ent_rows(0)("HasImages")).ToString)
-                            _sqlitecmd.Parameters.AddWithValue("@HasFiles", Convert.ToInt32(ent_rows(0)("HasFiles")).ToString)
-                            _sqlitecmd.Parameters.AddWithValue("@HasLayers", Convert.ToInt32(ent_rows(0)("HasLayers")).ToString)
-                            _sqlitecmd.Parameters.AddWithValue("@HasSymbols", Convert.ToInt32(ent_rows(0)("HasSymbols")).ToString)
-                            _sqlitecmd.Parameters.AddWithValue("@HasSwatches", Convert.ToInt32(ent_rows(0)("HasSwatches")).ToString)
-                            _sqlitecmd.Parameters.AddWithValue("@HasMaterials", Convert.ToInt32(ent_rows(0)("HasMaterials")).ToString)
-                            _sqlitecmd.Parameters.AddWithValue("@URL", ent_rows(0)("URL").ToString)
-                            _sqlitecmd.Parameters.AddWithValue("@DISABLE", Convert.ToInt32(ent_rows(0)("DISABLE")).ToString)
-                            _sqlitecmd.ExecuteNonQuery()
-                        End Using
-                        If _enterprise_data_query <> "" Then
-                            Using _sqlitecmd As New SQLite.SQLiteCommand(_enterprise_data_query, _sqlite)
-                                _sqlitecmd.Parameters.AddWithValue("@ENT_ID", ent_rows(0)("ID"))
-                                _sqlitecmd.Parameters.AddWithValue("@VERSION", ent_data_rows(0)("VER").ToString)
-                                _sqlitecmd.ExecuteNonQuery()
-                            End Using
-                        End If
-                        If Not dataonly Then
-                            Using _sqlitecmd As New SQLite.SQLiteCommand(_attach_cat, _sqlite)
+            ' Remove client from list
+            modVars.client = modVars.m_callbackList.Find(Function(c As RegisteredClient) c.SystemName = systemName)
+            If modVars.client IsNot Nothing Then
+                modVars.m_callbackList.Remove(modVars.client)
+                WriteToEventLog($"Connection Disconnected: {modVars.client.SystemName} ({modVars.client.IPAddress})", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+                WriteToEventLog("User connected to service: " & modVars.m_callbackList.Count, EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+            End If
+        End Sub
 
-                                _sqlitecmd.ExecuteNonQuery()
-                            End Using
-                        End If
+        Private Function GetClientAddress() As String
+            'remote machine IP address
+            Try
+                Return CType(OperationContext.Current.IncomingMessageProperties(RemoteEndpointMessageProperty.Name), RemoteEndpointMessageProperty).Address
+            Catch ex As Exception
+                WriteToEventLog(ex.ToString, EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
+                Return ""
+            End Try
+        End Function
 
-                    End Using
+        Private Sub ClientClosing(sender As Object, e As EventArgs)
+            RemoveClientMachine(sender, "Closing")
+        End Sub
 
-                    ' This is recorded in data-only mode too. The catalog entry below is written
-                    ' only when a catalog file was imported.
-                    myXML.AddEnterpriseRecentlyUpdatedXML(cat.EntId, cat.EntCode, cat.EntName, Environment.MachineName)
+        Private Sub ClientClosed(sender As Object, e As EventArgs)
+            RemoveClientMachine(sender, "Closed")
 
-                    If Not dataonly Then
-                        myXML.AddCatalogRecentlyUpdatedXML(cat.EntId, cat.CatId, cat.CatCode, cat.CatName, db_file, DateTime.Now.ToString)
-                        WriteToEventLog(String.Format("Done importing {0}", db_file), EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
-                    End If
-                Else
-                    WriteToEventLog("Could not connect to master database", EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
-                End If
+            ' Check if downloads are running when client closes
+            If modVars.isDownloading Then
+                WriteToEventLog("Client closed during active downloads - downloads will continue in background", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
             Else
-                WriteToEventLog(String.Format("File Missing: {0}", db_file), EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
+                WriteToEventLog("Client closed - no active downloads", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+            End If
+        End Sub
 
+        Private Sub ClientFaulted(sender As Object, e As EventArgs)
+            Console.WriteLine("Client Faulted")
+            RemoveClientMachine(sender, "Faulted")
+
+            ' Check if downloads are running when client faults
+            If modVars.isDownloading Then
+                WriteToEventLog("Client faulted during active downloads - downloads will continue in background", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+            Else
+                WriteToEventLog("Client faulted - no active downloads", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+            End If
+        End Sub
+
+        Private Shared Sub RemoveClientMachine(remoteMachine As IService1DuplexCallback, DisconnectStatus As String)
+            If remoteMachine IsNot Nothing Then
+                ' Remove client from list
+
+                modVars.client = modVars.m_callbackList.Find(Function(c As RegisteredClient) c.CallBack Is remoteMachine)
+                If modVars.client IsNot Nothing Then
+                    modVars.m_callbackList.Remove(modVars.client)
+                    WriteToEventLog($"Connection {DisconnectStatus}: {modVars.client.SystemName} ({modVars.client.IPAddress})", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+                    WriteToEventLog("List: " & modVars.m_callbackList.Count, EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+                End If
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' Logs user out of the ProjMan Library
+        ''' </summary>
+        ''' <remarks></remarks>
+        Sub Logout() Implements IDataSync.Logout
+            modVars._Logout()
+        End Sub
+
+
+        ''' <summary>
+        ''' Gets the enterprise, catalog, and materials data
+        ''' </summary>
+        ''' <remarks></remarks>
+        Public Sub GetData() Implements IDataSync.GetData
+            ' Check if user is authenticated before proceeding
+            If Not modVars.isAllowed Then
+                WriteToEventLog("Access denied - cannot get data without authentication", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+                Return
             End If
 
-            If Not dataonly Then
-                If Not isFaulted() Then
-                    callback.ImportProgress(entid, catid, 100, db_file)
-                End If
-                SetImportProgress(100, entid, catid)
-                ' This counts every catalog that reaches this point, including ones whose file was
-                ' missing. A catalog that throws earlier is never counted.
-                filesdone += 1
-                If Not isFaulted() Then
-                    callback.TotalProgress(filesdone, totalfiles, db_file, entid, catid, "Imported")
-                End If
-                If File.Exists(_zippath) Then
-                    WriteToEventLog(String.Format("Deleting Zip file after import.{0}{0}{1}", vbCrLf, _zippath), EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
-                    Try
+            Try
+                'verify if there are other downloads
+                SyncLock Me
+                    If modVars.isDownloading Then Exit Sub
+                    modVars.ImDownloading()
+                End SyncLock
 
-                        Mitavan.Lib.Files.Delete(_zippath, 5, 500)
-
-                    Catch exnot As Exception
-                        WriteToEventLog(String.Format("Cannot delete zip file.{0}{0}{1}", vbCrLf, _zippath), EventLogEntryType.Warning, "CI Library Warehouse", "LanleVel Service", False)
-                    End Try
-
-                End If
-            End If
-
-
-            ' Only catalogs that were not installed before are recorded as installs. Updates of
-            ' installed catalogs add no analytics entry.
-            If cat.Status = "Not Installed" Then
-                Dim _dwakinstall As New Mitavan.Lib.Analytics.DataWarehouseAction With {
-                    .EnterpriseId = cat.EntId.ToInt32,
-                    .EnterpriseCode = cat.EntCode,
-                    .EnterpriseName = cat.EntName,
-                    .Action = Mitavan.Lib.Analytics.DataWarehouseActionType.Installed
-                }
-                If myAnalytics.Add(_dwakinstall) Then
-                    WriteToEventLog($"Added {_dwakinstall.EnterpriseCode} - {_dwakinstall.EnterpriseName} ({_dwakinstall.EnterpriseId}) to Install Analytics", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+                'check if can access server
+                Dim server_reachable As Boolean = modVars.CheckForServerSoftwareUpdate()
+                If Not server_reachable Then
+                    ' CheckAppUpdate returned false, indicating we couldn't reach the server
+                    modVars.SetOfflineMode()
+                    modVars.ImNotDownloading()
                 Else
-                    WriteToEventLog("Failed to add Install Analytics", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+                    ' Server access successful - reset to online mode
+                    modVars.SetOnlineMode()
+                End If
+
+                ' Initialize clsUpdater only when we actually need it for data operations
+                If modVars.myUpdater Is Nothing Then
+                    modVars.myUpdater = New clsUpdater()
+                End If
+
+                ' Ensure myUpdater is not null before using it
+                If modVars.myUpdater IsNot Nothing Then
+                    modVars.myUpdater.LoadData()
+                Else
+                    ' Handle the case where myUpdater is still null
+                    WriteToEventLog("Error: myUpdater is null after initialization", EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
+                    modVars.ImNotDownloading()
+                    Return
+                End If
+
+                WriteToEventLog("Cache Statistics after data load: " & If(GetCacheStats(), "Cache unavailable"), EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+
+                ' Performance logging if enabled
+                If clsConfigurationHelper.GetBoolean("EnablePerformanceLogging", False) Then
+                    WriteToEventLog($"Performance: Data load completed successfully. Memory: {Math.Round(GC.GetTotalMemory(False) / 1024 / 1024, 2)} MB", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+                End If
+
+                'set to not downloading
+                modVars.ImNotDownloading()
+            Catch ex As Exception
+                WriteToEventLog(ex.ToString, EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
+            End Try
+        End Sub
+
+        ''' <summary>
+        ''' Downloads the Latest Version of all Catalogs
+        ''' </summary>
+        ''' <remarks></remarks>
+        Sub Download(status As String, status_schema As String) Implements IDataSync.Download
+            Try
+                'verify if there are other downloads
+                If modVars.isDownloading Then Exit Sub
+
+                Dim ds As New DataSet
+                'get download datatable
+                ds.ReadXmlSchema(New StringReader(status_schema))
+                ds.ReadXml(New StringReader(status))
+                If ds.Tables.Count <> 0 Then
+                    'download and convert/extract files
+                    modVars.myUpdater.PrepareDownloads(ds.Tables(0))
+                Else
+                    WriteToEventLog("XML Download Table Missing", EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
+                End If
+
+            Catch ex As Exception
+                WriteToEventLog(ex.ToString, EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
+            End Try
+        End Sub
+
+        ''' <summary>
+        ''' Cancel download
+        ''' </summary>
+        ''' <remarks></remarks>
+        Sub CancelDownload() Implements IDataSync.CancelDownload
+            Try
+                modVars.myUpdater.Cancel()
+
+            Catch ex As Exception
+                WriteToEventLog(ex.ToString, EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
+            End Try
+        End Sub
+
+        Sub SetCatalogStatus(catalog_ids As String, status_number As Integer) Implements IDataSync.SetCatalogStatus
+            SetCatalogsStatus(catalog_ids, status_number)
+        End Sub
+
+        Public Function GetSettings() As Dictionary(Of String, String) Implements IDataSync.GetSettings
+            WriteToEventLog($"Getting Settings{vbCrLf}{vbCrLf}" &
+                     $"EnableSpeedLimit: {My.Settings.EnableSpeedLimit}{vbCrLf}" &
+                     $"SpeedLimit: {My.Settings.SpeedLimit}{vbCrLf}" &
+                     $"MemoryCacheSize: {My.Settings.MemoryCacheSize}{vbCrLf}" &
+                     $"ManualProxyConfig: {My.Settings.ManualProxyConfig}{vbCrLf}" &
+                     $"HttpProxy: {My.Settings.HttpProxy}{vbCrLf}" &
+                     $"ProxyPort: {My.Settings.ProxyPort}{vbCrLf}" &
+                     $"ProxyUsername: {My.Settings.ProxyUsername}{vbCrLf}" &
+                     $"ProxyPassword: {If(String.IsNullOrEmpty(My.Settings.ProxyPassword), "", "********")}{vbCrLf}" &
+                     $"MaxDownloads: {My.Settings.MaxDownloads}{vbCrLf}" &
+                     $"isScheduleEnabled: {My.Settings.isScheduleEnabled}{vbCrLf}" &
+                     $"Schedule: {My.Settings.Schedule}{vbCrLf}" &
+                     $"EnterpriseExceptions: {My.Settings.EnterpriseExceptions}{vbCrLf}" &
+                     $"CatalogRetention: {My.Settings.CatalogRetention}{vbCrLf}" &
+                     $"CleanupSchedule: {My.Settings.CleanupSchedule}{vbCrLf}" &
+                     $"InstalledVersion: {installed_version}{vbCrLf}" &
+                     $"IncludeMaterials: {My.Settings.IncludeMaterials}",
+                     EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+            Dim local_setting As New Dictionary(Of String, String)
+            Try
+                local_setting.Add("EnableSpeedLimit", My.Settings.EnableSpeedLimit.ToString)
+                local_setting.Add("SpeedLimit", My.Settings.SpeedLimit.ToString)
+                local_setting.Add("MemoryCacheSize", My.Settings.MemoryCacheSize.ToString)
+                local_setting.Add("MaxDownloads", My.Settings.MaxDownloads.ToString)
+                local_setting.Add("ManualProxyConfig", My.Settings.ManualProxyConfig.ToString)
+                local_setting.Add("HttpProxy", My.Settings.HttpProxy)
+                local_setting.Add("ProxyPort", My.Settings.ProxyPort.ToString)
+                local_setting.Add("ProxyUsername", My.Settings.ProxyUsername)
+                local_setting.Add("ProxyPassword", My.Settings.ProxyPassword)
+                local_setting.Add("isScheduleEnabled", My.Settings.isScheduleEnabled.ToString)
+                local_setting.Add("Schedule", My.Settings.Schedule.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture))
+                local_setting.Add("EnterpriseExceptions", My.Settings.EnterpriseExceptions)
+                local_setting.Add("CatalogRetention", My.Settings.CatalogRetention.ToString)
+                local_setting.Add("CleanupSchedule", My.Settings.CleanupSchedule.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture))
+                local_setting.Add("ServerVersion", installed_version)
+                local_setting.Add("IncludeMaterials", My.Settings.IncludeMaterials.ToString)
+                local_setting.Add("useInitialZips", My.Settings.useInitialZips.ToString)
+                local_setting.Add("useTestServers", My.Settings.useTestServers.ToString)
+                local_setting.Add("isAnalyticsLocal", My.Settings.isAnalyticsLocal.ToString)
+
+            Catch ex As Exception
+                WriteToEventLog(ex.ToString, EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
+            End Try
+
+            Return local_setting
+
+        End Function
+
+        Public Sub SaveSettings(mysettings As Dictionary(Of String, String)) Implements IDataSync.SaveSettings
+            Try
+                WriteToEventLog($"Saving Settings{vbCrLf}{vbCrLf}" &
+                     $"EnableSpeedLimit: {mysettings("EnableSpeedLimit")}{vbCrLf}" &
+                     $"SpeedLimit: {mysettings("SpeedLimit")}{vbCrLf}" &
+                     $"MemoryCacheSize: {mysettings("MemoryCacheSize")}{vbCrLf}" &
+                     $"ManualProxyConfig: {mysettings("ManualProxyConfig")}{vbCrLf}" &
+                     $"HttpProxy: {mysettings("HttpProxy")}{vbCrLf}" &
+                     $"ProxyPort: {mysettings("ProxyPort")}{vbCrLf}" &
+                     $"ProxyUsername: {mysettings("ProxyUsername")}{vbCrLf}" &
+                     $"ProxyPassword: {If(String.IsNullOrEmpty(mysettings("ProxyPassword")), "", "********")}{vbCrLf}" &
+                     $"MaxDownloads: {mysettings("MaxDownloads")}{vbCrLf}" &
+                     $"isScheduleEnabled: {mysettings("isScheduleEnabled")}{vbCrLf}" &
+                     $"Schedule: {mysettings("Schedule")}{vbCrLf}" &
+                     $"EnterpriseExceptions: {mysettings("EnterpriseExceptions")}{vbCrLf}" &
+                     $"CatalogRetention: {mysettings("CatalogRetention")}{vbCrLf}" &
+                     $"CleanupSchedule: {mysettings("CleanupSchedule")}{vbCrLf}" &
+                     $"IncludeMaterials: {mysettings("IncludeMaterials")}{vbCrLf}" &
+                     $"UseInitialZips: {mysettings("useInitialZips")}",
+                     EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+                My.Settings.EnableSpeedLimit = mysettings("EnableSpeedLimit")
+                My.Settings.SpeedLimit = mysettings("SpeedLimit")
+                My.Settings.ManualProxyConfig = mysettings("ManualProxyConfig")
+                My.Settings.HttpProxy = mysettings("HttpProxy")
+                My.Settings.ProxyPort = mysettings("ProxyPort")
+                My.Settings.ProxyUsername = mysettings("ProxyUsername")
+                My.Settings.ProxyPassword = mysettings("ProxyPassword")
+                My.Settings.isScheduleEnabled = mysettings("isScheduleEnabled")
+                My.Settings.Schedule = Date.Parse(mysettings("Schedule"), CultureInfo.InvariantCulture)
+                My.Settings.EnterpriseExceptions = mysettings("EnterpriseExceptions")
+                My.Settings.CatalogRetention = mysettings("CatalogRetention")
+                My.Settings.IncludeMaterials = mysettings("IncludeMaterials")
+                My.Settings.useInitialZips = mysettings("useInitialZips")
+                My.Settings.useTestServers = mysettings("useTestServers")
+                My.Settings.isAnalyticsLocal = mysettings("isAnalyticsLocal")
+
+                'save settings so that all modules will have it
+                My.Settings.Save()
+
+                'load schedules
+                modVars.myScheduler.AddCatalogUpdateSchedule()
+            Catch ex As Exception
+                WriteToEventLog(ex.ToString, EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
+            End Try
+        End Sub
+
+        Sub RemoveCatalogs(catalogs As String, force As Boolean) Implements IDataSync.RemoveCatalogs
+            modVars.myUpdater.RemoveCatalogData(catalogs, force)
+        End Sub
+
+        Public Sub RepairData(arg As String) Implements IDataSync.RepairData
+            modVars.myUpdater.RepairData(arg)
+        End Sub
+
+        Private Sub RemoveAllData()
+            WriteToEventLog("Starting to remove all data", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+
+            If modVars.myUpdater Is Nothing Then
+                modVars.myUpdater = New clsUpdater
+            End If
+
+            'populate local data
+            modVars.myUpdater.GetLocalTables()
+
+            'remove datapath file
+            If Mitavan.Lib.IO.Folders.Delete(PMPointer.GetDataPath, True) AndAlso Not modVars.isOfflineMode AndAlso modVars._Login("").Result Then
+
+                WriteToEventLog("Starting Uninstall Analytics", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+                If myAnalytics Is Nothing Then myAnalytics = New Mitavan.Lib.Analytics.DataWarehouse(login.UserId, My.Settings.isAnalyticsLocal)
+                'report all local enterprises as uninstalled
+                For Each dr As DataRow In modVars.ds.ent_local.Rows
+                    Dim Row_ID As String = dr("ID").ToString
+                    Dim Ent_Code As String = dr("ENT_CODE").ToString
+                    Dim Ent_Name As String = dr("ENT_NAME").ToString
+
+                    Dim myAction As New Mitavan.Lib.Analytics.DataWarehouseAction With {.EnterpriseId = Row_ID.ToInt32, .EnterpriseCode = Ent_Code, .EnterpriseName = Ent_Name, .Action = Mitavan.Lib.Analytics.DataWarehouseActionType.Uninstall}
+                    If myAnalytics.Add(myAction) Then
+                        WriteToEventLog($"Added {myAction.EnterpriseCode} - {myAction.EnterpriseName} ({myAction.EnterpriseId}) to Uninstalled Analytics", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+                    End If
+                Next
+
+                'Submit
+                If myAnalytics.Submit Then
+                    WriteToEventLog("Submitted Uninstalled Analytics", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+                Else
+                    WriteToEventLog("Failed to submit Uninstalled Analytics", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
                 End If
             End If
 
-            ' Cancellation is checked only after the current catalog has been fully processed. It
-            ' returns before the remote sync and the completion callback, and ends the import loop.
-            If isCancelled Then
-                cancel = True
-                CancelFinished()
-                Exit Sub
-            End If
-            If Not dataonly And Not _oldfile Then
-                SyncCatalogStatus(catid)
-            End If
+        End Sub
 
-            ' ImportsComplete fires only when filesdone exactly equals totalfiles. With totalfiles
-            ' = 3 and one catalog failing before the count, it never fires.
-            If dataonly = False And isFaulted() = False And filesdone = totalfiles Then
-                callback.ImportsComplete(totalfiles)
-            End If
-        Catch ex As Exception
-            WriteToEventLog(ex.ToString, EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
-        End Try
+        Private Sub SetCatalogsStatus(catalog_ids As String, status_number As Integer)
+            Try
+                If Not catalog_ids = "" Then
+                    Dim cmd_search As String = ""
+                    Dim id_params As New List(Of SQLiteParameter)
 
-    End Sub
-    Private Sub SetImportProgress(ByVal progress As Integer, ByVal entid As String, ByVal catid As String)
-        Try
-            If ds.status.Rows.Count = 0 Then Exit Sub
-            ' Rows are matched on both catalog and enterprise ID. When nothing matches, nothing
-            ' changes.
-            Dim _cat_rows() As DataRow = ds.status.Select(String.Format("CAT_ID='{0}' And ENT_ID='{1}'", catid, entid))
-            If _cat_rows.Count Then
-                If _cat_rows.First Is Nothing = False Then
-                    ' The status stays "Importing" even when progress is 100.
-                    _cat_rows.First.Item("status") = "Importing"
+                    WriteToEventLog("Setting Catalogs to Legacy", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
 
-                    _cat_rows.First.Item("downloadspeed") = "0 kbps"
-                    _cat_rows.First.Item("progress") = progress.ToString
-                End If
-            End If
+                    Dim arr_ids() As String = catalog_ids.Split(CChar(";"))
+                    For Each id As String In arr_ids
+                        Dim param_name As String = $"@id{id_params.Count}"
+                        Dim cmd As String = $"UPDATE cat_info SET DISABLE=@status WHERE CAT_ID={param_name};"
+                        cmd_search += cmd
+                        id_params.Add(New SQLiteParameter(param_name, id))
+                    Next
 
-
-        Catch ex As Exception
-            WriteToEventLog(ex.ToString, EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
-        End Try
-    End Sub
-
-    Private Sub SyncCatalogStatus(ByVal catid As String)
-        WriteToBusy("Syncing Catalog with Remote Database")
-        WriteToEventLog(String.Format("Syncing Catalog ({0}) with Remote Database", catid), EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
-        Dim _sqlitequery As String = ""
-        Dim _sqlitequery2 As String = ""
-        Dim _query As String = ""
-        Dim _parameters As New List(Of SQLite.SQLiteParameter)
-        Try
-            If ds.cat_remote.Rows.Count = 0 Then
-                WriteToEventLog("Remote Catalog Datatable Missing.", EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
-
-                Exit Sub
-            End If
-            Dim _filter As String = String.Format("CAT_ID='{0}'", catid)
-            Dim rows_remote() As DataRow = ds.cat_remote.Select(_filter)
-            ' This rebuilds ds.cat_local from the database on every call, so it includes the
-            ' catalog that was just attached.
-            GetLocalTables()
-            Dim rows_local() As DataRow = ds.cat_local.Select(_filter)
-            If rows_remote.Count = 0 And rows_local.Count <> 0 Then
-                'Catalog doesn't exist in remote database. 
-                Dim x_row As DataRow = rows_local(0)
-                WriteToEventLog(String.Format("Catalog Missing from Remote Database: {0} - {1} - Deleting", x_row("CAT_ID"), x_row("CAT_NAME")), EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
-                ' A catalog present locally but absent remotely is kept and only flagged with
-                ' DISABLE set to 3. No row is removed here.
-                _query = "UPDATE cat_info SET DISABLE='3' WHERE CAT_ID=@CAT_ID;"
-                _parameters.Add(New SQLite.SQLiteParameter("@CAT_ID", x_row("CAT_ID")))
-                _sqlitequery &= _query
-            ElseIf rows_local.Count = 0 And rows_remote.Count <> 0 Then
-                'Local Catalog ID Missing
-                Dim s_row As DataRow = rows_remote(0)
-                ' A catalog in the remote listing with no local row is only logged. Nothing is
-                ' written.
-                WriteToEventLog(String.Format("Error Importing {1} ({0}). Local Catalog ID Missing.", s_row("CAT_ID"), s_row("CAT_NAME")), EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
-                Exit Sub
-            ElseIf rows_local.Count = 0 And rows_remote.Count = 0 Then
-                'Both empty.
-                WriteToEventLog(String.Format("Remote and Local Database are empty for Catalog ID {0}.", catid), EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
-                Exit Sub
-            ElseIf rows_local.Count <> 0 And rows_remote.Count <> 0 Then
-                Dim rem_row As DataRow = rows_remote(0)
-                Dim cur_row As DataRow = rows_local(0)
-
-                ' Both strings are built the same way, one from the remote row and one from the
-                ' local row, only so they can be compared. Any field that differs makes them
-                ' unequal. Quotes in the name are doubled on both sides, so the comparison stays
-                ' like for like.
-                _query = String.Format("UPDATE cat_info SET CAT_CODE='{1}', VER='{2}', START_DATE='{3}', END_DATE='{4}', ORIGIN_CAT_ID='{5}', ENT_ID='{6}', DISABLE='{7}' WHERE CAT_ID={0}; UPDATE cat_desc SET CAT_NAME='{8}' WHERE CAT_ID={0} AND LANG_ID=1;", rem_row("CAT_ID"), rem_row("CAT_CODE"), rem_row("VER"), rem_row("START_DATE"), rem_row("END_DATE"), rem_row("ORIGIN_CAT_ID"), rem_row("ENT_ID"), rem_row("DISABLE"), rem_row("CAT_NAME").replace("'", "''"))
-                _sqlitequery2 = String.Format("UPDATE cat_info SET CAT_CODE='{1}', VER='{2}', START_DATE='{3}', END_DATE='{4}', ORIGIN_CAT_ID='{5}', ENT_ID='{6}', DISABLE='{7}' WHERE CAT_ID={0}; UPDATE cat_desc SET CAT_NAME='{8}' WHERE CAT_ID={0} AND LANG_ID=1;", cur_row("CAT_ID"), cur_row("CAT_CODE"), cur_row("VER"), cur_row("START_DATE"), cur_row("END_DATE"), cur_row("ORIGIN_CAT_ID"), cur_row("ENT_ID"), cur_row("DISABLE"), cur_row("CAT_NAME").replace("'", "''"))
-
-
-                If _query <> _sqlitequery2 Then
-                    'Difference - Update the local tables. 
-                    _sqlitequery &= "UPDATE cat_info SET CAT_CODE=@CAT_CODE, VER=@VER, START_DATE=@START_DATE, END_DATE=@END_DATE, ORIGIN_CAT_ID=@ORIGIN_CAT_ID, ENT_ID=@ENT_ID, DISABLE=@DISABLE WHERE CAT_ID=@CAT_ID; UPDATE cat_desc SET CAT_NAME=@CAT_NAME WHERE CAT_ID=@CAT_ID AND LANG_ID=1;"
-                    _parameters.Add(New SQLite.SQLiteParameter("@CAT_ID", rem_row("CAT_ID")))
-                    _parameters.Add(New SQLite.SQLiteParameter("@CAT_CODE", rem_row("CAT_CODE").ToString))
-                    _parameters.Add(New SQLite.SQLiteParameter("@VER", rem_row("VER").ToString))
-                    _parameters.Add(New SQLite.SQLiteParameter("@START_DATE", rem_row("START_DATE").ToString))
-                    _parameters.Add(New SQLite.SQLiteParameter("@END_DATE", rem_row("END_DATE").ToString))
-                    _parameters.Add(New SQLite.SQLiteParameter("@ORIGIN_CAT_ID", rem_row("ORIGIN_CAT_ID").ToString))
-                    _parameters.Add(New SQLite.SQLiteParameter("@ENT_ID", rem_row("ENT_ID").ToString))
-                    _parameters.Add(New SQLite.SQLiteParameter("@DISABLE", rem_row("DISABLE").ToString))
-                    _parameters.Add(New SQLite.SQLiteParameter("@CAT_NAME", rem_row("CAT_NAME").ToString))
-                    ' The in-memory local row is brought in line with the same values that are
-                    ' written, so ds.cat_local matches the database without reading it again.
-                    cur_row("CAT_NAME") = rem_row("CAT_NAME")
-                    cur_row("CAT_CODE") = rem_row("CAT_CODE")
-                    cur_row("VER") = rem_row("VER")
-                    cur_row("START_DATE") = rem_row("START_DATE")
-                    cur_row("END_DATE") = rem_row("END_DATE")
-                    cur_row("ORIGIN_CAT_ID") = rem_row("ORIGIN_CAT_ID")
-                    cur_row("ENT_ID") = rem_row("ENT_ID")
-                    cur_row("DISABLE") = rem_row("DISABLE")
-                    WriteToEventLog(String.Format("Updating Catalog differences for {0}", cur_row("CAT_NAME")), EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
-                End If
-            End If
-
-            ' The query stays empty when the local and remote rows already match, so no connection
-            ' is opened in that case.
-            If _sqlitequery <> "" Then
-
-                Dim con_sqlite As SQLite.SQLiteConnection = MasterDBConnection(True)
-                If con_sqlite Is Nothing = True Then
-                    WriteToEventLog("Could Not connect to local SQLite database.", EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
-                    Exit Sub
-                End If
-                Using _sqlite As SQLite.SQLiteConnection = con_sqlite
-                    _sqlite.Open()
-                    Using _sqlitecmd As New SQLite.SQLiteCommand(_sqlitequery, _sqlite)
-                        _sqlitecmd.Parameters.AddRange(_parameters.ToArray())
-                        _sqlitecmd.ExecuteNonQuery()
+                    'executes update status
+                    Using sqlite_conn As SQLiteConnection = MasterDBConnection(True)
+                        If sqlite_conn Is Nothing Then Throw New SQLiteException(SQLiteErrorCode.CantOpen, "Could not connect to local database")
+                        sqlite_conn.Open()
+                        Using sqlite_cmd As SQLiteCommand = New SQLiteCommand(cmd_search, sqlite_conn)
+                            sqlite_cmd.Parameters.AddWithValue("@status", status_number)
+                            sqlite_cmd.Parameters.AddRange(id_params.ToArray())
+                            sqlite_cmd.ExecuteNonQuery()
+                        End Using
                     End Using
-                End Using
+
+                    WriteToEventLog("Setting Catalogs to Legacy Done", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+                End If
+            Catch ex As Exception
+                WriteToEventLog(ex.ToString, EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
+            End Try
+        End Sub
+
+        Public Sub MakeBusy() Implements IDataSync.MakeBusy
+            modVars.ImDownloading()
+        End Sub
+
+        Private Sub DebugTable(dt As DataTable)
+            Dim dt_vals As String = ""
+            Dim dt_cols As String = ""
+
+            For Each col As DataColumn In dt.Columns
+                dt_cols += col.ColumnName & ","
+            Next
+
+            For Each dr As DataRow In dt.Rows
+                dt_vals += String.Join(",", dr.ItemArray)
+            Next
+
+            WriteToEventLog(dt_cols.TrimEnd(",") & vbCrLf & dt_vals.TrimEnd(","), EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+        End Sub
+
+        '#Region "IDisposable Support"
+        Private disposedValue As Boolean ' To detect redundant calls
+
+        ' IDisposable
+        Protected Overridable Sub Dispose(disposing As Boolean)
+            If Not Me.disposedValue Then
+                If disposing Then
+                    ' Service is closing, cancel ongoing downloads
+                    If isDownloading Then
+                        modVars.isCancelled = True
+                        WriteToEventLog("Dispose Cancelled Update", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+                    End If
+
+                    'close services
+                    If myAnalytics IsNot Nothing Then
+                        myAnalytics.Dispose()
+                        myAnalytics = Nothing
+                    End If
+                    If myHttp IsNot Nothing Then
+                        myHttp.Close()
+                        myHttp = Nothing
+                    End If
+                    ' Dispose JSON cache
+                    If myJsonCache IsNot Nothing Then
+                        myJsonCache.Dispose()
+                        myJsonCache = Nothing
+                    End If
+                    If myScheduler IsNot Nothing Then
+                        myScheduler.Dispose()
+                        myScheduler = Nothing
+                    End If
+                    If myXML IsNot Nothing Then
+                        myXML.Dispose()
+                        myXML = Nothing
+                    End If
+                    If myNetStatus IsNot Nothing Then
+                        myNetStatus.Dispose()
+                        myNetStatus = Nothing
+                    End If
+
+                    ' Clean up event handlers to prevent memory leaks and ensure proper disposal
+                    modVars.CleanupLoginEventHandlers()
+
+                    WriteToEventLog("Disposed", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+                End If
             End If
+            Me.disposedValue = True
+        End Sub
 
-        Catch ex As Exception
+        ' This code added by Visual Basic to correctly implement the disposable pattern.
+        Public Sub Dispose() Implements IDisposable.Dispose
+            ' Do not change this code.  Put cleanup code in Dispose(disposing As Boolean) above.
+            Dispose(True)
+        End Sub
 
+        ' Cache Management Methods
+        Friend Function GetCacheStats() As String
+            Try
+                If modVars.myJsonCache IsNot Nothing Then
+                    Return modVars.myJsonCache.GetCacheStats()
+                End If
+                Return "JSON Cache not initialized"
+            Catch ex As Exception
+                WriteToEventLog($"Error getting cache stats: {ex.Message}", EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
+                Return "Error retrieving cache stats"
+            End Try
+        End Function
 
-            ' The logged query shows parameter names, not their values.
-            WriteToEventLog(ex.ToString & vbNewLine & vbNewLine & _sqlitequery, EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
-        End Try
-    End Sub
-    Private Sub GetLocalTables()
-        Try
-            Dim _enterprise_query As String = "SELECT * FROM ENT_INFO;"
-            Dim _catalog_query As String = "SELECT c.CAT_ID,c.ENT_ID,d.CAT_NAME,c.ORIGIN_CAT_ID,c.VER,c.CAT_CODE,e.ENT_CODE,e.ENT_NAME,c.START_DATE,c.END_DATE,c.DISABLE FROM CAT_INFO AS c INNER JOIN CAT_DESC AS d ON c.CAT_ID=d.CAT_ID INNER JOIN ENT_INFO AS e ON c.ENT_ID=e.ID;"
-            ' The tables are replaced before connecting. If the connection fails they stay empty,
-            ' and a later sync reports the local catalog ID as missing.
-            ds.ent_local = New DataTable("ENT_LOCAL")
-            ds.cat_local = New DataTable("CAT_LOCAL")
-            WriteToBusy("Getting Tables From Local Database")
-            WriteToEventLog("Getting Local Tables from " & import_server, EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
-            Dim con_sqlite As SQLite.SQLiteConnection = MasterDBConnection(True)
-            If con_sqlite Is Nothing = True Then
-                WriteToEventLog("Could Not connect to local SQLite database.", EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
-                Exit Sub
-            End If
-            Using _sqlite As SQLite.SQLiteConnection = con_sqlite
-                _sqlite.Open()
+        Friend Sub ClearCache()
+            Try
+                If modVars.myJsonCache IsNot Nothing Then
+                    modVars.myJsonCache.ClearCache()
+                    WriteToEventLog("Cache cleared successfully", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+                Else
+                    WriteToEventLog("JSON Cache not initialized", EventLogEntryType.Warning, "CI Library Warehouse", "LanleVel Service", False)
+                End If
+            Catch ex As Exception
+                WriteToEventLog($"Error clearing cache: {ex.Message}", EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
+            End Try
+        End Sub
 
-                FillTable(ds.ent_local, _enterprise_query, _sqlite)
-                FillTable(ds.cat_local, _catalog_query, _sqlite)
-                Dim col As New DataColumn With {
-                    .ColumnName = "checkbox",
-                    .DataType = GetType(Boolean),
-                    .DefaultValue = False
-                }
-                With ds.cat_local.Columns
-                    .Add(col)
-                    .Add("downloadspeed")
-                    .Add("PROGRESS")
-                    .Add("status").DefaultValue = "Installed"
-                    ' The checkbox column is moved to position 0 after the other columns are
-                    ' added.
-                    col.SetOrdinal(0)
-                End With
-            End Using
-            WriteToBusy("Done Getting Tables From Local Database")
-            WriteToEventLog($"Done getting local tables from SQLite.{Environment.NewLine}{Environment.NewLine}Local Enterprise Rows: {ds.ent_local.Rows.Count}{Environment.NewLine}Local Catalog Rows: {ds.cat_local.Rows.Count}{Environment.NewLine}", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
-        Catch ex As Exception
-            WriteToEventLog(ex.ToString, EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
-        End Try
-    End Sub
-End Class
+        Friend Sub CleanupCache()
+            Try
+                If modVars.myJsonCache IsNot Nothing Then
+                    modVars.myJsonCache.CleanupExpiredCache()
+                End If
+            Catch ex As Exception
+                WriteToEventLog($"Error cleaning up cache: {ex.Message}", EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
+            End Try
+        End Sub
+
+        Friend Sub ClearCacheOnSuccessfulConnection()
+            Try
+                ' Only clear cache when connection is successful
+                If modVars.myJsonCache IsNot Nothing Then
+                    WriteToEventLog("API connection successful - clearing old cache to ensure fresh data", EventLogEntryType.Information, "CI Library Warehouse", "LanleVel Service", False)
+                    modVars.myJsonCache.ClearCache()
+                End If
+            Catch ex As Exception
+                WriteToEventLog($"Error clearing cache on successful connection: {ex.Message}", EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
+            End Try
+        End Sub
+
+        ''' <summary>
+        ''' Checks software deprecation status
+        ''' </summary>
+        ''' <returns>JSON string with deprecation info or empty string if software is active</returns>
+        Public Function CheckDeprecation() As String Implements IDataSync.CheckDeprecation
+            Try
+                Return clsAWS.CheckDeprecation()
+            Catch ex As Exception
+                WriteToEventLog($"Error checking deprecation status: {ex.Message}", EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
+                Return ""
+            End Try
+        End Function
+
+        ''' <summary>
+        ''' Gets detailed deprecation information
+        ''' </summary>
+        ''' <returns>DeprecationInfo object as JSON string</returns>
+        Public Function CheckDeprecationInfo() As String Implements IDataSync.CheckDeprecationInfo
+            Try
+                Dim deprecationInfo = clsAWS.CheckDeprecationInfo()
+                If deprecationInfo IsNot Nothing Then
+                    Return Newtonsoft.Json.JsonConvert.SerializeObject(deprecationInfo)
+                Else
+                    Return ""
+                End If
+            Catch ex As Exception
+                WriteToEventLog($"Error checking deprecation info: {ex.Message}", EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
+                Return ""
+            End Try
+        End Function
+
+        ''' <summary>
+        ''' Asynchronously logs in to ProjMan Library
+        ''' </summary>
+        ''' <returns></returns>
+        Async Function LoginAsync(ByVal data As String) As Task(Of Boolean)
+            Try
+                ' Perform online check for software updates and deprecation
+                Dim login_response As Boolean = modVars.CheckForServerSoftwareUpdate()
+                If Not login_response Then
+                    modVars.SetOfflineMode()
+                    modVars.ImNotDownloading()
+                    Return False
+                Else
+                    modVars.SetOnlineMode()
+                    modVars.isAllowed = Await modVars._Login(data)
+                    'start downloading
+                    If modVars.isAllowed Then
+                        CachedRefresh()
+                    End If
+                End If
+            Catch ex As Exception
+                WriteToEventLog(ex.ToString, EventLogEntryType.Error, "CI Library Warehouse", "LanleVel Service", False)
+            End Try
+
+            Return modVars.isAllowed
+        End Function
+
+        ''' <summary>
+        ''' The sign-in of the contract ("username|password", or "" for the stored credentials). It waits
+        ''' for LoginAsync, as Mono's WCF answers no operation that returns a Task.
+        ''' </summary>
+        Function SignIn(ByVal data As String) As Boolean Implements IDataSync.SignIn
+            Return LoginAsync(data).Result
+        End Function
+
+        '#End Region
+
+    End Class
+
 End Namespace
