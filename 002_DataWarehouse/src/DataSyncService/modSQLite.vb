@@ -36,7 +36,7 @@ Module modSQLite
         Return New System.Data.SQLite.SQLiteConnection(dbConSTR, True)
     End Function
     Public Sub CreateMasterDBTables(ByRef conn As SQLite.SQLiteConnection)
-        Dim sqlQuery As String = System.IO.File.ReadAllText(Directory.GetParent(System.Reflection.Assembly.GetEntryAssembly.Location).FullName & "\\MasterSchema.sql")
+        Dim sqlQuery As String = System.IO.File.ReadAllText(Directory.GetParent(System.Reflection.Assembly.GetEntryAssembly.Location).FullName & "\MasterSchema.sql")
         Dim statement As New SQLite.SQLiteCommand(sqlQuery, conn)
         statement.ExecuteNonQuery()
         statement.Dispose()
