@@ -64,7 +64,7 @@ Public Class clsDownload
                 End If
 
                 Dim myfilename As String = $"{mycat.CatId}.zip"
-                Dim myurl As String = $"{linktype}/{mycat.EntId}/{EnterpriseHash(mycat.EntId.ToString)}/Catalogs/{myfilename}"
+                Dim myurl As String = $"{linktype}/{mycat.EntId}/{EnterpriseHash(mycat.EntId)}/Catalogs/{myfilename}"
                 Dim myfile As String = $"{data_path}\{mycat.EntId}\Catalogs\{myfilename}"
                 Dim myremoteurl As String = $"{s3_server}/{myurl}"
 
@@ -177,11 +177,11 @@ Public Class clsDownload
                 ' The total is only known after both loops have run, so the estimate is sent to
                 ' clients just before downloading starts.
                 TotalFileSize = CatalogFileSize + DataFileSize
-                Dim bw As String = FormatBytes(TotalFileSize)
-                Dim cs As String = FormatBytes(CatalogFileSize)
-                Dim ds As String = FormatBytes(DataFileSize)
-                WriteToEventLog($"Catalog Download Size: {cs}{vbNewLine}Data Download Size: {ds}{vbNewLine}Total Size: {bw}")
-                If m_callbackList.Count > 0 Then BroadcastToAllClients(Sub(cb) cb.BusyMessage("Estimated Download Size: " & bw))
+                Dim totalsize As String = FormatBytes(TotalFileSize)
+                Dim catalogsize As String = FormatBytes(CatalogFileSize)
+                Dim datasize As String = FormatBytes(DataFileSize)
+                WriteToEventLog($"Catalog Download Size: {catalogsize}{vbNewLine}Data Download Size: {datasize}{vbNewLine}Total Size: {totalsize}")
+                If m_callbackList.Count > 0 Then BroadcastToAllClients(Sub(cb) cb.BusyMessage("Estimated Download Size: " & totalsize))
                 DownloadFiles(downloadurls)
             Else
                 ' With nothing to download, ProgressCompleted is still raised so listeners can
@@ -229,7 +229,7 @@ Public Class clsDownload
         End Try
 
         WriteToEventLog($"URL: {myurl}{vbNewLine}Filesize: {FormatBytes(fs)}")
-        Return Convert.ToInt64(fs)
+        Return fs
     End Function
 
 #Region "Downloading Files"
@@ -359,7 +359,7 @@ Public Class clsDownload
             ' not mistaken for a complete file.
             File.WriteAllText(dlInfo.LocalFile & ".err", message)
             clsFiles.DeleteFile(dlInfo.LocalFile)
-            UpdateStatusGUI(dlInfo.CatId.ToString, dlInfo.EntId.ToString)
+            UpdateStatusGUI(dlInfo.CatId, dlInfo.EntId)
         Catch ex As Exception
             WriteToEventLog(ex.ToString, EventLogEntryType.Error)
         End Try
@@ -387,18 +387,18 @@ Public Class clsDownload
         counter += 1
 
         ' The status table is written only at 100% or on every 10th event, which limits lock and
-        ' callback traffic. A Nothing percentage makes NewRow Nothing, and that counts as False.
-        Dim NewRow As Boolean? = progressPercentage = 100
-        NewRow = If(counter >= 10, True, NewRow)
+        ' callback traffic. A Nothing percentage makes writeStatus Nothing, and that counts as False.
+        Dim writeStatus As Boolean? = progressPercentage = 100
+        writeStatus = If(counter >= 10, True, writeStatus)
 
-        If NewRow Then
+        If writeStatus Then
             ' The lock serialises writes to the shared status rows.
             SyncLock locker
                 Try
                     ' Leaving here skips the counter reset below, so every later event retries the
                     ' update.
                     If ds.status.Rows.Count = 0 Then Exit Sub
-                    Dim rows As DataRow() = ds.status.Select($"CAT_ID='{dlInfo.CatId.ToString}' And ENT_ID='{dlInfo.EntId.ToString}'")
+                    Dim rows As DataRow() = ds.status.Select($"CAT_ID='{dlInfo.CatId}' And ENT_ID='{dlInfo.EntId}'")
                     If rows.Count <> 0 Then
                         Dim row As DataRow = rows.First
                         If Not row Is Nothing Then
